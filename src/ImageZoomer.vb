@@ -6,6 +6,10 @@ Public Class ImageZoomer
     Private currentinputsize As Size
     Private fvcxnr As Integer
 
+    Public Sub New(ByVal camnr As Integer)
+        fvcxnr = camnr
+    End Sub
+
     Public Property zoom() As Double
         Get
             Return showzoom

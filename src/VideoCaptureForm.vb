@@ -2353,7 +2353,7 @@ vserverout:
                     If shouldcapture Then
                         Try
                             motionimage = Me.vcxGrabFrame
-                            motionpic.imagetime = MainFunctions.myDateString()
+                            motionpic.imagetime = utils.myDateString()
                             showmotionstring = True
                             motionpic.motionlevel = motionlevel
                             If motion.motionbeep Then
@@ -3358,6 +3358,12 @@ dontcheckmotion2:
     Private fm_im(3) As Image
     Private fm_x As Integer
     Private fm_y As Integer
+
+    ''' <summary>
+    ''' Looks where the picture changed and moves the pan/tilt head toward it.
+    ''' </summary>
+    Private Sub FollowMotion()
+    End Sub
 
     ''' <summary>
     ''' Stores one raw sample. Every 10th sample triggers calc_AutoMotionLevel, and the index wraps

@@ -6,16 +6,7 @@ Partial Public Class frmCamForm
     ''' <summary>
     ''' Each setter needs a delegate with a matching signature to pass to Invoke.
     ''' </summary>
-    Private Delegate Sub VserverOptionsSetEnabledCallback(ByVal enabled As Boolean)
-    Private Delegate Sub GroupBoxVserverSetEnabledCallback(ByVal enabled As Boolean)
-    Private Delegate Sub CheckBoxVserverSetEnabledCallback(ByVal enabled As Boolean)
-    Private Delegate Sub CheckBoxVserverSetCheckedCallback(ByVal enabled As Boolean)
-    Private Delegate Sub GroupBoxVideoSetEnabledCallback(ByVal enabled As Boolean)
     Private Delegate Sub CheckBoxSphereSetEnabledCallback(ByVal enabled As Boolean)
-    Private Delegate Sub CheckBoxSphereSetCheckedCallback(ByVal enabled As Boolean)
-    Private Delegate Sub CheckBoxCamSetCheckedCallback(ByVal enabled As Boolean)
-    Private Delegate Sub LabelHoriztSetTextCallback(ByVal [text] As String)
-    Private Delegate Sub LabelVerttSetTextCallback(ByVal [text] As String)
 
     ''' <summary>
     ''' Loads one camera's settings into the form and writes back defaults for empty sizes and zero

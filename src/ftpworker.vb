@@ -16,6 +16,18 @@ Class ftpworker
     Dim mypicture() As Byte
     Private havepicture As Boolean = False
 
+    Public Sub New(ByVal ftphost As String, ByVal ftpuser As String, ByVal ftppassword As String, ByVal ftpdir As String, ByVal ftpfile As String, ByVal ftpport As Integer, ByVal picturequality As Integer, ByVal camnr As Integer, ByVal test As Boolean)
+        Me.ftphost = ftphost
+        Me.ftpuser = ftpuser
+        Me.ftppassword = ftppassword
+        Me.ftpdir = ftpdir
+        Me.ftpfile = ftpfile
+        Me.ftpport = ftpport
+        Me.picturequality = picturequality
+        Me.fvcxnr = camnr
+        Me.test = test
+    End Sub
+
     Public Sub setpicture(ByVal picture() As Byte)
         mypicture = picture
         ' A null or empty array leaves havepicture as it was.

@@ -11,7 +11,7 @@ Public Module licenser
     Public Const loopc As Integer = 4
     Public Const loopk As Integer = 4
     Public Const KeyRowCount As Integer = 5
-    Private key As String = ""
+    Public key As String = ""
     Private holder As String = ""
     Private keys(10) As String
     Public IsLicenseInvalid As Boolean = False
