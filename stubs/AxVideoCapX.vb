@@ -23,7 +23,7 @@ Namespace AxVIDEOCAPXLib
     Public Delegate Sub _DVideoCapXEvents_ConnectionRequestEventHandler(ByVal sender As Object, ByVal e As _DVideoCapXEvents_ConnectionRequestEvent)
     Public Delegate Sub _DVideoCapXEvents_ConnectionClosedEventHandler(ByVal sender As Object, ByVal e As _DVideoCapXEvents_ConnectionClosedEvent)
 
-    Public Class AxVideoCapX
+    Partial Public Class AxVideoCapX
         Inherits Control
         Implements System.ComponentModel.ISupportInitialize
 
