@@ -20,6 +20,18 @@ Public Class MyRichtextAutoScroll
     Public WriteOnly Property AddText() As String
         Set(ByVal value As String)
             AppendText(value & vbLf)
+            ' The text ends with a line feed, so Lines has one empty entry after the last line.
+            Dim excess As Integer = Lines.Length - 1 - maxLines
+            If maxLines > 0 AndAlso excess > 0 Then
+                Dim all As String = Text
+                Dim cut As Integer = 0
+                For n As Integer = 1 To excess
+                    cut = all.IndexOf(vbLf, cut) + 1
+                Next
+                Text = all.Substring(cut)
+            End If
+            SelectionStart = TextLength
+            ScrollToCaret()
         End Set
     End Property
 End Class

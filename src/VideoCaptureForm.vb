@@ -251,7 +251,7 @@ Public Class VideoCaptureForm
             Next
         End If
 
-        PictureBoxImage.Image = New Bitmap(globals.startpath & "img\offline.jpg")
+        PictureBoxImage.Image = New Bitmap((globals.startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
 
         ' read_config must run before DevInit starts, because DevInit reads the PTZ inversion
         ' flags and cam.outputsize. The device index is set before Start for the same reason.

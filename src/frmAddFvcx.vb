@@ -1,7 +1,90 @@
 ''' <summary>
-''' Adds a camera for one of the devices found that is not configured yet.
+''' Adds a camera for one of the devices found that is not configured yet: the camera gets the
+''' first free entry of configured and the first free capture form slot of fvcx.
 ''' </summary>
 Public Class frmAddFvcx
     Inherits System.Windows.Forms.Form
     Public isClosed As Boolean = False
+
+    Friend WithEvents ListBoxDevices As New ListBox
+    Friend WithEvents ButtonAdd As New Button
+    Friend WithEvents ButtonCancel As New Button
+
+    Public Sub New()
+        Text = "Add Camera"
+        FormBorderStyle = FormBorderStyle.FixedDialog
+        MaximizeBox = False
+        MinimizeBox = False
+        ShowInTaskbar = False
+        StartPosition = FormStartPosition.CenterScreen
+        BackColor = SystemColors.Window
+        ClientSize = New Size(300, 200)
+        Dim l As New Label
+        l.Text = "Devices found that are not in use:"
+        l.SetBounds(10, 8, 280, 20)
+        ListBoxDevices.SetBounds(10, 30, 280, 125)
+        ButtonAdd.Text = "&Add"
+        ButtonAdd.SetBounds(130, 165, 75, 25)
+        ButtonAdd.Enabled = False
+        ButtonCancel.Text = "Cancel"
+        ButtonCancel.SetBounds(215, 165, 75, 25)
+        Controls.AddRange(New Control() {l, ListBoxDevices, ButtonAdd, ButtonCancel})
+        AcceptButton = ButtonAdd
+        CancelButton = ButtonCancel
+
+        ' Look again for capture devices; the list found at start stays if that fails.
+        Try
+            frmMain.init_capture_devices()
+        Catch ex As Exception
+            If debugactive Then logger.write("frmAddFvcx device search " & ex.Message)
+        End Try
+        For Each device As String In devicelist
+            If device > "" AndAlso Not configured.Any(Function(c) c.device = device) Then ListBoxDevices.Items.Add(device)
+        Next
+        If ListBoxDevices.Items.Count > 0 Then ListBoxDevices.SelectedIndex = 0
+        UpdateServerLog = Trim(Str(ListBoxDevices.Items.Count)) & " devices available"
+    End Sub
+
+    Private Sub ListBoxDevices_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ListBoxDevices.SelectedIndexChanged
+        ButtonAdd.Enabled = ListBoxDevices.SelectedIndex > -1
+    End Sub
+
+    Private Sub ButtonAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonAdd.Click, ListBoxDevices.DoubleClick
+        If ListBoxDevices.SelectedIndex < 0 Then Exit Sub
+        Dim device As String = CStr(ListBoxDevices.SelectedItem)
+        Dim slot As Integer = Array.FindIndex(configured, Function(c) Not c.device > "")
+        Dim nr As Integer = -1
+        For j As Integer = 0 To fvcx.Length - 1
+            Dim k As Integer = j
+            If fvcx(j) Is Nothing AndAlso Not configured.Any(Function(c) c.device > "" AndAlso c.fvcxnr = k) Then
+                nr = j
+                Exit For
+            End If
+        Next
+        If slot < 0 Or nr < 0 Then
+            MsgBox("No more cameras can be added", MsgBoxStyle.Exclamation, "Add Camera")
+            Exit Sub
+        End If
+        configured(slot).device = device
+        configured(slot).fvcxnr = nr
+        configured(slot).configuring = False
+        Try
+            fvcx(nr) = New VideoCaptureForm
+            fvcx(nr).setDevice(device, nr, nr + 1)
+            UpdateServerLog = "Camera " & device & " added"
+        Catch ex As Exception
+            WarningServerLog = "Camera " & device & " could not be added: " & ex.Message
+        End Try
+        rebuildListViewDevices = True
+        settingschanged = True
+        Close()
+    End Sub
+
+    Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonCancel.Click
+        Close()
+    End Sub
+
+    Private Sub frmAddFvcx_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        isClosed = True
+    End Sub
 End Class

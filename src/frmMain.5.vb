@@ -319,6 +319,7 @@ Partial Public Class frmMain
 
     Private Sub CheckBoxRunOnStartUp_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxRunOnStartUp.CheckedChanged
         ' This handler has no started check, so it also runs when the box is set during load.
+        config.AutoStart = CheckBoxRunOnStartUp.Checked
         runonstartup(CheckBoxRunOnStartUp.Checked)
     End Sub
 

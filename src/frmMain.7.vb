@@ -7,34 +7,177 @@ Partial Public Class frmMain
     Private _audioEnabled As Boolean
 
     ''' <summary>
-    ''' Creates and starts the configured cameras and starts TimerManager.
+    ''' Fills the window from config, creates and starts the configured cameras and starts
+    ''' TimerManager.
     ''' </summary>
     Private Sub myinit()
+        LabelScriptWarning.Text = scriptwarning
+        Labellicense.Text = Projectinfo
+        PictureBoxPHP.Visible = webphpsupport
+        set_read_values()
+
+        For i As Integer = configured.GetLowerBound(0) To configured.GetUpperBound(0)
+            If configured(i).device > "" Then
+                Dim nr As Integer = configured(i).fvcxnr
+                CurrentCamConfiguring = configured(i).device
+                Activity = "Start camera"
+                Try
+                    fvcx(nr) = New VideoCaptureForm
+                    If Not fvcx(nr).setDevice(configured(i).device, nr, nr + 1) Then
+                        WarningServerLog = "Device " & configured(i).device & " not found"
+                    End If
+                Catch ex As Exception
+                    WarningServerLog = "Could not start " & configured(i).device & ": " & ex.Message
+                End Try
+            End If
+        Next
+        CurrentCamConfiguring = ""
+        rebuildListViewDevices = True
+
+        TimerManager.Interval = TimerManagerinterval
+        TimerManager.Start()
     End Sub
 
     ''' <summary>
     ''' Enables the window and shows it, minimized, hidden or in the tray as config says; closes
-    ''' the splash screen.
+    ''' the splash screen. Callable from any thread.
     ''' </summary>
     Public Sub set_visibility()
+        If Me.InvokeRequired Then
+            Me.Invoke(New set_visibilityCallback(AddressOf set_visibility))
+            Exit Sub
+        End If
+        Me.Enabled = True
+        Try
+            If MySplashScreen IsNot Nothing AndAlso MySplashScreen.IsHandleCreated Then
+                MySplashScreen.BeginInvoke(New MethodInvoker(AddressOf MySplashScreen.Close))
+            End If
+        Catch ex As Exception
+            If debugactive Then logger.write("close splash " & ex.Message)
+        End Try
+        ' A hidden window comes back through the tray icon.
+        NotifyIcon1.Visible = config.MinimizeToTray Or config.StartHidden
+        If config.StartHidden Then
+            Me.Hide()
+            ' Application.Run shows its main form when the loop starts: hide it again then.
+            If Not Me.IsHandleCreated Then Me.CreateHandle()
+            Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
+        Else
+            If config.StartMinimized Then Me.WindowState = FormWindowState.Minimized
+            Me.Show()
+        End If
     End Sub
 
     ''' <summary>
-    ''' Writes config.xml with the cameras, commands and proxies.
+    ''' Writes config.xml with the cameras, commands and proxies. Callable from any thread.
     ''' </summary>
     Public Sub write_config()
+        If Me.InvokeRequired Then
+            Me.Invoke(New write_configCallback(AddressOf write_config))
+            Exit Sub
+        End If
+        Dim devices As New List(Of String)
+        For i As Integer = configured.GetLowerBound(0) To configured.GetUpperBound(0)
+            If configured(i).device > "" Then devices.Add(configured(i).device)
+        Next
+        config.WebCamDevices = devices.ToArray
+        ' One entry per slot, in the comma form set_config reads back.
+        Dim commandlines(maxcommands - 1) As String
+        For j As Integer = 0 To maxcommands - 1
+            With CurrentCommands(j)
+                If .name > "" Then
+                    commandlines(j) = "'" & .name & "','" & .address & "','" & .command & "','" & .parameter & "','" & .show & "'"
+                Else
+                    commandlines(j) = ""
+                End If
+            End With
+        Next
+        config.Commands = commandlines
+        Dim proxylines(maxproxies - 1) As String
+        For j As Integer = 0 To maxproxies - 1
+            With CurrentProxies(j)
+                If .name > "" Then
+                    proxylines(j) = "'" & .name & "','" & .address & "','" & .URL & "'"
+                Else
+                    proxylines(j) = ""
+                End If
+            End With
+        Next
+        config.Proxies = proxylines
+        config.Projectinfo = Projectinfo
+        ' The chat window keeps its last place in ChatPosSave; it opens where ChatPos says.
+        If config.ChatPosSave > "" Then config.ChatPos = config.ChatPosSave
+        SaveConfig(config, configdir() & "\config.xml", True)
+        settingschanged = False
+        UpdateServerLog = "Configuration saved"
     End Sub
 
     ''' <summary>
     ''' Shows the settings of config in the window's controls.
     ''' </summary>
     Public Sub set_read_values()
+        textport.Text = Trim(Str(config.Port))
+        textportexternal.Text = Trim(Str(config.ExternalPort))
+        TextBoxHost.Text = config.HostName
+        TextBoxDir.Text = config.DataDir
+        TextBoxLogFile.Text = config.LogFile
+        CheckBoxLogfile.Checked = config.LogFileActive
+        TextBoxName.Text = config.WebCamName
+        TextBoxText.Text = config.WebCamText
+        tbURL.Text = config.LogiSphereURL
+        tbCURL.Text = config.WebCamPage
+        tbPURL.Text = config.WebCamPic
+        CheckBoxListed.Checked = config.Listed
+        CheckBoxAutoUpdateListed.Checked = config.AutoUpdateListed
+        CheckBoxPublicScreen.Checked = config.PublicScreen
+        CheckBoxAudio.Checked = config.AudioFeedback
+        CheckBoxOrigin.Checked = config.ShowOrigin
+        CountryLookupControl1.Visible = config.ShowOrigin
+        CheckBoxTray.Checked = config.MinimizeToTray
+        CheckBoxStartMinimized.Checked = config.StartMinimized
+        CheckBoxRunOnStartUp.Checked = config.AutoStart
+        CheckBoxDebug.Checked = config.Debug
+        CheckBoxChat.Checked = config.ChatEnabled
+        CheckBoxServer.Checked = config.UseServer
+        PictureBoxKeys.Visible = config.ServerProtected
+
+        CommandList.Items.Clear()
+        For j As Integer = 0 To maxcommands - 1
+            If CurrentCommands(j).name > "" Then CommandList.Items.Add(CurrentCommands(j).name)
+        Next
+        ListBoxProxies.Items.Clear()
+        For j As Integer = 0 To maxproxies - 1
+            If CurrentProxies(j).name > "" Then ListBoxProxies.Items.Add(CurrentProxies(j).name)
+        Next
+        rebuildListViewDevices = True
     End Sub
 
     ''' <summary>
-    ''' Stops the cameras, the web server and the timers.
+    ''' Stops the timers, the web server and the cameras. Callable from any thread.
     ''' </summary>
     Public Sub stop_application()
+        If Me.InvokeRequired Then
+            Me.Invoke(New StopApplicationEventHandler(AddressOf stop_application))
+            Exit Sub
+        End If
+        TimerManager.Stop()
+        TimerSelfCheck.Stop()
+        If serverrunning Then
+            Try
+                manage_server(False)
+            Catch ex As Exception
+                If debugactive Then logger.write("stop_application server " & ex.Message)
+            End Try
+        End If
+        For i As Integer = fvcx.GetLowerBound(0) To fvcx.GetUpperBound(0)
+            If fvcx(i) IsNot Nothing Then
+                Try
+                    fvcx(i).halt()
+                Catch ex As Exception
+                    If debugactive Then logger.write("stop_application fvcx(" & Trim(Str(i)) & ") " & ex.Message)
+                End Try
+            End If
+        Next
     End Sub
 
     ''' <summary>
@@ -44,6 +187,35 @@ Partial Public Class frmMain
         UpdateServerLog = line
     End Sub
 
+    ''' <summary>Sets the chat box (the chat window calls it when it closes); any thread.</summary>
     Public Sub CheckboxChatSetChecked(ByVal enabled As Boolean)
+        If CheckBoxChat.InvokeRequired Then
+            CheckBoxChat.Invoke(New CheckboxChatSetCheckedCallback(AddressOf CheckboxChatSetChecked), enabled)
+        Else
+            CheckBoxChat.Checked = enabled
+        End If
+    End Sub
+
+    Private Sub TextBoxLogFile_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TextBoxLogFile.TextChanged
+        If Not initdone Then Exit Sub
+        config.LogFile = TextBoxLogFile.Text
+        settingschanged = True
+    End Sub
+
+    ''' <summary>Minimized, the window goes to the tray when config.MinimizeToTray is set.</summary>
+    Private Sub frmMain_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
+        Mainminimized = (Me.WindowState = FormWindowState.Minimized)
+        If Mainminimized AndAlso config.MinimizeToTray Then
+            NotifyIcon1.Visible = True
+            Me.Hide()
+        End If
+    End Sub
+
+    ''' <summary>A click on the tray icon shows the window again.</summary>
+    Private Sub NotifyIcon1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles NotifyIcon1.Click
+        Me.Show()
+        Me.WindowState = FormWindowState.Normal
+        Me.Activate()
+        NotifyIcon1.Visible = config.MinimizeToTray
     End Sub
 End Class

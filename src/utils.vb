@@ -31,23 +31,25 @@ Module utils
     ''' <summary>A line for the server log; written from any thread, shown by TimerManager.</summary>
     Public WriteOnly Property UpdateServerLog() As String
         Set(ByVal value As String)
-            EnqueueLog(TimeString & " " & value)
+            EnqueueLog(value)
         End Set
     End Property
 
     ''' <summary>A warning for the server log; written from any thread.</summary>
     Public WriteOnly Property WarningServerLog() As String
         Set(ByVal value As String)
-            EnqueueLog(TimeString & " Warning: " & value)
+            EnqueueLog("Warning: " & value)
         End Set
     End Property
 
+    ''' <summary>Queues the line with the time; TimerManager takes it off under the same lock.</summary>
     Private Sub EnqueueLog(ByVal line As String)
         If ServerLogQueue IsNot Nothing Then
-            SyncLock ServerLogQueue.SyncRoot
-                ServerLogQueue.Enqueue(line)
+            SyncLock ServerLogQueue
+                ServerLogQueue.Enqueue(TimeString & " " & line)
             End SyncLock
         End If
+        ' The debug log writes its own time stamp.
         If debugactive AndAlso logger IsNot Nothing Then logger.write(line)
     End Sub
 
@@ -148,17 +150,24 @@ Module utils
         End If
     End Sub
 
-    ''' <summary>Start with Windows; there is no Run key here, so this only remembers the wish.</summary>
+    ''' <summary>
+    ''' Start with Windows. Stand-in: there is no Windows Run key here, so the wish is only kept in
+    ''' config.AutoStart (saved with the configuration) and noted in the server log.
+    ''' </summary>
     Public Sub runonstartup(ByVal enable As Boolean)
+        UpdateServerLog = "Run at start-up " & If(enable, "on", "off") & " (no Run key on this system)"
     End Sub
 
-    ''' <summary>The number of running cameras, not counting exceptCam.</summary>
-    Public Function OnlineCamCounter(ByVal exceptCam As Integer, ByVal flag As Boolean) As Integer
+    ''' <summary>
+    ''' The number of cameras switched on, not counting exceptCam; with running only those whose
+    ''' capture is running.
+    ''' </summary>
+    Public Function OnlineCamCounter(ByVal exceptCam As Integer, ByVal running As Boolean) As Integer
         Dim count As Integer = 0
         For i As Integer = 0 To fvcx.Length - 1
             If i <> exceptCam AndAlso fvcx(i) IsNot Nothing Then
                 Try
-                    If fvcx(i).cam_property.camrunning Then count += 1
+                    If fvcx(i).cam_property.active AndAlso (fvcx(i).cam_property.camrunning Or Not running) Then count += 1
                 Catch
                 End Try
             End If
@@ -184,11 +193,17 @@ Module utils
         End Try
     End Function
 
-    ''' <summary>A page of the program's web service.</summary>
+    ''' <summary>A page of the program's web service; "" when it can't be had.</summary>
     Public Function GetPage(ByVal page As String) As String
-        Using client As New System.Net.WebClient
-            Return client.DownloadString(logispherecgi & page)
-        End Using
+        Try
+            Using client As New System.Net.WebClient
+                Return client.DownloadString(logispherecgi & page)
+            End Using
+        Catch ex As Exception
+            ' No answer: the callers take a short reply as none.
+            WarningServerLog = "Could not get " & logispherecgi & page & ": " & ex.Message
+            Return ""
+        End Try
     End Function
 
     ''' <summary>True when the two pictures differ.</summary>

@@ -1,0 +1,310 @@
+Imports System.Reflection
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+
+''' <summary>
+''' The main window and the application shell (area A): each job through frmMain's own handlers,
+''' started as RunApplication starts it behind its expiry check.
+''' </summary>
+Public Class ShellTests
+
+    ''' <summary>RunApplication's steps after its checks, then New frmMain. Call inside Dialogs.</summary>
+    Private Shared Function StartMain() As frmMain
+        started = False
+        abort = False
+        For i As Integer = 0 To fvcx.Length - 1
+            fvcx(i) = Nothing
+        Next
+        Array.Clear(CurrentCommands, 0, CurrentCommands.Length)
+        Array.Clear(CurrentProxies, 0, CurrentProxies.Length)
+        If Hooks Is Nothing Then Hooks = New clsHooks
+        ' The program folder with img\ and the sounds (the test host runs from elsewhere).
+        startpath = AppDomain.CurrentDomain.BaseDirectory & "\"
+        ' The capture control RunApplication creates, and the device search it runs.
+        GetType(frmMain).GetField("_vcxForm", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New VideoCaptureForm)
+        frmMain.init_capture_devices()
+        maxcams = licenser.check_cam_licenses()
+        StartUpSteps()
+        set_debug()
+        FormMain = New frmMain
+        Return FormMain
+    End Function
+
+    Private Shared Sub CloseMain(ByVal f As frmMain)
+        f.Close()
+        f.Dispose()
+        FormMain = Nothing
+        abort = False
+        started = False
+        debugactive = False
+    End Sub
+
+    ''' <summary>Writes config.xml as saved before, with these cameras; the self check every second.</summary>
+    Private Shared Sub SaveTestConfig(ParamArray ByVal devices As String())
+        UseOwnConfigFolder()
+        frmMain.init_config()
+        config.Projectinfo = Projectinfo
+        config.SelfCheckInterval = 1
+        config.WebCamDevices = devices
+        SaveConfig(config, configdir() & "\config.xml", False)
+    End Sub
+
+    <Fact>
+    Public Sub StartUpStartsCamerasTimerAndWindowAndShowsTheServerLog()
+        Using d As New Dialogs("OK")
+            SaveTestConfig("TPZOnly")
+            ' RunApplication starts the splash on its own thread before the main window.
+            SplashThread = New Thread(AddressOf frmMain.runSplash)
+            SplashThread.Start()
+            Dim f As frmMain = StartMain()
+            Dim worker As New Thread(Sub() UpdateServerLog = "line from a worker thread")
+            worker.Start()
+            worker.Join()
+            WarningServerLog = "a warning"
+
+            Assert.Equal("TPZOnly", configured(0).device)
+            Assert.Equal("TPZOnly", fvcx(0).cam_property.camdevice)
+            Assert.True(f.Enabled)
+            Assert.True(f.Visible)
+            Assert.True(f.TimerManager.Enabled)
+            Assert.True(SplashThread.Join(5000), "splash closed")
+            Assert.True(WaitUntil(Function() ServerLog.Text.Contains("line from a worker thread")))
+            Assert.Contains("Warning: a warning", ServerLog.Text)
+            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavedSettingsAreReadAtTheNextStart()
+        Using d As New Dialogs("OK")
+            SaveTestConfig("TPZOnly")
+            Dim f As frmMain = StartMain()
+            f.TabControl.SelectedTab = f.ServerPage
+            f.textport.Text = "8123"
+            f.TextBoxHost.Text = "cam.test"
+            f.TextBoxDir.Text = ConfigHome
+            f.TextBoxLogFile.Text = Path.Combine(ConfigHome, "web.log")
+            f.CheckBoxLogfile.Checked = True
+            f.TextBoxName.Text = "garden camera"
+            f.TextBoxText.Text = "a view of the garden"
+            f.tbURL.Text = "http://cam.test:8123"
+            f.CheckBoxAutoUpdateListed.Checked = True
+            f.ButtonSaveServer.PerformClick()
+            CloseMain(f)
+
+            f = StartMain()
+            Assert.Equal("8123", f.textport.Text)
+            Assert.Equal(8123, config.Port)
+            Assert.Equal("cam.test", config.HostName)
+            Assert.Equal(ConfigHome, config.DataDir)
+            Assert.Equal(Path.Combine(ConfigHome, "web.log"), config.LogFile)
+            Assert.True(config.LogFileActive)
+            Assert.Equal("garden camera", f.TextBoxName.Text)
+            Assert.Equal("a view of the garden", config.WebCamText)
+            Assert.Equal("http://cam.test:8123", config.LogiSphereURL)
+            Assert.True(f.CheckBoxAutoUpdateListed.Checked)
+            Assert.Equal(New String() {"TPZOnly"}, config.WebCamDevices)
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandsAndProxiesAreEditedTestedAndKept()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            f.TabControl.SelectedTab = f.Commands
+            For Each name As String In {"first", "second"}
+                f.ButtonNew.PerformClick()
+                f.TextBoxCommandName.Text = name
+                f.TextBoxCommandAddress.Text = name & "page"
+                f.TextBoxCommand.Text = "echo"
+                f.TextBoxParameter.Text = name & " output"
+                f.rbCommandText.Checked = True
+                f.ButtonSaveCommand.PerformClick()
+            Next
+            f.ButtonCommandTest.PerformClick()
+            Assert.True(d.WaitFor("second output"))
+            f.CommandList.SelectedIndex = 0
+            f.ButtonCommandDelete.PerformClick()
+            f.TabControl.SelectedTab = f.Proxy
+            f.ButtonProxyNew.PerformClick()
+            f.TextBoxProxyName.Text = "other"
+            f.TextBoxProxyAddress.Text = "other"
+            f.TextBoxProxyURL.Text = "http://127.0.0.1:9/"
+            f.ButtonProxySave.PerformClick()
+            f.ButtonSaveProxy.PerformClick()
+            CloseMain(f)
+
+            f = StartMain()
+            Assert.Equal(New Object() {"second"}, f.CommandList.Items.Cast(Of Object).ToArray)
+            Assert.Equal("secondpage", CurrentCommands(0).address)
+            Assert.Equal("Text", CurrentCommands(0).show)
+            Assert.Equal(New Object() {"other"}, f.ListBoxProxies.Items.Cast(Of Object).ToArray)
+            Assert.Equal("http://127.0.0.1:9/", CurrentProxies(0).URL)
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CameraIsAddedSwitchedOnAndOffAndRemoved()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            Dim device As String = devicelist(0)
+            ' The add window is answered from the main window's message loop while it waits.
+            f.BeginInvoke(New MethodInvoker(Sub()
+                                                Dim a As frmAddFvcx = Application.OpenForms.OfType(Of frmAddFvcx).First
+                                                a.ListBoxDevices.SelectedItem = device
+                                                a.ButtonAdd.PerformClick()
+                                            End Sub))
+            f.ButtonAddCam.PerformClick()
+            Assert.Equal(device, configured(0).device)
+            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+            f.ListViewDevices.Items(0).Selected = True
+            Assert.Equal(0, f.currentcamnr)
+            Click(f.LabelCamrunning)
+            Assert.True(fvcx(0).cam_property.active)
+            Click(f.LabelCamrunning)
+            Assert.False(fvcx(0).cam_property.active)
+            f.ButtonRemoveCam.PerformClick()
+            Assert.Equal("", configured(0).device)
+            Assert.Null(fvcx(0))
+            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 0))
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MinimizeGoesToTheTrayAndTheIconBringsTheWindowBack()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            f.CheckBoxTray.Checked = True
+            Assert.True(f.NotifyIcon1.Visible)
+            ' Xvfb has no window manager that could minimize: hide as frmMain_Resize does then.
+            f.Hide()
+            Click(f.NotifyIcon1)
+            Assert.True(f.Visible)
+            Assert.Equal(FormWindowState.Normal, f.WindowState)
+            Assert.True(config.MinimizeToTray)
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PasswordsAreStoredInTheConfiguration()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            f.TabControl.SelectedTab = f.ServerPage
+            f.ButtonSecurity.PerformClick()
+            securityform.CheckBoxProtected.Checked = True
+            securityform.TextBoxServerPassword.Text = "s3rver"
+            securityform.TextBoxAdminPassword.Text = "adm1n"
+            securityform.ButtonOK.PerformClick()
+            f.ButtonSaveServer.PerformClick()
+            CloseMain(f)
+
+            StartUpSteps()
+            Assert.True(config.ServerProtected)
+            Assert.Equal("s3rver", config.ServerPassword)
+            Assert.Equal("adm1n", config.AdminPassword)
+            Assert.Equal("01234", config.CameraPassword)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelfCheckRestartsAWebServerThatDoesNotAnswer()
+        Using d As New Dialogs("OK")
+            ' A port that takes connections and closes them unanswered.
+            Dim blocker As New TcpListener(IPAddress.Loopback, 0)
+            blocker.Start()
+            Dim port As Integer = CType(blocker.LocalEndpoint, IPEndPoint).Port
+            Dim closer As New Thread(Sub()
+                                         Try
+                                             Do
+                                                 blocker.AcceptTcpClient().Close()
+                                             Loop
+                                         Catch
+                                         End Try
+                                     End Sub)
+            closer.IsBackground = True
+            closer.Start()
+            SaveTestConfig()
+            config.Debug = True
+            config.Port = port
+            SaveConfig(config, configdir() & "\config.xml", False)
+            Dim f As frmMain = StartMain()
+            f.CheckBoxServer.Checked = True
+            Assert.True(serverrunning)
+            Assert.True(f.TimerSelfCheck.Enabled)
+            Assert.True(WaitUntil(Function()
+                                      Try
+                                          logger.flush()
+                                      Catch
+                                      End Try
+                                      Return File.Exists(logger.LogFile) AndAlso File.ReadAllText(logger.LogFile).Contains("SelfTest starting web server")
+                                  End Function, 8000))
+            f.CheckBoxServer.Checked = False
+            blocker.Stop()
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DebugLogIsSwitchedOnAndOffAndRunAtStartUpIsKept()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            Dim debuglog As String = configdir() & "/debug.log"
+            If File.Exists(debuglog) Then File.Delete(debuglog)
+            f.CheckBoxDebug.Checked = True
+            UpdateServerLog = "written with debug on"
+            f.CheckBoxDebug.Checked = False
+            UpdateServerLog = "written with debug off"
+            Dim text As String = File.ReadAllText(debuglog)
+            Assert.Contains("written with debug on", text)
+            Assert.DoesNotContain("written with debug off", text)
+            f.CheckBoxRunOnStartUp.Checked = True
+            Assert.True(config.AutoStart)
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerLogKeepsItsLastLines()
+        Using f As New Form
+            Dim log As New MyRichtextAutoScroll(f, New Size(100, 100), BorderStyle.None, True, RichTextBoxScrollBars.Vertical, DockStyle.Fill, True, 3)
+            For n As Integer = 1 To 5
+                log.AddText = "line " & n
+            Next
+            Assert.Equal(New String() {"line 3", "line 4", "line 5", ""}, log.Lines)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CallerOriginIsToldFromTheAddressItself()
+        Assert.Equal("this computer", ctrlCountryLookup.Origin("127.0.0.1:5000"))
+        Assert.Equal("local network", ctrlCountryLookup.Origin("192.168.1.20"))
+        Assert.Equal("local network", ctrlCountryLookup.Origin("[fd00::1]:80"))
+        Assert.Equal("link-local", ctrlCountryLookup.Origin("169.254.3.4"))
+        Assert.Equal("Internet, country unknown", ctrlCountryLookup.Origin("203.0.113.7"))
+    End Sub
+
+    Private Shared Function WaitUntil(ByVal test As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
+        Dim until As Integer = Environment.TickCount + ms
+        Do
+            If test() Then Return True
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop While Environment.TickCount < until
+        Return test()
+    End Function
+
+    Private Shared Sub Click(ByVal c As Object)
+        c.GetType.GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {EventArgs.Empty})
+    End Sub
+End Class
