@@ -11,6 +11,7 @@ Public Class ShellTests
 
     ''' <summary>RunApplication's steps after its checks, then New frmMain. Call inside Dialogs.</summary>
     Private Shared Function StartMain() As frmMain
+        If FormMain IsNot Nothing Then CloseMain(FormMain)
         started = False
         abort = False
         For i As Integer = 0 To fvcx.Length - 1
@@ -43,6 +44,7 @@ Public Class ShellTests
     ''' <summary>Writes config.xml as saved before, with these cameras; the self check every second.</summary>
     Private Shared Sub SaveTestConfig(ParamArray ByVal devices As String())
         UseOwnConfigFolder()
+        config = Nothing
         frmMain.init_config()
         config.Projectinfo = Projectinfo
         config.SelfCheckInterval = 1
@@ -125,10 +127,11 @@ Public Class ShellTests
                 f.rbCommandText.Checked = True
                 f.ButtonSaveCommand.PerformClick()
             Next
-            f.ButtonCommandTest.PerformClick()
-            Assert.True(d.WaitFor("second output"))
             f.CommandList.SelectedIndex = 0
             f.ButtonCommandDelete.PerformClick()
+            f.CommandList.SelectedIndex = 0
+            f.ButtonCommandTest.PerformClick()
+            Assert.True(d.WaitFor("second output"))
             f.TabControl.SelectedTab = f.Proxy
             f.ButtonProxyNew.PerformClick()
             f.TextBoxProxyName.Text = "other"
