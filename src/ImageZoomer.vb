@@ -79,7 +79,7 @@ Public Class ImageZoomer
     Function getimage(ByVal image As Image) As Image
         Dim outputrectangle As New Rectangle(0, 0, currentoutputsize.Width, currentoutputsize.Height)
         If (currentoutputsize.Width = currentinputsize.Width And _
-           currentoutputsize.Height = currentinputsize.Width And _
+           currentoutputsize.Height = currentinputsize.Height And _
            currentzoom = 1) Then Return image
 
         Dim targetGraph As Graphics

@@ -251,7 +251,7 @@ Public Class VideoCaptureForm
             Next
         End If
 
-        PictureBoxImage.Image = New Bitmap(globals.startpath & "img\offline.jpg")
+        PictureBoxImage.Image = New Bitmap((globals.startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
 
         ' read_config must run before DevInit starts, because DevInit reads the PTZ inversion
         ' flags and cam.outputsize. The device index is set before Start for the same reason.
@@ -1426,10 +1426,10 @@ vserverout:
             Dim currentsize As Size
             currentsize.Width = (Val(sizestr))
             currentsize.Height = (Val(Mid(sizestr, (InStr(sizestr, "x") + 1))))
-            If currentsize.Width > 0 And currentsize.Width > 0 Then
+            If currentsize.Width > 0 And currentsize.Height > 0 Then
                 zoomer.inputSize(currentsize)
                 vcx.SetVideoFormat(currentsize.Width, currentsize.Height)
-                Dim colorstr As String = sizestr.Substring(sizestr.IndexOf(",") + 1)
+                Dim colorstr As String = sizestr.Substring(sizestr.IndexOf(",") + 1).Trim
                 Dim idx As Integer
                 For idx = 0 To colorformats.GetUpperBound(0)
                     If colorformats(idx) = colorstr Then
@@ -1654,7 +1654,7 @@ vserverout:
                             vcx.SetVideoFormat(Val(cam.inputvideosize), Val(Mid(cam.inputvideosize, (InStr(cam.inputvideosize, "x") + 1))))
                             Dim commapos As Integer = cam.inputvideosize.IndexOf(",")
                             If commapos > -1 Then
-                                Dim colorformat As String = cam.inputvideosize.Substring(commapos + 1)
+                                Dim colorformat As String = cam.inputvideosize.Substring(commapos + 1).Trim
                                 Dim idx As Integer
                                 For idx = 0 To colorformats.GetUpperBound(0)
                                     If colorformats(idx) = colorformat Then
@@ -2150,11 +2150,11 @@ vserverout:
 
                 If ptz.active Then
                     If IO.File.Exists(startpath & "img\ptz.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\ptz.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\ptz.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 Else
                     If IO.File.Exists(startpath & "img\offline.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\offline.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 End If
                 Me.cam.active = False
@@ -2233,7 +2233,7 @@ vserverout:
                 ptz.ptzrunning = ptz.active
                 If Not cam.active Then
                     If IO.File.Exists(startpath & "img\ptz.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\ptz.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\ptz.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 End If
             Catch ex2 As Exception
@@ -2256,7 +2256,7 @@ vserverout:
             ptz.ptzrunning = False
             If Not cam.active Then
                 If IO.File.Exists(startpath & "img\offline.jpg") Then
-                    PictureBoxImage.Image = New Bitmap(startpath & "img\offline.jpg")
+                    PictureBoxImage.Image = New Bitmap((startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                 End If
             End If
 

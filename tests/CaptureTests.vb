@@ -1,0 +1,103 @@
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' The capture pipeline: cameras made as myinit makes them (New VideoCaptureForm, setDevice),
+''' switched on through cam_property, frames stepped with the frame timer's own step.
+''' </summary>
+Public Class CaptureTests
+    Implements IDisposable
+
+    Private ReadOnly d As New Dialogs("OK")
+    Private cam As VideoCaptureForm
+
+    Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
+
+    ''' <summary>Camera 0 on a generated device, or on a URL camera when url is given.</summary>
+    Private Function StartCamera(ByVal url As String, ByVal change As CamChange) As VideoCaptureForm
+        StartUpSteps()
+        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"   ' the program folder: the test's output folder
+        Hooks = New clsHooks
+        maxcams = licenser.check_cam_licenses()
+        cam = New VideoCaptureForm
+        ReDim devicelist(cam.vcx.GetVideoDeviceCount - 1)
+        cam.getDeviceList(devicelist)
+        Dim device As String = If(url = "", devicelist(0), "Web Video")
+        If Directory.Exists(configdir() & "/cam" & device) Then Directory.Delete(configdir() & "/cam" & device, True)
+        fvcx(0) = cam
+        Assert.True(cam.setDevice(device, 0, 1))
+        Dim initdone As FieldInfo = GetType(VideoCaptureForm).GetField("initdone", BindingFlags.NonPublic Or BindingFlags.Instance)
+        WaitUntil(Function() CBool(initdone.GetValue(cam)))
+        Dim c As VideoCaptureForm.camstruc = cam.cam_property
+        c.camurl = url
+        c.active = True
+        change(c)
+        cam.cam_property = c
+        Assert.True(cam.cam_property.camrunning)
+        Return cam
+    End Function
+
+    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
+        Dim until As Integer = Environment.TickCount + 10000
+        While Not condition() AndAlso Environment.TickCount < until
+            Thread.Sleep(50)
+        End While
+        Assert.True(condition())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If cam IsNot Nothing Then
+            cam.shutdown()
+            fvcx(0) = Nothing
+        End If
+        d.Dispose()
+    End Sub
+
+    Private Shared Function Decode(ByVal jpeg As Byte()) As Bitmap
+        Assert.Equal(New Byte() {&HFF, &HD8}, jpeg.Take(2).ToArray)
+        Using ms As New MemoryStream(jpeg)
+            Return New Bitmap(Image.FromStream(ms))
+        End Using
+    End Function
+
+    ''' <summary>Mean brightness difference (0-255) of two pictures within r.</summary>
+    Private Shared Function Difference(ByVal a As Image, ByVal b As Image, ByVal r As Rectangle) As Double
+        Dim ba As New Bitmap(a), bb As New Bitmap(b), sum As Double = 0
+        For y As Integer = r.Top To r.Bottom - 1 Step 2
+            For x As Integer = r.Left To r.Right - 1 Step 2
+                sum += Math.Abs(ba.GetPixel(x, y).GetBrightness - bb.GetPixel(x, y).GetBrightness) * 255
+            Next
+        Next
+        Return sum / (r.Width * r.Height / 4)
+    End Function
+
+    <Fact>
+    Public Sub StartedCameraServesZoomedFramesOfTheOutputSize()
+        StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc)
+                            c.inputvideosize = "640x480x30, RGB24"
+                            c.outputsize = "320x240"
+                        End Sub)
+        Assert.Equal(640, cam.vcx.VideoWidth)
+        Assert.Equal(1, cam.vcx.ColorFormat)   ' RGB24, the format named in inputvideosize
+
+        Dim first As Bitmap = Decode(cam.getpicturestring("web", False))
+        Assert.Equal(New Size(320, 240), first.Size)
+        Thread.Sleep(1100)
+        cam.TimerGrabFrame_doit("test")
+        Dim second As Bitmap = Decode(cam.PictureMemory.getbytes)
+        Assert.Equal(New Size(320, 240), second.Size)
+        Assert.True(Difference(first, second, New Rectangle(0, 0, 320, 240)) > 1)
+        Assert.Equal(New Size(160, 120), Decode(cam.getpicturestring("web", 160, 120, False)).Size)
+    End Sub
+
+    <Fact>
+    Public Sub HighResPictureIsTakenAtTheLargestSizeAndTheSizeRestored()
+        StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.enablehighres = True)
+        Dim highres As Bitmap = Decode(cam.maximgbytes())
+        Assert.Equal(New Size(1280, 960), highres.Size)
+        Assert.Equal(320, cam.vcx.VideoWidth)
+        Assert.Equal("320x240", cam.cam_property.outputsize)
+        cam.TimerGrabFrame_doit("test")
+        Assert.Equal(New Size(320, 240), Decode(cam.PictureMemory.getbytes).Size)
+    End Sub
+End Class
