@@ -2353,6 +2353,7 @@ vserverout:
                     If shouldcapture Then
                         Try
                             motionimage = Me.vcxGrabFrame
+                            DoMotionCheckSub = True
                             motionpic.imagetime = utils.myDateString()
                             showmotionstring = True
                             motionpic.motionlevel = motionlevel

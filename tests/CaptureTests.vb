@@ -1,3 +1,5 @@
+Imports System.Drawing.Imaging
+Imports System.Net
 Imports System.Reflection
 Imports System.Threading
 
@@ -10,6 +12,7 @@ Public Class CaptureTests
 
     Private ReadOnly d As New Dialogs("OK")
     Private cam As VideoCaptureForm
+    Private server As PictureServer
 
     Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
 
@@ -50,6 +53,7 @@ Public Class CaptureTests
             cam.shutdown()
             fvcx(0) = Nothing
         End If
+        If server IsNot Nothing Then server.Dispose()
         d.Dispose()
     End Sub
 
@@ -91,6 +95,36 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub MotionLevelIsAboveTheTriggerOnlyWhenThePictureChanges()
+        server = New PictureServer(Color.Gray)
+        StartCamera(server.Url, Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 5)
+        Dim ls As VideoCaptureForm.localsavestruc = cam.localsave_property
+        ls.active = True
+        ls.saveinterval = 3600
+        ls.LocalSaveDir = ConfigHome
+        ls.motion.motioncheck = True
+        ls.motion.AutoTrigger = False
+        ls.motion.MotionIgnoreFirst = 0
+        cam.localsave_property = ls
+        Dim trigger As Integer = cam.localsave_property.motion.MotionTrigger
+
+        cam.TimerGrabFrame_doit("test")
+        Thread.Sleep(600)
+        cam.TimerGrabFrame_doit("test")
+        Assert.True(cam.DetectMotion(False) < trigger)
+        Assert.Equal(0, cam.motionpiclocalsave.motionlevel)
+
+        server.Picture = PictureServer.Jpeg(Color.White, Color.White)
+        Thread.Sleep(600)
+        cam.TimerGrabFrame_doit("test")
+        Assert.True(cam.DetectMotion(False) >= trigger)
+        Assert.True(cam.motionpiclocalsave.motionlevel >= trigger)
+        Assert.NotNull(cam.motionpiclocalsave.image)
+        ls.active = False
+        cam.localsave_property = ls
+    End Sub
+
+    <Fact>
     Public Sub HighResPictureIsTakenAtTheLargestSizeAndTheSizeRestored()
         StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.enablehighres = True)
         Dim highres As Bitmap = Decode(cam.maximgbytes())
@@ -100,4 +134,56 @@ Public Class CaptureTests
         cam.TimerGrabFrame_doit("test")
         Assert.Equal(New Size(320, 240), Decode(cam.PictureMemory.getbytes).Size)
     End Sub
+
+    ''' <summary>A URL camera on loopback: serves Picture as image/jpeg.</summary>
+    Private Class PictureServer
+        Implements IDisposable
+        Public Picture As Byte()
+        Public ReadOnly Url As String
+        Private ReadOnly listener As New HttpListener
+
+        Public Sub New(ByVal colour As Color)
+            Picture = Jpeg(colour, colour)
+            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+            listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            listener.Start()
+            Url = "http://127.0.0.1:" & port & "/cam.jpg"
+            Dim t As New Thread(AddressOf Serve)
+            t.IsBackground = True
+            t.Start()
+        End Sub
+
+        ''' <summary>A 320x240 JPEG of colour with its upper right quarter in corner.</summary>
+        Public Shared Function Jpeg(ByVal colour As Color, ByVal corner As Color) As Byte()
+            Using bm As New Bitmap(320, 240), g As Graphics = Graphics.FromImage(bm), ms As New MemoryStream
+                g.Clear(colour)
+                Using b As New SolidBrush(corner)
+                    g.FillRectangle(b, 200, 0, 120, 80)
+                End Using
+                bm.Save(ms, ImageFormat.Jpeg)
+                Return ms.ToArray
+            End Using
+        End Function
+
+        Private Sub Serve()
+            Try
+                While listener.IsListening
+                    Dim context As HttpListenerContext = listener.GetContext()
+                    Dim b As Byte() = Picture
+                    context.Response.ContentType = "image/jpeg"
+                    context.Response.ContentLength64 = b.Length
+                    context.Response.OutputStream.Write(b, 0, b.Length)
+                    context.Response.Close()
+                End While
+            Catch
+            End Try
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            listener.Close()
+        End Sub
+    End Class
 End Class
