@@ -3361,9 +3361,61 @@ dontcheckmotion2:
     Private fm_y As Integer
 
     ''' <summary>
-    ''' Looks where the picture changed and moves the pan/tilt head toward it.
+    ''' Looks where the picture changed and moves the pan/tilt head toward it. fm_im keeps the last
+    ''' pictures, newest first. fm_x, fm_y is the middle of the part that changed between the newest
+    ''' two, queued as "pos-x,y" the way a click on the picture is. Pictures taken on both sides of
+    ''' a head move are not compared.
     ''' </summary>
     Private Sub FollowMotion()
+        Static lastmovingseen As Integer
+        Try
+            Dim current As Image = getCurrentImage()
+            If current Is Nothing Or mover Is Nothing Then Exit Sub
+            Dim newest As New Bitmap(current)
+            Dim previous As Bitmap
+            Dim headmoved As Boolean
+            SyncLock fm_im
+                For i As Integer = fm_im.Length - 1 To 1 Step -1
+                    fm_im(i) = fm_im(i - 1)
+                Next
+                fm_im(0) = newest
+                previous = fm_im(1)
+                headmoved = mover.lastmoving <> lastmovingseen
+                lastmovingseen = mover.lastmoving
+            End SyncLock
+            If previous Is Nothing OrElse headmoved OrElse previous.Size <> newest.Size Then Exit Sub
+
+            ' The pictures as a 32 x 24 grid of brightness; a cell changed when it moved by more
+            ' than 24 of 255.
+            Const gw As Integer = 32
+            Const gh As Integer = 24
+            Dim changed As Integer = 0
+            Dim sumx As Integer = 0
+            Dim sumy As Integer = 0
+            Using before As New Bitmap(previous, gw, gh), after As New Bitmap(newest, gw, gh)
+                For gy As Integer = 0 To gh - 1
+                    For gx As Integer = 0 To gw - 1
+                        If Math.Abs(before.GetPixel(gx, gy).GetBrightness - after.GetPixel(gx, gy).GetBrightness) * 255 > 24 Then
+                            changed += 1
+                            sumx += gx
+                            sumy += gy
+                        End If
+                    Next
+                Next
+            End Using
+            If changed = 0 Then Exit Sub
+            fm_x = CInt((sumx / changed + 0.5) * newest.Width / gw)
+            fm_y = CInt((sumy / changed + 0.5) * newest.Height / gh)
+
+            Dim xmove, ymove As Integer
+            ptzCalculatePos(xmove, ymove, fm_x, fm_y, newest.Width, newest.Height)
+            If ptzStatus() = "idle" Then
+                If globals.debugactive Then globals.logger.write(camName() & " follow motion to " & fm_x & "," & fm_y)
+                ptzEnqueue("pos-" & Trim(Str(xmove)) & "," & Trim(Str(ymove)), 0)
+            End If
+        Catch ex As Exception
+            If globals.debugactive Then globals.logger.write(camName() & " FollowMotion error " & ex.Message)
+        End Try
     End Sub
 
     ''' <summary>

@@ -50,6 +50,7 @@ Public Class CaptureTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If cam IsNot Nothing Then
+            cam.ptz.active = False
             cam.shutdown()
             fvcx(0) = Nothing
         End If
@@ -133,6 +134,26 @@ Public Class CaptureTests
         Assert.Equal("320x240", cam.cam_property.outputsize)
         cam.TimerGrabFrame_doit("test")
         Assert.Equal(New Size(320, 240), Decode(cam.PictureMemory.getbytes).Size)
+    End Sub
+
+    <Fact>
+    Public Sub FollowMotionQueuesAMoveTowardTheChange()
+        server = New PictureServer(Color.Gray)
+        StartCamera(server.Url, Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 5)
+        cam.ptz.active = True          ' as an opened head reports
+        cam.ptz.followMotion = True
+        cam.TimerGrabFrame_doit("test")
+        Thread.Sleep(300)
+        server.Picture = PictureServer.Jpeg(Color.Gray, Color.White)   ' white at the upper right
+        Thread.Sleep(1100)
+        cam.TimerGrabFrame_doit("test")
+        WaitUntil(Function() cam.ptzqueuecount() > 0)
+
+        Dim mover As mover = CType(GetType(VideoCaptureForm).GetField("mover", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cam), mover)
+        Dim move As String = CType(mover.movequeue.Peek, mover.movestruc).move
+        Dim xy() As String = move.Replace("pos-", "").Split(","c)
+        Assert.StartsWith("pos-", move)
+        Assert.True(CInt(xy(0)) > 0 And CInt(xy(1)) > 0, move)
     End Sub
 
     ''' <summary>A URL camera on loopback: serves Picture as image/jpeg.</summary>
