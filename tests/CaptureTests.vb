@@ -126,6 +126,54 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub CaptionFromTheDialogIsOnServedAndSavedPicturesAndKeptInCaptionXml()
+        StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 1)
+        Dim dialog As New frmCaption(cam.getCurrentImage, 0)
+        dialog.Show()
+        dialog.CheckBoxActive.Checked = True
+        dialog.TextBoxText.Text = "Front door"
+        dialog.ComboBoxPosition.SelectedItem = "TopLeft"
+        dialog.NumericUpDownSize.Value = 10
+        dialog.CheckBoxDateShow.Checked = True
+        dialog.CheckBoxTransparent.Checked = False
+        dialog.ButtonOK.PerformClick()
+        Assert.False(cam.CaptionInfo_property.Preview)
+        Assert.True(cam.settingschanged)
+
+        cam.PictureMemory.read = True
+        cam.TimerGrabFrame_doit("test")
+        Dim plain As Image = cam.getCurrentImage
+        Dim served As Image = cam.PictureMemory.getimage
+        Assert.True(Difference(plain, served, New Rectangle(0, 0, 100, 24)) > 20)
+        Assert.True(Difference(plain, served, New Rectangle(160, 200, 160, 40)) < 1)
+
+        Dim ls As VideoCaptureForm.localsavestruc = cam.localsave_property
+        ls.active = True
+        ls.saveinterval = 3600
+        ls.SaveCaption = True
+        ls.LocalSaveTimeFile = False
+        ls.localsavefile = "saved"
+        ls.LocalSaveDir = ConfigHome
+        cam.localsave_property = ls
+        cam.localsaverwork()
+        Using saved As Bitmap = Decode(File.ReadAllBytes(Path.Combine(ConfigHome, "saved.jpg")))
+            Assert.True(Difference(plain, saved, New Rectangle(0, 0, 100, 24)) > 20)
+        End Using
+        ls.active = False
+        cam.localsave_property = ls
+
+        cam.write_config()
+        Dim again As New VideoCaptureForm
+        again.cam.camdevice = cam.cam_property.camdevice
+        again.read_config()
+        Assert.Equal("Front door", again.CaptionInfo.Text)
+        Assert.Equal("TopLeft", again.CaptionInfo.Position)
+        Assert.Equal(10, again.CaptionInfo.Size)
+        Assert.True(again.CaptionInfo.Active And again.CaptionInfo.DateShow And Not again.CaptionInfo.Transparent)
+        Assert.Equal(Color.Yellow.ToArgb, again.CaptionInfo.Color.ToArgb)
+    End Sub
+
+    <Fact>
     Public Sub HighResPictureIsTakenAtTheLargestSizeAndTheSizeRestored()
         StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.enablehighres = True)
         Dim highres As Bitmap = Decode(cam.maximgbytes())
@@ -154,6 +202,38 @@ Public Class CaptureTests
         Dim xy() As String = move.Replace("pos-", "").Split(","c)
         Assert.StartsWith("pos-", move)
         Assert.True(CInt(xy(0)) > 0 And CInt(xy(1)) > 0, move)
+    End Sub
+
+    <Fact>
+    Public Sub CameraSettingsFilesAreWrittenAndReadBack()
+        StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc)
+                            c.name = "Garden"
+                            c.outputsize = "640x480"
+                            c.framerates = 2.5
+                        End Sub)
+        cam.ptz.devicename = "Logitech PTZ"
+        cam.vserver.vport = "8123"
+        cam.ftp.ftphost = "ftp.test"
+        cam.localsave.LocalSaveDir = "/pictures"
+        cam.videosave.svfilename = "garden.avi"
+        cam.write_config()
+        For Each f As String In {"cam", "ptz", "vserver", "ftp", "localsave", "videosave", "caption"}
+            Assert.True(File.Exists(configdir() & "/cam" & cam.cam.camdevice & "/" & f & ".xml"), f)
+        Next
+
+        Dim again As New VideoCaptureForm
+        again.cam.camdevice = cam.cam.camdevice
+        again.read_config()
+        Assert.Equal("Garden", again.cam.name)
+        Assert.Equal("640x480", again.cam.outputsize)
+        Assert.Equal(2.5, again.cam.framerates)
+        Assert.True(again.cam.active)
+        Assert.False(again.cam.camrunning)     ' running state is never taken from a file
+        Assert.Equal("Logitech PTZ", again.ptz.devicename)
+        Assert.Equal("8123", again.vserver.vport)
+        Assert.Equal("ftp.test", again.ftp.ftphost)
+        Assert.Equal("/pictures", again.localsave.LocalSaveDir)
+        Assert.Equal("garden.avi", again.videosave.svfilename)
     End Sub
 
     ''' <summary>A URL camera on loopback: serves Picture as image/jpeg.</summary>
