@@ -135,7 +135,7 @@ Namespace AxVIDEOCAPXLib
                 lost = Not RefreshFrame()
                 If frame IsNot Nothing Then result = New Bitmap(frame)
             End SyncLock
-            If lost Then RaiseEvent DeviceLost(Me, EventArgs.Empty)
+            If lost Then RaiseDeviceLost()
             Return result
         End Function
 
@@ -160,7 +160,7 @@ Namespace AxVIDEOCAPXLib
                     motionreference = current
                 End If
             End SyncLock
-            If lost Then RaiseEvent DeviceLost(Me, EventArgs.Empty)
+            If lost Then RaiseDeviceLost()
             Return level
         End Function
 
@@ -271,7 +271,8 @@ Namespace AxVIDEOCAPXLib
         ''' <summary>
         ''' Makes frame the current picture of the source (called under framelock): a generated one
         ''' per frame interval (1 / CaptureRate), or the URL's JPEG fetched anew once the last is
-        ''' that old. False when a URL source stopped answering (three failures in a row).
+        ''' that old. False when a URL source stopped answering (three failures in a row): it then
+        ''' has no picture until it answers again.
         ''' </summary>
         Private Function RefreshFrame() As Boolean
             If Not isconnected Then Return True
@@ -284,7 +285,10 @@ Namespace AxVIDEOCAPXLib
                     urlfailures = 0
                 Catch ex As Exception
                     urlfailures += 1
-                    If urlfailures = 3 Then Return False
+                    If urlfailures = 3 Then
+                        frame = Nothing
+                        Return False
+                    End If
                 End Try
                 Return True
             End If
@@ -297,6 +301,15 @@ Namespace AxVIDEOCAPXLib
             End If
             Return True
         End Function
+
+        ''' <summary>DeviceLost comes through the control's window when it has one, as the control's events do.</summary>
+        Private Sub RaiseDeviceLost()
+            If IsHandleCreated Then
+                BeginInvoke(New MethodInvoker(Sub() RaiseEvent DeviceLost(Me, EventArgs.Empty)))
+            Else
+                RaiseEvent DeviceLost(Me, EventArgs.Empty)
+            End If
+        End Sub
 
         ''' <summary>A test picture: the device's colours, a ball that moves with the time, and the time.</summary>
         Private Shared Function MakeFrame(ByVal device As Integer, ByVal w As Integer, ByVal h As Integer, ByVal time As Date) As Bitmap

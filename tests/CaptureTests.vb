@@ -126,6 +126,23 @@ Public Class CaptureTests
     End Sub
 
     <Fact>
+    Public Sub UrlCameraWhoseSourceStopsAnsweringIsSwitchedOff()
+        server = New PictureServer(Color.Gray)
+        StartCamera(server.Url, Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 5)
+        Assert.NotEqual(IntPtr.Zero, cam.vcx.Handle)    ' the control's events come through its window
+        server.Dispose()
+        server = Nothing
+        For i As Integer = 1 To 3
+            Thread.Sleep(250)
+            cam.PictureMemory.read = True
+            cam.TimerGrabFrame_doit("test")
+        Next
+        Application.DoEvents()
+        Assert.False(cam.cam_property.active Or cam.cam_property.camrunning)
+        Assert.Contains(ServerLogQueue.ToArray, Function(line) CStr(line).Contains("Device lost"))
+    End Sub
+
+    <Fact>
     Public Sub CaptionFromTheDialogIsOnServedAndSavedPicturesAndKeptInCaptionXml()
         StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 1)
         Dim dialog As New frmCaption(cam.getCurrentImage, 0)
