@@ -39,7 +39,7 @@ Namespace AxVIDEOCAPXLib
         ''' <summary>
         ''' Opens or closes the selected source: device 0 .. GetVideoDeviceCount - 1 (a generated
         ''' picture) or, with VideoDeviceIndex -2, the JPEG at VideoSourceURL. Opening a source that
-        ''' does not exist or does not answer throws, as the control does.
+        ''' does not exist or does not answer throws (vcxConnected then reports False).
         ''' </summary>
         Public Property Connected As Boolean
             Get
@@ -52,9 +52,9 @@ Namespace AxVIDEOCAPXLib
                     If value Then
                         If VideoDeviceIndex = -2 Then
                             If Not (VideoSourceURL Like "http*://*") Then Throw New InvalidOperationException("No video source URL")
-                            frame = FetchUrl(VideoSourceURL)
+                            SetFrame(FetchUrl(VideoSourceURL))
                         ElseIf VideoDeviceIndex >= 0 AndAlso VideoDeviceIndex < GetVideoDeviceCount() Then
-                            frame = Nothing
+                            SetFrame(Nothing)
                         Else
                             Throw New InvalidOperationException("No video device " & VideoDeviceIndex)
                         End If
@@ -66,7 +66,7 @@ Namespace AxVIDEOCAPXLib
                         raise = CaptureStartEvent
                     Else
                         isconnected = False
-                        frame = Nothing
+                        SetFrame(Nothing)
                         motionreference = Nothing
                         raise = CaptureEndEvent
                     End If
@@ -188,7 +188,7 @@ Namespace AxVIDEOCAPXLib
                 VideoWidth = width
                 VideoHeight = height
                 framekey = -1
-                If frame IsNot Nothing AndAlso VideoDeviceIndex = -2 Then frame = Scaled(frame, width, height)
+                If frame IsNot Nothing AndAlso VideoDeviceIndex = -2 Then SetFrame(Scaled(frame, width, height))
                 motionreference = Nothing
             End SyncLock
             Return 0
@@ -280,13 +280,13 @@ Namespace AxVIDEOCAPXLib
             If VideoDeviceIndex = -2 Then
                 If frame IsNot Nothing AndAlso Environment.TickCount - frametime < interval Then Return True
                 Try
-                    frame = FetchUrl(VideoSourceURL)
+                    SetFrame(FetchUrl(VideoSourceURL))
                     frametime = Environment.TickCount
                     urlfailures = 0
                 Catch ex As Exception
                     urlfailures += 1
                     If urlfailures = 3 Then
-                        frame = Nothing
+                        SetFrame(Nothing)
                         Return False
                     End If
                 End Try
@@ -295,12 +295,18 @@ Namespace AxVIDEOCAPXLib
             ' The frame number since midnight; the picture is the same within one frame interval.
             Dim key As Long = CLng(Math.Floor(Now.TimeOfDay.TotalMilliseconds / interval))
             If key <> framekey OrElse frame Is Nothing Then
-                frame = MakeFrame(VideoDeviceIndex, VideoWidth, VideoHeight, Today.AddMilliseconds(key * interval))
+                SetFrame(MakeFrame(VideoDeviceIndex, VideoWidth, VideoHeight, Today.AddMilliseconds(key * interval)))
                 framekey = key
                 frametime = Environment.TickCount
             End If
             Return True
         End Function
+
+        ''' <summary>Replaces the current frame (under framelock); only copies of it leave the control.</summary>
+        Private Sub SetFrame(ByVal newframe As Bitmap)
+            If frame IsNot Nothing Then frame.Dispose()
+            frame = newframe
+        End Sub
 
         ''' <summary>DeviceLost comes through the control's window when it has one, as the control's events do.</summary>
         Private Sub RaiseDeviceLost()
