@@ -13,6 +13,11 @@ Public Class CaptureTests
     Private ReadOnly d As New Dialogs("OK")
     Private cam As VideoCaptureForm
     Private server As PictureServer
+    ' Program state the tests change, put back afterwards.
+    Private ReadOnly oldstartpath As String = startpath
+    Private ReadOnly oldmaxcams As Integer = maxcams
+    Private ReadOnly oldhooks As clsHooks = Hooks
+    Private ReadOnly olddevicelist As String() = devicelist
 
     Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
 
@@ -55,6 +60,10 @@ Public Class CaptureTests
             fvcx(0) = Nothing
         End If
         If server IsNot Nothing Then server.Dispose()
+        startpath = oldstartpath
+        maxcams = oldmaxcams
+        Hooks = oldhooks
+        devicelist = olddevicelist
         d.Dispose()
     End Sub
 
