@@ -217,7 +217,8 @@ Public Class CaptureTests
         cam.ptz.active = True          ' as an opened head reports
         cam.ptz.followMotion = True
         cam.TimerGrabFrame_doit("test")
-        Thread.Sleep(300)
+        Dim pictures() As Image = CType(GetType(VideoCaptureForm).GetField("fm_im", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cam), Image())
+        WaitUntil(Function() pictures(0) IsNot Nothing)   ' the first picture is kept
         server.Picture = PictureServer.Jpeg(Color.Gray, Color.White)   ' white at the upper right
         Thread.Sleep(1100)
         cam.TimerGrabFrame_doit("test")
