@@ -1,6 +1,7 @@
 ''' <summary>
-''' Adds a camera for one of the devices found that is not configured yet: the camera gets the
-''' first free entry of configured and the first free capture form slot of fvcx.
+''' Adds a camera for one of the devices found that is not configured yet, or another web video or
+''' pan/tilt-only camera: the camera gets the first free entry of configured and the first free
+''' capture form slot of fvcx.
 ''' </summary>
 Public Class frmAddFvcx
     Inherits System.Windows.Forms.Form
@@ -39,7 +40,12 @@ Public Class frmAddFvcx
             If debugactive Then logger.write("frmAddFvcx device search " & ex.Message)
         End Try
         For Each device As String In devicelist
-            If device > "" AndAlso Not configured.Any(Function(c) c.device = device) Then ListBoxDevices.Items.Add(device)
+            If device = WebVideoDeviceName OrElse device = PTZOnlyDeviceName Then
+                ' Any number of these; each gets its own "-N" name as real devices have.
+                ListBoxDevices.Items.Add(device)
+            ElseIf device > "" AndAlso Not configured.Any(Function(c) c.device = device) Then
+                ListBoxDevices.Items.Add(device)
+            End If
         Next
         If ListBoxDevices.Items.Count > 0 Then ListBoxDevices.SelectedIndex = 0
         UpdateServerLog = Trim(Str(ListBoxDevices.Items.Count)) & " devices available"
@@ -52,6 +58,13 @@ Public Class frmAddFvcx
     Private Sub ButtonAdd_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonAdd.Click, ListBoxDevices.DoubleClick
         If ListBoxDevices.SelectedIndex < 0 Then Exit Sub
         Dim device As String = CStr(ListBoxDevices.SelectedItem)
+        If device = WebVideoDeviceName OrElse device = PTZOnlyDeviceName Then
+            Dim n As Integer = 1
+            While configured.Any(Function(c) c.device = device & "-" & Trim(Str(n)))
+                n += 1
+            End While
+            device = device & "-" & Trim(Str(n))
+        End If
         Dim slot As Integer = Array.FindIndex(configured, Function(c) Not c.device > "")
         Dim nr As Integer = -1
         For j As Integer = 0 To fvcx.Length - 1

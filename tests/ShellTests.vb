@@ -55,7 +55,7 @@ Public Class ShellTests
     <Fact>
     Public Sub StartUpStartsCamerasTimerAndWindowAndShowsTheServerLog()
         Using d As New Dialogs("OK")
-            SaveTestConfig("TPZOnly")
+            SaveTestConfig("TPZOnly-1")
             ' RunApplication starts the splash on its own thread before the main window.
             SplashThread = New Thread(AddressOf frmMain.runSplash)
             SplashThread.Start()
@@ -65,8 +65,8 @@ Public Class ShellTests
             worker.Join()
             WarningServerLog = "a warning"
 
-            Assert.Equal("TPZOnly", configured(0).device)
-            Assert.Equal("TPZOnly", fvcx(0).cam_property.camdevice)
+            Assert.Equal("TPZOnly-1", configured(0).device)
+            Assert.Equal("TPZOnly-1", fvcx(0).cam_property.camdevice)
             Assert.True(f.Enabled)
             Assert.True(f.Visible)
             Assert.True(f.TimerManager.Enabled)
@@ -81,7 +81,7 @@ Public Class ShellTests
     <Fact>
     Public Sub SavedSettingsAreReadAtTheNextStart()
         Using d As New Dialogs("OK")
-            SaveTestConfig("TPZOnly")
+            SaveTestConfig("TPZOnly-1")
             Dim f As frmMain = StartMain()
             f.TabControl.SelectedTab = f.ServerPage
             f.textport.Text = "8123"
@@ -107,7 +107,7 @@ Public Class ShellTests
             Assert.Equal("a view of the garden", config.WebCamText)
             Assert.Equal("http://cam.test:8123", config.LogiSphereURL)
             Assert.True(f.CheckBoxAutoUpdateListed.Checked)
-            Assert.Equal(New String() {"TPZOnly"}, config.WebCamDevices)
+            Assert.Equal(New String() {"TPZOnly-1"}, config.WebCamDevices)
             CloseMain(f)
         End Using
     End Sub
@@ -181,6 +181,24 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub EveryAddedWebVideoCameraGetsItsOwnName()
+        Using d As New Dialogs("OK")
+            SaveTestConfig()
+            Dim f As frmMain = StartMain()
+            For n As Integer = 1 To 2
+                Using a As New frmAddFvcx
+                    a.ListBoxDevices.SelectedItem = WebVideoDeviceName
+                    a.Show()
+                    a.ButtonAdd.PerformClick()
+                End Using
+            Next
+            Assert.Equal({"Web Video-1", "Web Video-2"}, configured.Take(2).Select(Function(c) c.device))
+            Assert.Equal("Web Video-2", fvcx(1).cam_property.camdevice)
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MinimizeGoesToTheTrayAndTheIconBringsTheWindowBack()
         Using d As New Dialogs("OK")
             SaveTestConfig()
@@ -220,40 +238,53 @@ Public Class ShellTests
     End Sub
 
     <Fact>
-    Public Sub SelfCheckRestartsAWebServerThatDoesNotAnswer()
+    Public Sub SelfCheckRestartsAFrozenCameraAndAWebServerThatDoesNotAnswer()
         Using d As New Dialogs("OK")
-            ' A port that takes connections and closes them unanswered.
+            ' A network camera that keeps sending the same picture.
+            Dim picture As Byte()
+            Using b As New Bitmap(64, 48), ms As New MemoryStream
+                b.Save(ms, Imaging.ImageFormat.Jpeg)
+                picture = ms.ToArray
+            End Using
+            Dim camera As New TcpListener(IPAddress.Loopback, 0)
+            camera.Start()
+            Dim cameraurl As String = "http://127.0.0.1:" & CType(camera.LocalEndpoint, IPEndPoint).Port & "/pic.jpg"
+            ' A web server port that takes connections and closes them unanswered.
             Dim blocker As New TcpListener(IPAddress.Loopback, 0)
             blocker.Start()
-            Dim port As Integer = CType(blocker.LocalEndpoint, IPEndPoint).Port
-            Dim closer As New Thread(Sub()
-                                         Try
-                                             Do
-                                                 blocker.AcceptTcpClient().Close()
-                                             Loop
-                                         Catch
-                                         End Try
-                                     End Sub)
-            closer.IsBackground = True
-            closer.Start()
-            SaveTestConfig()
+            Serve(camera, Sub(s)
+                              Dim head As Byte() = System.Text.Encoding.ASCII.GetBytes("HTTP/1.0 200 OK" & vbCrLf & "Content-Type: image/jpeg" & vbCrLf & "Content-Length: " & picture.Length & vbCrLf & vbCrLf)
+                              s.Write(head, 0, head.Length)
+                              s.Write(picture, 0, picture.Length)
+                          End Sub)
+            Serve(blocker, Sub(s)
+                           End Sub)
+            SaveTestConfig(WebVideoDeviceName & "-1")
             config.Debug = True
-            config.Port = port
+            config.Port = CType(blocker.LocalEndpoint, IPEndPoint).Port
             SaveConfig(config, configdir() & "\config.xml", False)
+            ' The camera's own settings, as its settings window saves them: switched on.
+            Dim cam As VideoCaptureForm.camstruc = New VideoCaptureForm().cam_property
+            cam.camdevice = WebVideoDeviceName & "-1"
+            cam.camurl = cameraurl
+            cam.active = True
+            Directory.CreateDirectory(configdir() & "\cam" & cam.camdevice)
+            SaveConfig(cam, configdir() & "\cam" & cam.camdevice & "\cam.xml", False)
             Dim f As frmMain = StartMain()
+            Assert.True(fvcx(0).cam_property.camrunning)
             f.CheckBoxServer.Checked = True
-            Assert.True(serverrunning)
             Assert.True(f.TimerSelfCheck.Enabled)
-            Assert.True(WaitUntil(Function()
-                                      Try
-                                          logger.flush()
-                                      Catch
-                                      End Try
-                                      Return File.Exists(logger.LogFile) AndAlso File.ReadAllText(logger.LogFile).Contains("SelfTest starting web server")
-                                  End Function, 8000))
+
+            Assert.True(WaitUntil(Function() ServerLog.Text.Contains("restarted"), 15000), ServerLog.Text)
+            Assert.Contains("SelfCheck Cam " & WebVideoDeviceName & "-1 failed, restarting", ServerLog.Text)
+            Assert.True(fvcx(0).cam_property.camrunning)
+            logger.flush()
+            Assert.Contains("SelfTest starting web server", File.ReadAllText(logger.LogFile))
             f.CheckBoxServer.Checked = False
-            blocker.Stop()
             CloseMain(f)
+            camera.Stop()
+            blocker.Stop()
+            Directory.Delete(configdir() & "\cam" & cam.camdevice, True)
         End Using
     End Sub
 
@@ -295,6 +326,24 @@ Public Class ShellTests
         Assert.Equal("local network", ctrlCountryLookup.Origin("[fd00::1]:80"))
         Assert.Equal("link-local", ctrlCountryLookup.Origin("169.254.3.4"))
         Assert.Equal("Internet, country unknown", ctrlCountryLookup.Origin("203.0.113.7"))
+    End Sub
+
+    ''' <summary>Answers every connection to the listener with answer, then closes it.</summary>
+    Private Shared Sub Serve(ByVal listener As TcpListener, ByVal answer As Action(Of Stream))
+        Dim t As New Thread(Sub()
+                                Try
+                                    Do
+                                        Using client As TcpClient = listener.AcceptTcpClient(), s As NetworkStream = client.GetStream()
+                                            Dim buffer(4095) As Byte
+                                            s.Read(buffer, 0, buffer.Length)
+                                            answer(s)
+                                        End Using
+                                    Loop
+                                Catch
+                                End Try
+                            End Sub)
+        t.IsBackground = True
+        t.Start()
     End Sub
 
     Private Shared Function WaitUntil(ByVal test As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
