@@ -105,8 +105,6 @@ Partial Public Class frmMain
         Next
         config.Proxies = proxylines
         config.Projectinfo = Projectinfo
-        ' The chat window keeps its last place in ChatPosSave; it opens where ChatPos says.
-        If config.ChatPosSave > "" Then config.ChatPos = config.ChatPosSave
         SaveConfig(config, configdir() & "\config.xml", True)
         settingschanged = False
         UpdateServerLog = "Configuration saved"
