@@ -4,6 +4,8 @@ Public Class frmChat
 
     Public Sub New()
         MyBase.New()
+        ' GetPos overwrites ChatPosSave from here on, so shift restores the position saved before.
+        config.ChatPos = config.ChatPosSave
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
@@ -48,6 +50,7 @@ Public Class frmChat
 
         ' vars
         users = New ArrayList
+        RemoveHandler ChatEntry, AddressOf OnChatEntry
         AddHandler ChatEntry, AddressOf OnChatEntry
         maxdisplines = 100
         GroupBox2.Height = Me.Height - heightminus
@@ -444,7 +447,11 @@ finish:
                 End If
             Loop Until found = True
             If chatlog Is Nothing = False Then
-                chatlog.flush()
+                ' The writer opens with the first line and is gone once closed.
+                Try
+                    chatlog.flush()
+                Catch
+                End Try
             End If
         Catch ex As Exception
             ' After any error that escapes the inner Try, the timer stays stopped, so idle users

@@ -45,5 +45,10 @@ Partial Public Class frmMain
     End Sub
 
     Public Sub CheckboxChatSetChecked(ByVal enabled As Boolean)
+        If CheckBoxChat.InvokeRequired Then
+            CheckBoxChat.Invoke(New CheckboxChatSetCheckedCallback(AddressOf CheckboxChatSetChecked), New Object() {enabled})
+        Else
+            CheckBoxChat.Checked = enabled
+        End If
     End Sub
 End Class

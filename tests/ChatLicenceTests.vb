@@ -1,0 +1,86 @@
+''' <summary>
+''' Area F: the owner's chat window and the licence dialogs, on the real forms. Keys used here are
+''' ones the licence checks reject.
+''' </summary>
+Public Class ChatLicenceTests
+    ''' <summary>The start-up steps and the main window; dispose it with CloseMainWindow.</summary>
+    Private Sub OpenMainWindow()
+        Using d As New Dialogs("OK")
+            StartUpSteps()
+            FormMain = New frmMain
+            FormMain.Show()
+        End Using
+    End Sub
+
+    Private Sub CloseMainWindow()
+        If chat IsNot Nothing Then chat.Close()
+        FormMain.Dispose()
+        FormMain = Nothing
+    End Sub
+
+    Private Function ReadShared(ByVal file As String) As String
+        Using s As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), r As New StreamReader(s)
+            Return r.ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ChatBoxOpensTheChatWhereOwnerAndWebUsersTalkAndIdleUsersDrop()
+        OpenMainWindow()
+        Try
+            FormMain.CheckBoxChat.Checked = True
+            Assert.True(chat.Visible)
+            chat.CheckBoxChatLog.Checked = True
+            ' The timer step before the log's first line must not stop the timer.
+            frmChat.TimerUsers_Elapsed(Nothing, Nothing)
+            Assert.True(frmChat.TimerUsers.Enabled)
+
+            frmChat.OnChatEntry("webuser", "hello owner")
+            frmChat.TextBoxChat.Text = "hi web"
+            chat.ButtonSend.PerformClick()
+            Dim text As String = frmChat.getChatText()
+            Assert.Contains("webuser: hello owner", text)
+            Assert.Contains("Owner: hi web", text)
+            Assert.Contains("webuser", frmChat.ListBoxUsers.Items.Cast(Of String))
+
+            ' webuser's last entry 20 s ago: the timer step drops it, the owner stays.
+            Dim idle As New frmChat.ChatUserEntry
+            idle.user = "webuser"
+            idle.tick = Environment.TickCount - 20000
+            frmChat.users.Remove(frmChat.users.Cast(Of frmChat.ChatUserEntry).First(Function(u) u.user = "webuser"))
+            frmChat.users.Add(idle)
+            frmChat.TimerUsers_Elapsed(Nothing, Nothing)
+            Assert.DoesNotContain("webuser", frmChat.ListBoxUsers.Items.Cast(Of String))
+            Assert.Contains("Owner", frmChat.ListBoxUsers.Items.Cast(Of String))
+            Dim log As String = ReadShared(configdir() & "\chatlog.txt")
+            Assert.Contains("webuser: hello owner", log)
+            Assert.Contains("Owner: hi web", log)
+            chat.CheckBoxChatLog.Checked = False
+
+            chat.Close()
+            Application.DoEvents()
+            Assert.False(FormMain.CheckBoxChat.Checked)
+            Assert.Null(chat)
+        Finally
+            CloseMainWindow()
+            File.Delete(configdir() & "\chatlog.txt")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReopenedChatShowsEachEntryOnceWhereTheWindowWasLeft()
+        OpenMainWindow()
+        Try
+            FormMain.CheckBoxChat.Checked = True
+            chat.Top = 50
+            chat.Left = 60
+            FormMain.CheckBoxChat.Checked = False
+            FormMain.CheckBoxChat.Checked = True
+            Assert.Equal(1, Split(frmChat.LabelChat.Text, "Owner: logged in").Length - 1)
+            Assert.Equal(50, chat.Top)
+            Assert.Equal(60, chat.Left)
+        Finally
+            CloseMainWindow()
+        End Try
+    End Sub
+End Class
