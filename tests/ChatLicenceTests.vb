@@ -3,6 +3,8 @@
 ''' ones the licence checks reject.
 ''' </summary>
 Public Class ChatLicenceTests
+    Private Const RejectedKey As String = "ABCD-EFGH-IJKL-MNOP"
+
     ''' <summary>The start-up steps and the main window; dispose it with CloseMainWindow.</summary>
     Private Sub OpenMainWindow()
         Using d As New Dialogs("OK")
@@ -81,6 +83,91 @@ Public Class ChatLicenceTests
             Assert.Equal(60, chat.Left)
         Finally
             CloseMainWindow()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LicenceDialogSendsToNoServerAndSavesAKeyTheNextStartKeepsAsDemo()
+        OpenMainWindow()
+        Dim lic As New license
+        Try
+            Using d As New Dialogs("OK")
+                lic.Show()
+                lic.TextBoxUsername.Text = "John Smith"
+                lic.TextBoxEmail.Text = "john@mail.test"
+                lic.TextBoxLicense.Text = RejectedKey.ToLower
+                lic.ValidateChildren()
+                lic.ButtonSendRequest.PerformClick()
+                Assert.True(d.WaitFor("Request not sent"))
+                lic.ButtonSave.PerformClick()
+                Assert.True(d.WaitFor("License written"))
+            End Using
+            Assert.Contains("License Key = " & RejectedKey, File.ReadAllText(configdir() & "\license.txt"))
+
+            ' The next start: RunApplication's licence steps.
+            licenser.gepos()
+            Assert.Equal(RejectedKey, licenser.key)
+            licenser.calcpos2()
+            Assert.Equal("DEMO", licenser.get_key())
+        Finally
+            lic.Dispose()
+            CloseMainWindow()
+            File.Delete(configdir() & "\license.txt")
+            licenser.key = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LicenceDialogRejectsNameEmailAndKeyAsTheFormChecksThem()
+        UseOwnConfigFolder()
+        Dim saved As frmMain.configstruc = config
+        Using d As New Dialogs("OK"), lic As New license
+            lic.Show()
+            lic.TextBoxLicense.Text = RejectedKey
+            lic.TextBoxEmail.Text = "john@mail.test"
+            For Each name As String In {"John", "John Smith2", ""}
+                lic.TextBoxUsername.Text = name
+                lic.ButtonSave.PerformClick()
+            Next
+            lic.TextBoxUsername.Text = "John Smith"
+            lic.TextBoxEmail.Text = "john.mail.test"
+            lic.ButtonSave.PerformClick()
+            lic.TextBoxEmail.Text = "john@mail.test"
+            lic.TextBoxLicense.Text = "ABCD EFGH IJKL MNOP"
+            lic.ButtonSave.PerformClick()
+            Assert.True(d.WaitFor("License not valid"))
+            Assert.Equal(3, d.Seen.Where(Function(s) s.StartsWith("Your Name|")).Count)
+            Assert.Single(d.Seen.Where(Function(s) s.StartsWith("Email address|")))
+            Assert.False(File.Exists(configdir() & "\license.txt"))
+        End Using
+        config = saved
+    End Sub
+
+    <Fact>
+    Public Sub CameraLicencesAreSavedAndARejectedOneAddsNoCamera()
+        UseOwnConfigFolder()
+        Try
+            Using cl As New camlicense
+                cl.Show()
+                cl.TextBoxCamLic.Text = "Camera License = " & RejectedKey & "-QRST" & vbNewLine & "----" & vbNewLine
+                cl.TextBoxCamLic.Modified = True
+                cl.ButtonSave.PerformClick()
+            End Using
+            Assert.StartsWith("Camera License = " & RejectedKey & "-QRST", File.ReadAllText(configdir() & "\camlicense.txt"))
+
+            ' The next start, with the holder read from license.txt (calcpos left out, so the camera
+            ' key check itself runs): the rejected key adds nothing to the one camera.
+            Using lic As New license
+                lic.write_license("John Smith", RejectedKey)
+            End Using
+            licenser.gepos()
+            Using d As New Dialogs("OK")
+                Assert.Equal(1, licenser.check_cam_licenses())
+            End Using
+        Finally
+            File.Delete(configdir() & "\camlicense.txt")
+            File.Delete(configdir() & "\license.txt")
+            licenser.gepos()
         End Try
     End Sub
 End Class
