@@ -387,7 +387,7 @@ Module htmlforms
             If fld Is Nothing Then
                 Return str
             Else
-                str = setvalueform_cont(camnr, fld.GetValue(obj), register, field, value, True, msg)
+                Return setvalueform_cont(camnr, fld.GetValue(obj), register, field, value, True, msg)
             End If
         End If
 
@@ -498,7 +498,7 @@ Module htmlforms
         camselect = camselect & "</td><td>"
         If camnr > -1 Then
             If fvcx(camnr).cam_property.active Then
-                camselect = camselect & "<a target=""_blank"" href=""" & config_property.LogiSphereURL & "&cam=" & Trim(Str(camnr)) & """><img src=""../current" & Trim(Str(camnr)) & ".jpg"" alt=""" & fvcx(camnr).camName & """ ></a>"
+                camselect = camselect & "<a target=""_blank"" href=""" & config_property.LogiSphereURL & "/?cam=" & Trim(Str(camnr)) & """><img src=""../current" & Trim(Str(camnr)) & ".jpg"" alt=""" & fvcx(camnr).camName & """ ></a>"
             End If
         End If
         camselect = camselect & "</td></tr></table>"
