@@ -251,7 +251,7 @@ Public Class VideoCaptureForm
             Next
         End If
 
-        PictureBoxImage.Image = New Bitmap(globals.startpath & "img\offline.jpg")
+        PictureBoxImage.Image = New Bitmap((globals.startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
 
         ' read_config must run before DevInit starts, because DevInit reads the PTZ inversion
         ' flags and cam.outputsize. The device index is set before Start for the same reason.
@@ -1107,14 +1107,6 @@ Public Class VideoCaptureForm
                 Else
                     vserver_stop()
                 End If
-                If vcx.InvokeRequired Then
-                    If globals.debugactive Then globals.logger.write("VserverStart invoked")
-
-                    Dim d As New VserverStartCallback(AddressOf vserver_start)
-                    Me.Invoke(d)
-                Else
-                    vserver_start()
-                End If
                 statechanged = True
                 If vserver.vsondemand And vserver.vserverrunning And streamingclients = 0 And vserver.vsbroadcast = False Then
                     streamerstopctr += 1
@@ -1426,10 +1418,10 @@ vserverout:
             Dim currentsize As Size
             currentsize.Width = (Val(sizestr))
             currentsize.Height = (Val(Mid(sizestr, (InStr(sizestr, "x") + 1))))
-            If currentsize.Width > 0 And currentsize.Width > 0 Then
+            If currentsize.Width > 0 And currentsize.Height > 0 Then
                 zoomer.inputSize(currentsize)
                 vcx.SetVideoFormat(currentsize.Width, currentsize.Height)
-                Dim colorstr As String = sizestr.Substring(sizestr.IndexOf(",") + 1)
+                Dim colorstr As String = sizestr.Substring(sizestr.IndexOf(",") + 1).Trim
                 Dim idx As Integer
                 For idx = 0 To colorformats.GetUpperBound(0)
                     If colorformats(idx) = colorstr Then
@@ -1654,7 +1646,7 @@ vserverout:
                             vcx.SetVideoFormat(Val(cam.inputvideosize), Val(Mid(cam.inputvideosize, (InStr(cam.inputvideosize, "x") + 1))))
                             Dim commapos As Integer = cam.inputvideosize.IndexOf(",")
                             If commapos > -1 Then
-                                Dim colorformat As String = cam.inputvideosize.Substring(commapos + 1)
+                                Dim colorformat As String = cam.inputvideosize.Substring(commapos + 1).Trim
                                 Dim idx As Integer
                                 For idx = 0 To colorformats.GetUpperBound(0)
                                     If colorformats(idx) = colorformat Then
@@ -2150,11 +2142,11 @@ vserverout:
 
                 If ptz.active Then
                     If IO.File.Exists(startpath & "img\ptz.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\ptz.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\ptz.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 Else
                     If IO.File.Exists(startpath & "img\offline.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\offline.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 End If
                 Me.cam.active = False
@@ -2233,7 +2225,7 @@ vserverout:
                 ptz.ptzrunning = ptz.active
                 If Not cam.active Then
                     If IO.File.Exists(startpath & "img\ptz.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\ptz.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\ptz.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 End If
             Catch ex2 As Exception
@@ -2256,7 +2248,7 @@ vserverout:
             ptz.ptzrunning = False
             If Not cam.active Then
                 If IO.File.Exists(startpath & "img\offline.jpg") Then
-                    PictureBoxImage.Image = New Bitmap(startpath & "img\offline.jpg")
+                    PictureBoxImage.Image = New Bitmap((startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                 End If
             End If
 
@@ -2353,6 +2345,7 @@ vserverout:
                     If shouldcapture Then
                         Try
                             motionimage = Me.vcxGrabFrame
+                            DoMotionCheckSub = True
                             motionpic.imagetime = utils.myDateString()
                             showmotionstring = True
                             motionpic.motionlevel = motionlevel
@@ -3360,9 +3353,61 @@ dontcheckmotion2:
     Private fm_y As Integer
 
     ''' <summary>
-    ''' Looks where the picture changed and moves the pan/tilt head toward it.
+    ''' Looks where the picture changed and moves the pan/tilt head toward it. fm_im keeps the last
+    ''' pictures, newest first. fm_x, fm_y is the middle of the part that changed between the newest
+    ''' two, queued as "pos-x,y" the way a click on the picture is. Pictures taken on both sides of
+    ''' a head move are not compared.
     ''' </summary>
     Private Sub FollowMotion()
+        Static lastmovingseen As Integer
+        Try
+            Dim current As Image = getCurrentImage()
+            If current Is Nothing Or mover Is Nothing Then Exit Sub
+            Dim newest As New Bitmap(current)
+            Dim previous As Bitmap
+            Dim headmoved As Boolean
+            SyncLock fm_im
+                For i As Integer = fm_im.Length - 1 To 1 Step -1
+                    fm_im(i) = fm_im(i - 1)
+                Next
+                fm_im(0) = newest
+                previous = fm_im(1)
+                headmoved = mover.lastmoving <> lastmovingseen
+                lastmovingseen = mover.lastmoving
+            End SyncLock
+            If previous Is Nothing OrElse headmoved OrElse previous.Size <> newest.Size Then Exit Sub
+
+            ' The pictures as a 32 x 24 grid of brightness; a cell changed when it moved by more
+            ' than 24 of 255.
+            Const gw As Integer = 32
+            Const gh As Integer = 24
+            Dim changed As Integer = 0
+            Dim sumx As Integer = 0
+            Dim sumy As Integer = 0
+            Using before As New Bitmap(previous, gw, gh), after As New Bitmap(newest, gw, gh)
+                For gy As Integer = 0 To gh - 1
+                    For gx As Integer = 0 To gw - 1
+                        If Math.Abs(before.GetPixel(gx, gy).GetBrightness - after.GetPixel(gx, gy).GetBrightness) * 255 > 24 Then
+                            changed += 1
+                            sumx += gx
+                            sumy += gy
+                        End If
+                    Next
+                Next
+            End Using
+            If changed = 0 Then Exit Sub
+            fm_x = CInt((sumx / changed + 0.5) * newest.Width / gw)
+            fm_y = CInt((sumy / changed + 0.5) * newest.Height / gh)
+
+            Dim xmove, ymove As Integer
+            ptzCalculatePos(xmove, ymove, fm_x, fm_y, newest.Width, newest.Height)
+            If ptzStatus() = "idle" Then
+                If globals.debugactive Then globals.logger.write(camName() & " follow motion to " & fm_x & "," & fm_y)
+                ptzEnqueue("pos-" & Trim(Str(xmove)) & "," & Trim(Str(ymove)), 0)
+            End If
+        Catch ex As Exception
+            If globals.debugactive Then globals.logger.write(camName() & " FollowMotion error " & ex.Message)
+        End Try
     End Sub
 
     ''' <summary>
