@@ -14,6 +14,7 @@ Public Class WebServerTests
     Private Shared main As frmMain
     Private ReadOnly saved As frmMain.configstruc
     Private ReadOnly savedpath As String = startpath
+    Private ReadOnly savedmaxcams As Integer = maxcams
     Private ReadOnly dialogs As New Dialogs("OK")
     Private ReadOnly port As Integer
 
@@ -49,8 +50,10 @@ Public Class WebServerTests
         config = saved
         startpath = savedpath
         For i As Integer = 0 To fvcx.GetUpperBound(0)
+            If fvcx(i) IsNot Nothing AndAlso fvcx(i).cam_property.camrunning Then fvcx(i).shutdown()
             fvcx(i) = Nothing
         Next
+        maxcams = savedmaxcams
         dialogs.Dispose()
     End Sub
 
@@ -110,6 +113,27 @@ Public Class WebServerTests
         Return fvcx(nr)
     End Function
 
+    ''' <summary>Camera 0 as myinit makes it: the capture stand-in's first device, switched on.</summary>
+    Private Function RealCamera() As VideoCaptureForm
+        maxcams = licenser.check_cam_licenses()
+        Dim cam As New VideoCaptureForm
+        ReDim devicelist(cam.vcx.GetVideoDeviceCount - 1)
+        cam.getDeviceList(devicelist)
+        fvcx(0) = cam
+        Assert.True(cam.setDevice(devicelist(0), 0, 1))
+        Dim until As Integer = Environment.TickCount + 10000
+        While Not CBool(Field(cam, "initdone")) AndAlso Environment.TickCount < until
+            Thread.Sleep(50)
+        End While
+        Dim c As VideoCaptureForm.camstruc = cam.cam_property
+        c.active = True
+        cam.cam_property = c
+        While cam.getCurrentImage Is Nothing AndAlso Environment.TickCount < until
+            Thread.Sleep(50)
+        End While
+        Return cam
+    End Function
+
     Private Shared Function Field(ByVal obj As Object, ByVal name As String) As Object
         Return obj.GetType.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj)
     End Function
@@ -136,6 +160,54 @@ Public Class WebServerTests
         Dim again As New TcpListener(IPAddress.Loopback, port)
         again.Start()
         again.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub CurrentJpgAndMjpegServeTheCamerasFrameAndSaveOnWebAccess()
+        Dim cam0 As VideoCaptureForm = RealCamera()
+        Dim cam1 As VideoCaptureForm = Camera(1)
+        Dim savedir As String = Path.Combine(ConfigHome, "websave")
+        Directory.CreateDirectory(savedir)
+        If File.Exists(Path.Combine(savedir, "web.jpg")) Then File.Delete(Path.Combine(savedir, "web.jpg"))
+        cam0.localsave_property = New VideoCaptureForm.localsavestruc With {.active = True, .saveonwebaccess = True, .LocalSaveDir = savedir, .localsavefile = "web.jpg", .saveinterval = 3600, .motion = cam0.localsave_property.motion}
+        ServerOn(True)
+        Dim before As Integer = framesSent
+
+        Dim r0 As Reply = Fetch("/current.jpg")
+        Dim r1 As Reply = Fetch("/current1.jpg")
+
+        Assert.Equal(200, r0.Status)
+        Assert.Contains("Content-Type: image/jpeg", r0.Head)
+        Using pic0 As New Bitmap(New MemoryStream(r0.Body)), pic1 As New Bitmap(New MemoryStream(r1.Body)), frame As Image = cam0.getCurrentImage
+            Assert.Equal(frame.Size, pic0.Size)
+            Assert.True(pic1.GetPixel(10, 10).B > 200 AndAlso pic1.GetPixel(10, 10).R < 60)
+        End Using
+        Assert.Equal(before + 2, framesSent)
+        Dim waited As Integer = 0
+        While Not File.Exists(Path.Combine(savedir, "web.jpg")) AndAlso waited < 50
+            Thread.Sleep(100)
+            waited += 1
+        End While
+        Assert.True(File.Exists(Path.Combine(savedir, "web.jpg")))
+        Assert.Equal(404, Fetch("/current2.jpg").Status)
+
+        ' /highres.jpg: a picture at the largest size the device lists.
+        Dim c As VideoCaptureForm.camstruc = cam0.cam_property
+        c.enablehighres = True
+        cam0.cam_property = c
+        Using high As New Bitmap(New MemoryStream(Fetch("/highres.jpg").Body))
+            Assert.Equal(cam0.camvideosizes.Select(Function(v) CInt(v.Split("x"c)(0))).Max, high.Width)
+        End Using
+
+        ' A motion JPEG stream stops at cam.maxmjpeg frames unless nolimit.
+        cam1.cam.nolimit = False
+        cam1.cam.maxmjpeg = 3
+        cam1.cam.framerates = 30
+        before = framesSent
+        Dim stream As Reply = Fetch("/current1.mjpg")
+        Assert.Contains("multipart/x-mixed-replace", stream.Head)
+        Assert.Equal(3, Regex.Matches(Encoding.GetEncoding(28591).GetString(stream.Body), "--LogiSphereFrame").Count)
+        Assert.Equal(before + 3, framesSent)
     End Sub
 
     <Fact>
