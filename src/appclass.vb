@@ -109,9 +109,18 @@ Public Class appclass
             choices = fvcx(camnr).camvideosizes
         End If
         If choices Is Nothing OrElse choices.Length = 0 Then Return ""
+        ' As the camera form's FindString: the entry that is the value or starts with it; a value
+        ' not listed stays the first entry, so a save keeps it.
+        value = If(value, "")
+        Dim selected As Integer = Array.IndexOf(choices, value)
+        If selected < 0 Then selected = Array.FindIndex(choices, Function(c) value > "" AndAlso c.StartsWith(value))
+        If selected < 0 Then
+            choices = New String() {value}.Concat(choices).ToArray
+            selected = 0
+        End If
         Dim sel As New System.Text.StringBuilder("<select name=""" & fieldname & """>")
-        For Each c As String In choices
-            sel.Append("<option value=""" & System.Net.WebUtility.HtmlEncode(c) & """" & If(c = value, " selected", "") & ">" & System.Net.WebUtility.HtmlEncode(c) & "</option>")
+        For i As Integer = 0 To choices.Length - 1
+            sel.Append("<option value=""" & System.Net.WebUtility.HtmlEncode(choices(i)) & """" & If(i = selected, " selected", "") & ">" & System.Net.WebUtility.HtmlEncode(choices(i)) & "</option>")
         Next
         Return sel.Append("</select>").ToString
     End Function

@@ -250,6 +250,8 @@ Public Class WebServerTests
     Public Sub AdminPagesChangeTheRunningCameraAndConfig()
         config.AdminPassword = "adm"
         Dim cam As VideoCaptureForm = Camera(0)
+        cam.camvideosizes = New String() {"160x120x30, RGB24", "320x240x30, RGB24"}
+        cam.cam.inputvideosize = "320x240"
         MainReconfigured = False
         MainWriteConfig = False
         ServerOn(True)
@@ -261,6 +263,8 @@ Public Class WebServerTests
         Dim form As Reply = Fetch("/server-admin/rEgIsTeRcamClass?acam=00&x", "adm")
         Assert.Contains("Max motion JPEG frames", form.Text)
         Assert.Contains("name=""maxmjpeg"" size=8 maxsize=6 value=""500""", form.Text)
+        Assert.Contains("<option value=""320x240x30, RGB24"" selected>", form.Text)
+        Assert.Contains("type=""password"" name=""campw""", form.Text)
 
         Dim posted As Reply = Fetch("/server-admin/rEgIsTeRcamClass?x", "adm", "rEgIsTeR=camClass&acam=0&permanent=on&maxmjpeg=77&nolimit=off&name=web+cam")
         Assert.Equal(200, posted.Status)
