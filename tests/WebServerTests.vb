@@ -15,6 +15,8 @@ Public Class WebServerTests
     Private ReadOnly saved As frmMain.configstruc
     Private ReadOnly savedpath As String = startpath
     Private ReadOnly savedmaxcams As Integer = maxcams
+    Private ReadOnly savedhooks As clsHooks = Hooks
+    Private ReadOnly saveddevices As String() = devicelist
     Private ReadOnly dialogs As New Dialogs("OK")
     Private ReadOnly port As Integer
 
@@ -54,6 +56,10 @@ Public Class WebServerTests
             fvcx(i) = Nothing
         Next
         maxcams = savedmaxcams
+        Hooks = savedhooks
+        devicelist = saveddevices
+        MainReconfigured = False
+        MainWriteConfig = False
         dialogs.Dispose()
     End Sub
 
