@@ -8,10 +8,52 @@ Imports System.Threading
 ''' started as RunApplication starts it behind its expiry check.
 ''' </summary>
 Public Class ShellTests
+    Implements IDisposable
+
+    ' Program state the tests change, put back after each one.
+    Private Shared current As frmMain
+    Private ReadOnly configfile As String = OwnConfigFile()
+    Private ReadOnly savedfile As Byte() = If(File.Exists(configfile), File.ReadAllBytes(configfile), Nothing)
+    Private ReadOnly saved As frmMain.configstruc = config
+    Private ReadOnly savedpath As String = startpath
+    Private ReadOnly savedmaxcams As Integer = maxcams
+    Private ReadOnly saveddevices As String() = devicelist
+    Private ReadOnly savedconfigured As frmMain.camentry() = CType(configured.Clone, frmMain.camentry())
+    Private ReadOnly savedcommands As frmMain.CommandEntry() = CType(CurrentCommands.Clone, frmMain.CommandEntry())
+    Private ReadOnly savedproxies As frmMain.ProxyEntry() = CType(CurrentProxies.Clone, frmMain.ProxyEntry())
+    Private ReadOnly savedstarted As Boolean = started
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If current IsNot Nothing Then CloseMain(current)
+        If savedfile Is Nothing Then File.Delete(configfile) Else File.WriteAllBytes(configfile, savedfile)
+        config = saved
+        startpath = savedpath
+        maxcams = savedmaxcams
+        devicelist = saveddevices
+        Array.Copy(savedconfigured, configured, configured.Length)
+        Array.Copy(savedcommands, CurrentCommands, CurrentCommands.Length)
+        Array.Copy(savedproxies, CurrentProxies, CurrentProxies.Length)
+        For i As Integer = 0 To fvcx.Length - 1
+            fvcx(i) = Nothing
+        Next
+        started = savedstarted
+        debugactive = False
+        SplashThread = Nothing
+        MySplashScreen = Nothing
+    End Sub
+
+    Private Shared Function OwnConfigFile() As String
+        UseOwnConfigFolder()
+        Return Path.Combine(configdir(), "config.xml")
+    End Function
 
     ''' <summary>RunApplication's steps after its checks, then New frmMain. Call inside Dialogs.</summary>
     Private Shared Function StartMain() As frmMain
-        If FormMain IsNot Nothing Then CloseMain(FormMain)
+        ' The program has one main window: close any other test's that is still open.
+        For Each other As frmMain In Application.OpenForms.OfType(Of frmMain).ToList
+            CloseMain(other)
+        Next
+        If current IsNot Nothing Then CloseMain(current)
         started = False
         abort = False
         For i As Integer = 0 To fvcx.Length - 1
@@ -28,14 +70,16 @@ Public Class ShellTests
         maxcams = licenser.check_cam_licenses()
         StartUpSteps()
         set_debug()
-        FormMain = New frmMain
-        Return FormMain
+        current = New frmMain
+        FormMain = current
+        Return current
     End Function
 
     Private Shared Sub CloseMain(ByVal f As frmMain)
         f.Close()
         f.Dispose()
-        FormMain = Nothing
+        If FormMain Is f Then FormMain = Nothing
+        current = Nothing
         abort = False
         started = False
         debugactive = False
