@@ -210,7 +210,7 @@ Public Class VideoCaptureForm
         If test And Not uploaded Then
             RaiseEvent LogEntry("FTP Upload failed")
             MsgBox("Upload to " & ftphost & " as " & ftpuser & " failed ", MsgBoxStyle.Critical, "FTP Upload")
-        Else
+        ElseIf test Then
             MsgBox("Upload to " & ftphost & " as " & ftpuser & " succeeded ", MsgBoxStyle.Information, "FTP Upload")
         End If
     End Sub
@@ -752,6 +752,8 @@ Public Class VideoCaptureForm
                     videosave.svkeeprecordinguntil = 0
                     videosaver = Nothing
                 End If
+            ElseIf videosaver IsNot Nothing Then
+                videosaver.videosave_property = videosave
             End If
         End Set
     End Property
@@ -2368,13 +2370,14 @@ vserverout:
         End If
     End Function
 
-    Public Function motionemail_send(ByVal filename As String, ByVal motion As motionstruc, ByVal motiondetected As Boolean, Optional ByVal subj As String = "", Optional ByVal msg As String = "") As Boolean
+    Public Function motionemail_send(ByVal filename As String, ByRef motion As motionstruc, ByVal motiondetected As Boolean, Optional ByVal subj As String = "", Optional ByVal msg As String = "") As Boolean
         Static senderemaillocked As Boolean = False
         ' The static flag drops a mail requested while another one is being sent.
         If senderemaillocked Then Exit Function
         ' motionemailhours is converted to milliseconds: 2 hours is 7200000 ms after
-        ' motionemaillastsent.
-        If motion.motionemaillastsent + (motion.motionemailhours * 60 * 60 * 1000) > Environment.TickCount Then Exit Function
+        ' motionemaillastsent. motion is the caller's, so the time sent is kept for the next call;
+        ' the first mail (nothing sent yet) goes out at once.
+        If motion.motionemaillastsent <> 0 AndAlso motion.motionemaillastsent + (motion.motionemailhours * 60 * 60 * 1000) > Environment.TickCount Then Exit Function
         senderemaillocked = True
         Dim email_subject As String
         Dim email_html As String = ""
@@ -3465,6 +3468,8 @@ dontcheckmotion2:
             localsavethread.Name = "localsaverwork 1"
             localsavethread.Start()
         End If
+        ' A web access adds one frame to a SingleFrameWeb recording.
+        If caller = "web" AndAlso videosaver IsNot Nothing AndAlso videosave.svrecordtype = "SingleFrameWeb" Then videosaver.dovideosave(0, 0)
         Return (picturestring)
 
     End Function
@@ -3490,6 +3495,7 @@ dontcheckmotion2:
             localsavethread.Name = "localsaverwork 2"
             localsavethread.Start()
         End If
+        If caller = "web" AndAlso videosaver IsNot Nothing AndAlso videosave.svrecordtype = "SingleFrameWeb" Then videosaver.dovideosave(0, 0)
         Return (picturestring)
 
     End Function

@@ -268,7 +268,7 @@ Partial Public Class frmCamForm
         If Not initdone Then Return
         Dim x As VideoCaptureForm.ftpstruc
         x = fvcx(CamIndex).ftp_property
-        x.motion.MotionTrigger = myCint(TextBoxFTPMotionIgnoreFirst.Text, 0)
+        x.motion.MotionIgnoreFirst = myCint(TextBoxFTPMotionIgnoreFirst.Text, 0)
         fvcx(CamIndex).ftp_property = x
     End Sub
 

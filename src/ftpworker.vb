@@ -26,7 +26,11 @@ Class ftpworker
         Me.picturequality = picturequality
         Me.fvcxnr = camnr
         Me.test = test
+        AddHandler UploadOneFrame, AddressOf fvcx(camnr).UploadOneFrame
     End Sub
+
+    ''' <summary>True once upload finished without an error.</summary>
+    Public succeeded As Boolean = False
 
     Public Sub setpicture(ByVal picture() As Byte)
         mypicture = picture
@@ -63,10 +67,10 @@ Class ftpworker
 
                 End If
             Else
-                test = False
                 ' Handlers run synchronously, so an exception thrown by the capture control's
-                ' handler is caught below like an FTP error.
+                ' handler is caught below like an FTP error. The handler reports a test itself.
                 RaiseEvent UploadOneFrame(ftphost, ftpuser, ftppassword, ftpdir, ftpfile, CInt(Val(ftpport)), CInt(Val(picturequality)), test)
+                test = False
                 If debugactive = True Then
                     logger.write("ftp upload ocx " & ftpfile)
                 End If
@@ -85,6 +89,7 @@ Class ftpworker
             ftpfailed = True
         End Try
 
+        succeeded = Not ftpfailed
         If test = True And ftpfailed = False Then
             MsgBox("Upload to " & ftphost & " as " & ftpuser & " succeeded ", MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, "FTP Upload")
         End If

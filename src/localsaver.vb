@@ -144,7 +144,7 @@ Public Class LocalSaver
         Dim localsavewriter As System.IO.BinaryWriter
 
         Try
-            localsavewriter = New System.IO.BinaryWriter(System.IO.File.OpenWrite(f))
+            localsavewriter = New System.IO.BinaryWriter(System.IO.File.Create(f))
             UpdateServerLog = fvcx(fvcxnr).camName() & " saved " & f
             localsavewriter.Write(img2bytes(image))
             localsavewriter.Close()
@@ -171,7 +171,7 @@ Public Class LocalSaver
                 f = localsave.LocalSaveDir & "\" & localsave.localsavefile
                 If f.IndexOf(".jpg") < 0 Then f = f & ".jpg"
             End If
-            localsavewriter = New System.IO.BinaryWriter(System.IO.File.OpenWrite(f))
+            localsavewriter = New System.IO.BinaryWriter(System.IO.File.Create(f))
             UpdateServerLog = fvcx(fvcxnr).camName() & " saved " & f
             localsavewriter.Write(b)
             localsavewriter.Close()

@@ -249,12 +249,6 @@ Namespace AxVIDEOCAPXLib
         End Function
         Public Sub StopBroadcast()
         End Sub
-        Public Function UploadFrame(ByVal host As String, ByVal user As String, ByVal password As String, ByVal dir As String, ByVal file As String, ByVal port As Integer, ByVal quality As Integer) As Boolean
-            Return False
-        End Function
-        Public Function GetCapFileSize() As Long
-            Return 0
-        End Function
         Public Sub ShowVideoSourceDlg()
         End Sub
         Public Sub ShowVideoFormatDlg()
