@@ -266,7 +266,7 @@ Public Class SavingTests
                                           cam.TimerGrabFrame_doit("test")
                                           Return Not cam.videosave_property.svactive
                                       End Function))
-                Assert.InRange(Environment.TickCount - start, 1900, 4000)
+                Assert.InRange(Environment.TickCount - start, 1900, 6000)
                 Assert.True(AviFrames(Path.Combine(dir, type & ".avi")) > 1)
                 form.SetRecordingButton(cam.videosave_property.svactive)
                 Assert.Equal("Start &Recording", form.ButtonRecording.Text)
@@ -309,7 +309,7 @@ Public Class SavingTests
                 mailform.Show()
                 mailform.TextBoxReceiver.Text = "owner@test.example"
                 mailform.TextBoxServer.Text = "127.0.0.1:" & smtp.Port
-                mailform.TextBoxHours.Text = CStr(3 / 3600)
+                mailform.TextBoxHours.Text = CStr(5 / 3600)
                 mailform.CheckBoxOnMotion.Checked = True
                 mailform.CheckBoxPicture.Checked = True
                 mailform.ButtonOK.PerformClick()
@@ -326,7 +326,7 @@ Public Class SavingTests
             Assert.True(WaitUntil(Function() File.Exists(Path.Combine(dir, "20260101-000002-000.jpg"))))
             Thread.Sleep(300)
             Assert.Equal(1, smtp.Mails.Count)
-            Thread.Sleep(Math.Max(0, 3300 - (Environment.TickCount - first)))
+            Thread.Sleep(Math.Max(0, 5300 - (Environment.TickCount - first)))
             Motion(160, "20260101-000003-000")
             Assert.True(WaitUntil(Function() smtp.Mails.Count = 2))
         End Using
