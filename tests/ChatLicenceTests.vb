@@ -5,7 +5,8 @@
 Public Class ChatLicenceTests
     Private Const RejectedKey As String = "ABCD-EFGH-IJKL-MNOP"
 
-    ''' <summary>The start-up steps and the main window; dispose it with CloseMainWindow.</summary>
+    ''' <summary>The start-up steps and the main window; dispose it with CloseMainWindow, which
+    ''' also clears the abort that disposing the main window sets.</summary>
     Private Sub OpenMainWindow()
         Using d As New Dialogs("OK")
             StartUpSteps()
@@ -18,6 +19,7 @@ Public Class ChatLicenceTests
         If chat IsNot Nothing Then chat.Close()
         FormMain.Dispose()
         FormMain = Nothing
+        abort = False
     End Sub
 
     Private Function ReadShared(ByVal file As String) As String
