@@ -251,7 +251,7 @@ Public Class VideoCaptureForm
             Next
         End If
 
-        PictureBoxImage.Image = New Bitmap(globals.startpath & "img\offline.jpg")
+        PictureBoxImage.Image = New Bitmap((globals.startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
 
         ' read_config must run before DevInit starts, because DevInit reads the PTZ inversion
         ' flags and cam.outputsize. The device index is set before Start for the same reason.
@@ -2233,7 +2233,7 @@ vserverout:
                 ptz.ptzrunning = ptz.active
                 If Not cam.active Then
                     If IO.File.Exists(startpath & "img\ptz.jpg") Then
-                        PictureBoxImage.Image = New Bitmap(startpath & "img\ptz.jpg")
+                        PictureBoxImage.Image = New Bitmap((startpath & "img\ptz.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                     End If
                 End If
             Catch ex2 As Exception
@@ -2256,7 +2256,7 @@ vserverout:
             ptz.ptzrunning = False
             If Not cam.active Then
                 If IO.File.Exists(startpath & "img\offline.jpg") Then
-                    PictureBoxImage.Image = New Bitmap(startpath & "img\offline.jpg")
+                    PictureBoxImage.Image = New Bitmap((startpath & "img\offline.jpg").Replace("\", IO.Path.DirectorySeparatorChar))
                 End If
             End If
 

@@ -264,7 +264,7 @@ Partial Public Class frmCamForm
             If debugactive Then logger.write("Record Video Error " + e.Message)
         End Try
         If ButtonRecording.Enabled = globals.fvcx(CamIndex).vserver_property.vserverrunning Then
-            ButtonRecordingSetEnabled(globals.fvcx(CamIndex).vserver_property.vserverrunning)
+            ButtonRecordingSetEnabled(Not globals.fvcx(CamIndex).vserver_property.vserverrunning)
         End If
 
     End Sub

@@ -595,7 +595,7 @@ Public Class mover
                 zsteps = mm.move.IndexOf(",", hsteps + 1) + 1
                 Try
                     vvalue = mm.move.Substring(vsteps, hsteps - vsteps - 1)
-                    hvalue = mm.move.Substring(hsteps, Math.Max(mm.move.Length - hsteps, zsteps - hsteps - 1))
+                    hvalue = mm.move.Substring(hsteps, If(zsteps > 1, zsteps - hsteps - 1, mm.move.Length - hsteps))
                     If zsteps > 1 Then
                         zvalue = mm.move.Substring(zsteps, mm.move.Length - zsteps)
                     End If

@@ -205,5 +205,12 @@ Module utils
 
     ''' <summary>Draws where the camera's pan/tilt head points within a w x h aim box.</summary>
     Public Sub DrawPTZRect(ByVal camnr As Integer, ByVal g As Graphics, ByVal w As Integer, ByVal h As Integer, ByVal size As Integer)
+        ' The head positions run from -100 (left, down) to 100 (right, up), the inverse of
+        ' ptzCalculatePos: pan 0, tilt 0 is the middle of the box.
+        Dim x As Integer = CInt((fvcx(camnr).ptzHpos() + 100) / 200 * w)
+        Dim y As Integer = CInt((100 - fvcx(camnr).ptzVpos()) / 200 * h)
+        Using p As New Pen(Color.Red, 2)
+            g.DrawRectangle(p, x - size \ 2, y - size \ 2, size, size)
+        End Using
     End Sub
 End Module

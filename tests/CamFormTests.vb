@@ -1,0 +1,175 @@
+Imports System.ComponentModel
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' The camera settings window (frmCamForm) with its pan/tilt, video server and web video parts, run
+''' on camera 0 as frmMain sets one up.
+''' </summary>
+Public Class CamFormTests
+    Implements IDisposable
+
+    Private Shared tpdone As Boolean = False
+    Private ReadOnly dialogs As New Dialogs("Yes")
+    Private form As frmCamForm
+
+    Public Sub New()
+        StartUpSteps()
+        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
+        If Not tpdone Then frmMain.init_tp_devices()
+        tpdone = True
+    End Sub
+
+    ''' <summary>Camera 0 on device, as a configured camera of the main window.</summary>
+    Private Sub NewCamera(ByVal device As String)
+        Dim dir As String = configdir() & "\cam" & device
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        fvcx(0) = New VideoCaptureForm
+        Assert.True(fvcx(0).setDevice(device, 0, 0))
+        WaitFor(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
+        Thread.Sleep(300)
+        configured(0).device = device
+        configured(0).fvcxnr = 0
+    End Sub
+
+    Private Sub OpenForm(ByVal device As String)
+        form = New frmCamForm(device, 0)
+        form.Show()
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
+        Dim until As Integer = Environment.TickCount + ms
+        Do
+            Try
+                If cond() Then Return True
+            Catch ex As NullReferenceException
+            End Try
+            Application.DoEvents()
+            Thread.Sleep(20)
+        Loop While Environment.TickCount < until
+        Return False
+    End Function
+
+    ''' <summary>Runs the form's own (private) handler for an event of sender.</summary>
+    Private Shared Sub Handler(ByVal target As Object, ByVal name As String, ByVal sender As Object, Optional ByVal e As EventArgs = Nothing)
+        target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {sender, If(e, EventArgs.Empty)})
+    End Sub
+
+    ''' <summary>A click as the control gets it from the mouse.</summary>
+    Private Shared Sub Click(ByVal c As Control)
+        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A mouse press on box at (fx, fy) of its size; the handler reads the cursor position.</summary>
+    Private Shared Sub PressAt(ByVal box As Control, ByVal fx As Double, ByVal fy As Double)
+        Dim f As Form = box.FindForm
+        f.Location = New Point(0, 0)
+        Dim onscreen As Point = box.PointToScreen(New Point(0, 0))
+        Dim screen As Rectangle = Windows.Forms.Screen.PrimaryScreen.Bounds
+        f.Location = New Point(Math.Min(0, screen.Width - onscreen.X - box.Width), Math.Min(0, screen.Height - onscreen.Y - box.Height))
+        Application.DoEvents()
+        Cursor.Position = box.PointToScreen(New Point(CInt(box.Width * fx), CInt(box.Height * fy)))
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+    End Sub
+
+    Private Shared Function HeadAt(ByVal pan As Integer, ByVal tilt As Integer) As Boolean
+        Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
+        Return CamControl.LSBusy(h) = 0 AndAlso CamControl.LMReadPan(h) = pan AndAlso CamControl.LMReadTilt(h) = tilt AndAlso fvcx(0).ptzStatus() = "idle"
+    End Function
+
+    <Fact>
+    Public Sub SettingsOpenFromTheMainWindowAreUsedAndSaved()
+        NewCamera("Web Video")
+        FormMain = New frmMain
+        FormMain.currentcamnr = 0
+        Click(FormMain.ButtonDevice)
+        form = Application.OpenForms.OfType(Of frmCamForm).Single
+
+        Dim size As String = CStr(form.ComboBoxVoutputsize.Items(form.ComboBoxVoutputsize.Items.Count - 1))
+        form.ComboBoxVoutputsize.SelectedItem = size
+        form.FrameRate.Text = "0.5"
+        Handler(form, "framerate_leaving", form.FrameRate)
+        form.TextBoxName.Text = "Garden"
+        Handler(form, "TextBoxName_validate", form.TextBoxName, New CancelEventArgs)
+        form.HScrollBarQuality.Value = 70
+        form.CheckBoxEnableHighres.Checked = True
+
+        Dim cam As VideoCaptureForm.camstruc = fvcx(0).cam_property
+        Assert.Equal(size, cam.outputsize)
+        Assert.Equal(2000.0, fvcx(0).TimerGrabFrame.Interval)
+        Assert.Equal(0.5, fvcx(0).vcx.CaptureRate)
+        Assert.Equal("Garden", fvcx(0).camName)
+        Assert.Equal(70, cam.videoquality)
+        Assert.True(cam.enablehighres)
+
+        Click(form.ButtonSaveDevices)
+        Dim saved As VideoCaptureForm.camstruc = Nothing
+        saved = CType(ReadConfig(saved, configdir() & "\camWeb Video\cam.xml", ""), VideoCaptureForm.camstruc)
+        Assert.Equal("Garden", saved.name)
+        Assert.Equal(0.5, saved.framerates)
+        Assert.Equal(size, saved.outputsize)
+
+        form.HScrollBarQuality.Value = 40
+        form.Close()
+        Assert.True(dialogs.WaitFor("Save settings?"))
+        saved = CType(ReadConfig(saved, configdir() & "\camWeb Video\cam.xml", ""), VideoCaptureForm.camstruc)
+        Assert.Equal(40, saved.videoquality)
+    End Sub
+
+    <Fact>
+    Public Sub PanTiltHeadFollowsClicksZoomsAndRestoresItsPosition()
+        NewCamera("TPZOnly")
+        OpenForm("TPZOnly")
+        form.ComboBoxSphere.SelectedItem = "Logitech PTZ-1"
+        form.CheckBoxSphere.Checked = True
+        Assert.True(fvcx(0).ptz_property.active)
+        Assert.True(WaitFor(Function() HeadAt(0, 0)))
+
+        PressAt(form.PictureBoxAim, 0.75, 0.25)
+        Assert.True(WaitFor(Function() HeadAt(50, 50)))
+        form.TabControl.SelectedTab = form.PTZ
+        Assert.True(WaitFor(Function() form.LabelHorizt.Text = " 50" AndAlso form.LabelVertt.Text = " 50"))
+        Using b As New Bitmap(200, 100), g As Graphics = Graphics.FromImage(b)
+            utils.DrawPTZRect(0, g, 200, 100, 6)
+            Assert.Equal(Color.Red.ToArgb, b.GetPixel(153, 25).ToArgb)
+            Assert.Equal(0, b.GetPixel(100, 50).ToArgb)
+        End Using
+
+        Click(form.ButtonSaveCamPos)
+        form.CheckBoxRestorePos.Checked = True
+        PressAt(form.PictureBoxAim, 0.5, 0.5)
+        Assert.True(WaitFor(Function() HeadAt(0, 0)))
+
+        form.CheckBoxDriverZoom.Checked = True
+        Click(form.ButtonZoomIn)
+        Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
+        Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 60))
+        Click(form.ButtonZoomOut)
+        Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 50))
+
+        form.CheckBoxSphere.Checked = False
+        Assert.False(fvcx(0).ptz_property.active)
+        form.CheckBoxSphere.Checked = True
+        Assert.True(WaitFor(Function() HeadAt(50, 50)))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            If form IsNot Nothing Then
+                fvcx(0).settingschanged = False
+                form.Close()
+                form.Dispose()
+            End If
+            If FormMain IsNot Nothing Then FormMain.Dispose()
+            FormMain = Nothing
+            fvcx(0).shutdown()
+            fvcx(0).Dispose()
+        Finally
+            fvcx(0) = Nothing
+            configured(0) = Nothing
+            dialogs.Dispose()
+        End Try
+    End Sub
+End Class
