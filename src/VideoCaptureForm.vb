@@ -1107,14 +1107,6 @@ Public Class VideoCaptureForm
                 Else
                     vserver_stop()
                 End If
-                If vcx.InvokeRequired Then
-                    If globals.debugactive Then globals.logger.write("VserverStart invoked")
-
-                    Dim d As New VserverStartCallback(AddressOf vserver_start)
-                    Me.Invoke(d)
-                Else
-                    vserver_start()
-                End If
                 statechanged = True
                 If vserver.vsondemand And vserver.vserverrunning And streamingclients = 0 And vserver.vsbroadcast = False Then
                     streamerstopctr += 1

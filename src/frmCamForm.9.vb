@@ -378,7 +378,7 @@ Partial Public Class frmCamForm
 
         Dim maxr As Decimal
         If sender Is FrameRate Then
-            If fvcx(CamIndex).cam_property.camdevice.StartsWith("http://") Then 'Network Camera devices
+            If fvcx(CamIndex).cam_property.camurl.StartsWith("http://") Then 'Network Camera devices
                 'Now that record is on a different timer ..it can stream at the rate it has available
                 maxr = 1
             Else

@@ -125,14 +125,6 @@ Namespace AxVIDEOCAPXLib
         Public Function GetProfileName(ByVal index As Integer) As String
             Return ""
         End Function
-        Public Function StartBroadcast(ByVal port As Integer, ByVal clients As Integer) As Integer
-            Return 1
-        End Function
-        Public Function StartBroadcastPush(ByVal url As String, ByVal user As String, ByVal password As String) As Integer
-            Return 1
-        End Function
-        Public Sub StopBroadcast()
-        End Sub
         Public Function UploadFrame(ByVal host As String, ByVal user As String, ByVal password As String, ByVal dir As String, ByVal file As String, ByVal port As Integer, ByVal quality As Integer) As Boolean
             Return False
         End Function
