@@ -12,10 +12,17 @@ Public Class CamFormTests
     Private Shared tpdone As Boolean = False
     Private ReadOnly dialogs As New Dialogs("Yes")
     Private form As frmCamForm
+    ' Program state the tests change, put back afterwards.
+    Private ReadOnly oldstartpath As String = startpath
+    Private ReadOnly oldmaxcams As Integer = maxcams
+    Private ReadOnly oldhooks As clsHooks = Hooks
+    Private ReadOnly olddevicelist As String() = devicelist
 
     Public Sub New()
         StartUpSteps()
         startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
+        maxcams = licenser.check_cam_licenses()
+        Hooks = New clsHooks
         If Not tpdone Then frmMain.init_tp_devices()
         tpdone = True
     End Sub
@@ -25,6 +32,7 @@ Public Class CamFormTests
         Dim dir As String = configdir() & "\cam" & device
         If Directory.Exists(dir) Then Directory.Delete(dir, True)
         fvcx(0) = New VideoCaptureForm
+        fvcx(0).getDeviceList(devicelist)
         Assert.True(fvcx(0).setDevice(device, 0, 0))
         WaitFor(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
         Thread.Sleep(300)
@@ -155,6 +163,76 @@ Public Class CamFormTests
         Assert.True(WaitFor(Function() HeadAt(50, 50)))
     End Sub
 
+    <Fact>
+    Public Sub WebVideoCameraTakesItsFramesFromTheUrl()
+        Dim served As New Bitmap(64, 48)
+        Using g As Graphics = Graphics.FromImage(served)
+            g.Clear(Color.Blue)
+        End Using
+        Dim jpeg As New MemoryStream
+        served.Save(jpeg, Imaging.ImageFormat.Jpeg)
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim server As New Net.HttpListener
+        server.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        server.Start()
+        server.BeginGetContext(AddressOf ServeJpeg, New Object() {server, jpeg.ToArray})
+        Try
+            NewCamera("Web Video")
+            OpenForm("Web Video")
+            Dim url As String = "http://127.0.0.1:" & port & "/snap.jpg"
+            form.BeginInvoke(Sub()
+                                 Dim dlg = Application.OpenForms.OfType(Of frmWebVideoURL).Single
+                                 dlg.TextBoxURL.Text = url
+                                 dlg.TextBoxUser.Text = "joe"
+                                 dlg.TextBoxPassword.Text = "secret"
+                                 dlg.ButtonOK.PerformClick()
+                             End Sub)
+            Click(form.ButtonURL)
+            Dim cam As VideoCaptureForm.camstruc = fvcx(0).cam_property
+            Assert.Equal({url, "joe", "secret"}, {cam.camurl, cam.camuser, cam.campw})
+            Assert.Equal("http://joe:secret@127.0.0.1:" & port & "/snap.jpg", fvcx(0).vcx.VideoSourceURL)
+            Assert.Equal(-2, fvcx(0).vcx.VideoDeviceIndex)
+
+            ' The close box leaves the settings as they were.
+            form.BeginInvoke(Sub() Application.OpenForms.OfType(Of frmWebVideoURL).Single.Close())
+            Click(form.ButtonURL)
+            Assert.Empty(Application.OpenForms.OfType(Of frmWebVideoURL))
+            Assert.Equal(url, fvcx(0).cam_property.camurl)
+
+            ' A network camera is limited to 1 frame per second.
+            form.FrameRate.Text = "2"
+            Handler(form, "framerate_leaving", form.FrameRate)
+            Assert.True(dialogs.WaitFor("Frame Rate"))
+
+            form.CheckBoxCam.Checked = True
+            Assert.True(WaitFor(Function() fvcx(0).getCurrentImage IsNot Nothing, 10000))
+            Using frame As New Bitmap(fvcx(0).getCurrentImage)
+                Dim c As Color = frame.GetPixel(frame.Width \ 2, frame.Height \ 2)
+                Assert.True(c.B > 200 AndAlso c.R < 50, c.ToString)
+            End Using
+        Finally
+            form.CheckBoxCam.Checked = False
+            server.Close()
+        End Try
+    End Sub
+
+    Private Shared Sub ServeJpeg(ByVal ar As IAsyncResult)
+        Dim state() As Object = CType(ar.AsyncState, Object())
+        Dim server As Net.HttpListener = CType(state(0), Net.HttpListener)
+        Try
+            Dim ctx As Net.HttpListenerContext = server.EndGetContext(ar)
+            server.BeginGetContext(AddressOf ServeJpeg, state)
+            Dim body() As Byte = CType(state(1), Byte())
+            ctx.Response.ContentType = "image/jpeg"
+            ctx.Response.OutputStream.Write(body, 0, body.Length)
+            ctx.Response.Close()
+        Catch ex As Exception
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
             If form IsNot Nothing Then
@@ -169,6 +247,10 @@ Public Class CamFormTests
         Finally
             fvcx(0) = Nothing
             configured(0) = Nothing
+            startpath = oldstartpath
+            maxcams = oldmaxcams
+            Hooks = oldhooks
+            devicelist = olddevicelist
             dialogs.Dispose()
         End Try
     End Sub
