@@ -27,18 +27,20 @@ Public Class CamFormTests
         tpdone = True
     End Sub
 
-    ''' <summary>Camera 0 on device, as a configured camera of the main window.</summary>
-    Private Sub NewCamera(ByVal device As String)
-        Dim dir As String = configdir() & "\cam" & device
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+    ''' <summary>Camera 0 on device (the first capture device for ""), as a configured camera of the main window.</summary>
+    Private Function NewCamera(ByVal device As String) As String
         fvcx(0) = New VideoCaptureForm
         fvcx(0).getDeviceList(devicelist)
+        If device = "" Then device = devicelist(0)
+        Dim dir As String = configdir() & "\cam" & device
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Assert.True(fvcx(0).setDevice(device, 0, 0))
         WaitFor(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
         Thread.Sleep(300)
         configured(0).device = device
         configured(0).fvcxnr = 0
-    End Sub
+        Return device
+    End Function
 
     Private Sub OpenForm(ByVal device As String)
         form = New frmCamForm(device, 0)
@@ -156,11 +158,70 @@ Public Class CamFormTests
         Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 60))
         Click(form.ButtonZoomOut)
         Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 50))
+        fvcx(0).ptzEnqueue("pos-50,-50,20", 0)
+        Assert.True(WaitFor(Function() HeadAt(50, -50) AndAlso CamControl.LMReadZoom(h) = 70))
 
         form.CheckBoxSphere.Checked = False
         Assert.False(fvcx(0).ptz_property.active)
         form.CheckBoxSphere.Checked = True
         Assert.True(WaitFor(Function() HeadAt(50, 50)))
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
+
+    Private Shared Function Logged(ByVal part As String) As Boolean
+        SyncLock ServerLogQueue.SyncRoot
+            Return ServerLogQueue.Cast(Of String).Any(Function(l) l.Contains(part))
+        End SyncLock
+    End Function
+
+    <Fact>
+    Public Sub VideoServerOptionsStartABroadcastThatCountsItsClients()
+        Dim device As String = NewCamera("")
+        OpenForm(device)
+        form.CheckBoxCam.Checked = True
+        Assert.True(WaitFor(Function() fvcx(0).cam_property.camrunning))
+        Dim port As Integer = FreePort()
+        form.BeginInvoke(Sub()
+                             Dim dlg = Application.OpenForms.OfType(Of frmVSOptions).Single
+                             dlg.TextBoxVserverPort.Text = port.ToString
+                             Handler(dlg, "TextBoxVserverPort_validate", dlg.TextBoxVserverPort, New CancelEventArgs)
+                             dlg.TextBoxMaxClients.Text = "1"
+                             Handler(dlg, "TextBoxMaxClients_Leave", dlg.TextBoxMaxClients)
+                             dlg.ComboBoxVprofile.SelectedIndex = 0
+                             dlg.ComboBoxAudio.SelectedIndex = 1
+                             dlg.ComboBoxAudioC.SelectedIndex = 0
+                             dlg.ButtonCancel.PerformClick()
+                         End Sub)
+        Click(form.ButtonConfigureVServer)
+        Dim vs As VideoCaptureForm.vserverstruc = fvcx(0).vserver_property
+        Assert.Equal({port.ToString, "1", CStr(fvcx(0).vcx.GetProfileName(0))}, {vs.vport, vs.vclients, vs.vprofile})
+        Assert.Equal({0, 0}, {vs.vaudiodevice, vs.vaudiochannel})
+
+        Assert.True(WaitFor(Function() form.CheckBoxVserver.Enabled))
+        form.CheckBoxVserver.Checked = True
+        Assert.True(fvcx(0).vserver_property.vserverrunning)
+        Assert.False(form.ButtonRecording.Enabled)
+        Using viewer As New Net.Sockets.TcpClient("127.0.0.1", port)
+            Assert.True(WaitFor(Function() Logged("requested videostream " & device & ": 1 client active")))
+            Using second As New Net.Sockets.TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 5000}
+                Assert.Equal(0, second.GetStream.Read(New Byte(0) {}, 0, 1))
+            End Using
+            Assert.False(Logged("2 clients"))
+        End Using
+        Assert.True(WaitFor(Function() Logged("ended videostream " & device & ": video server idle")))
+
+        form.CheckBoxVserver.Checked = False
+        Assert.True(WaitFor(Function() Not fvcx(0).vserver_property.vserverrunning))
+        Dim again As New Net.Sockets.TcpListener(Net.IPAddress.Any, port)
+        again.Start()
+        again.Stop()
+        Assert.False(fvcx(0).vserver_property.active)
     End Sub
 
     <Fact>
@@ -171,10 +232,7 @@ Public Class CamFormTests
         End Using
         Dim jpeg As New MemoryStream
         served.Save(jpeg, Imaging.ImageFormat.Jpeg)
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Dim port As Integer = FreePort()
         Dim server As New Net.HttpListener
         server.Prefixes.Add("http://127.0.0.1:" & port & "/")
         server.Start()
