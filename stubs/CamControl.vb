@@ -4,7 +4,7 @@
 ' keeps the head busy (LSBusy > 0) for a moment that grows with the distance. No TrackerPod is
 ' attached, so the TP enumeration finds nothing and TPOpen fails.
 Public Class CamControl
-    ' The device path, as the driver writes it into the caller's buffer, ended by a NUL.
+    ' The device path the driver reports.
     Public Const HeadPath As String = "\\?\usb#vid_046d&pid_08b5#5&2b7c1a0&0&2#{a5dcbf10-6530-11d2-901f-00c04fb951ed}"
     Public Const PanMin As Integer = -100
     Public Const PanMax As Integer = 100
@@ -28,12 +28,10 @@ Public Class CamControl
         Return 1
     End Function
 
-    ''' <summary>Writes the path of device index into path like a C buffer; returns its length, 0 for no device.</summary>
+    ''' <summary>Writes the path of device index over the start of the buffer path (the rest of it stays); returns its length, 0 for no device.</summary>
     Public Shared Function GetDevPath(ByVal index As Integer, ByRef path As String) As Integer
         If index <> 0 Then Return 0
-        Dim buffer As String = HeadPath & Chr(0)
-        If path IsNot Nothing AndAlso path.Length > buffer.Length Then buffer &= path.Substring(buffer.Length)
-        path = buffer
+        If path IsNot Nothing AndAlso path.Length > HeadPath.Length Then path = HeadPath & path.Substring(HeadPath.Length) Else path = HeadPath
         Return HeadPath.Length
     End Function
 
@@ -47,11 +45,9 @@ Public Class CamControl
         Return 0
     End Function
 
-    ''' <summary>Opens the head when device names its path (padding after the NUL is ignored); returns the handle or 0.</summary>
+    ''' <summary>Opens the head when device names its path (padding is ignored); returns the handle or 0.</summary>
     Public Shared Function OpenDevice(ByVal device As String) As Integer
         If device Is Nothing Then Return 0
-        Dim i As Integer = device.IndexOf(Chr(0))
-        If i > -1 Then device = device.Substring(0, i)
         If Not String.Equals(device.Trim, HeadPath, StringComparison.OrdinalIgnoreCase) Then Return 0
         SyncLock headlock
             If handle = 0 Then

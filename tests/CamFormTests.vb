@@ -28,12 +28,12 @@ Public Class CamFormTests
     End Sub
 
     ''' <summary>Camera 0 on device (the first capture device for ""), as a configured camera of the main window.</summary>
-    Private Function NewCamera(ByVal device As String) As String
+    Private Function NewCamera(ByVal device As String, Optional ByVal fresh As Boolean = True) As String
         fvcx(0) = New VideoCaptureForm
         fvcx(0).getDeviceList(devicelist)
         If device = "" Then device = devicelist(0)
         Dim dir As String = configdir() & "\cam" & device
-        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        If fresh AndAlso Directory.Exists(dir) Then Directory.Delete(dir, True)
         Assert.True(fvcx(0).setDevice(device, 0, 0))
         WaitFor(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
         Thread.Sleep(300)
@@ -74,14 +74,23 @@ Public Class CamFormTests
 
     ''' <summary>A mouse press on box at (fx, fy) of its size; the handler reads the cursor position.</summary>
     Private Shared Sub PressAt(ByVal box As Control, ByVal fx As Double, ByVal fy As Double)
-        Dim f As Form = box.FindForm
-        f.Location = New Point(0, 0)
-        Dim onscreen As Point = box.PointToScreen(New Point(0, 0))
+        Dim pt As New Point(CInt(box.Width * fx), CInt(box.Height * fy))
         Dim screen As Rectangle = Windows.Forms.Screen.PrimaryScreen.Bounds
-        f.Location = New Point(Math.Min(0, screen.Width - onscreen.X - box.Width), Math.Min(0, screen.Height - onscreen.Y - box.Height))
-        Application.DoEvents()
-        Cursor.Position = box.PointToScreen(New Point(CInt(box.Width * fx), CInt(box.Height * fy)))
+        Dim target As Point = box.PointToScreen(pt)
+        If Not screen.Contains(target) Then
+            Dim f As Form = box.FindForm
+            f.Location = New Point(f.Left - Math.Max(0, target.X - screen.Width + box.Width), f.Top - Math.Max(0, target.Y - screen.Height + box.Height))
+        End If
+        Assert.True(WaitFor(Function()
+                                Cursor.Position = box.PointToScreen(pt)
+                                Return box.PointToClient(Cursor.Position) = pt
+                            End Function))
         GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, {New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)})
+    End Sub
+
+    Private Shared Sub AssertHead(ByVal at As Func(Of Boolean))
+        Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
+        Assert.True(WaitFor(at), "head at " & CamControl.LMReadPan(h) & "," & CamControl.LMReadTilt(h) & " zoom " & CamControl.LMReadZoom(h) & " " & fvcx(0).ptzStatus())
     End Sub
 
     Private Shared Function HeadAt(ByVal pan As Integer, ByVal tilt As Integer) As Boolean
@@ -135,10 +144,10 @@ Public Class CamFormTests
         form.ComboBoxSphere.SelectedItem = "Logitech PTZ-1"
         form.CheckBoxSphere.Checked = True
         Assert.True(fvcx(0).ptz_property.active)
-        Assert.True(WaitFor(Function() HeadAt(0, 0)))
+        AssertHead(Function() HeadAt(0, 0))
 
         PressAt(form.PictureBoxAim, 0.75, 0.25)
-        Assert.True(WaitFor(Function() HeadAt(50, 50)))
+        AssertHead(Function() HeadAt(50, 50))
         form.TabControl.SelectedTab = form.PTZ
         Assert.True(WaitFor(Function() form.LabelHorizt.Text = " 50" AndAlso form.LabelVertt.Text = " 50"))
         Using b As New Bitmap(200, 100), g As Graphics = Graphics.FromImage(b)
@@ -149,22 +158,27 @@ Public Class CamFormTests
 
         Click(form.ButtonSaveCamPos)
         form.CheckBoxRestorePos.Checked = True
+        Click(form.ButtonSave)
         PressAt(form.PictureBoxAim, 0.5, 0.5)
-        Assert.True(WaitFor(Function() HeadAt(0, 0)))
+        AssertHead(Function() HeadAt(0, 0))
 
         form.CheckBoxDriverZoom.Checked = True
         Click(form.ButtonZoomIn)
         Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
-        Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 60))
+        AssertHead(Function() CamControl.LMReadZoom(h) = 60)
         Click(form.ButtonZoomOut)
-        Assert.True(WaitFor(Function() CamControl.LMReadZoom(h) = 50))
+        AssertHead(Function() CamControl.LMReadZoom(h) = 50)
         fvcx(0).ptzEnqueue("pos-50,-50,20", 0)
-        Assert.True(WaitFor(Function() HeadAt(50, -50) AndAlso CamControl.LMReadZoom(h) = 70))
+        AssertHead(Function() HeadAt(50, -50) AndAlso CamControl.LMReadZoom(h) = 70)
 
-        form.CheckBoxSphere.Checked = False
+        ' The next start opens the head and moves it to the saved position.
+        form.Close()
+        form = Nothing
+        fvcx(0).shutdown()
         Assert.False(fvcx(0).ptz_property.active)
-        form.CheckBoxSphere.Checked = True
-        Assert.True(WaitFor(Function() HeadAt(50, 50)))
+        NewCamera("TPZOnly", False)
+        Assert.True(fvcx(0).ptz_property.active)
+        AssertHead(Function() HeadAt(50, 50))
     End Sub
 
     Private Shared Function FreePort() As Integer
