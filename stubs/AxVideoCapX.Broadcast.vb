@@ -28,7 +28,7 @@ Namespace AxVIDEOCAPXLib
                 t.Name = "VideoCapX broadcast " & port
                 t.Start()
                 Return 0
-            Catch ex As SocketException
+            Catch ex As Exception
                 Return 1
             End Try
         End Function
