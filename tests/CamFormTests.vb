@@ -17,12 +17,17 @@ Public Class CamFormTests
     Private ReadOnly oldmaxcams As Integer = maxcams
     Private ReadOnly oldhooks As clsHooks = Hooks
     Private ReadOnly olddevicelist As String() = devicelist
+    Private ReadOnly oldabort As Boolean = abort
+    Private ReadOnly oldformmain As frmMain = FormMain
+    Private ReadOnly oldconfigured As frmMain.camentry = configured(0)
+    Private mainwindow As frmMain
 
     Public Sub New()
         StartUpSteps()
         startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
         maxcams = licenser.check_cam_licenses()
         Hooks = New clsHooks
+        abort = False   ' as at a start; closing a main or chat window sets it
         If Not tpdone Then frmMain.init_tp_devices()
         tpdone = True
     End Sub
@@ -101,7 +106,8 @@ Public Class CamFormTests
     <Fact>
     Public Sub SettingsOpenFromTheMainWindowAreUsedAndSaved()
         NewCamera("Web Video")
-        FormMain = New frmMain
+        mainwindow = New frmMain
+        FormMain = mainwindow
         FormMain.currentcamnr = 0
         Click(FormMain.ButtonDevice)
         form = Application.OpenForms.OfType(Of frmCamForm).Single
@@ -312,17 +318,18 @@ Public Class CamFormTests
                 form.Close()
                 form.Dispose()
             End If
-            If FormMain IsNot Nothing Then FormMain.Dispose()
-            FormMain = Nothing
+            If mainwindow IsNot Nothing Then mainwindow.Dispose()
+            FormMain = oldformmain
             fvcx(0).shutdown()
             fvcx(0).Dispose()
         Finally
             fvcx(0) = Nothing
-            configured(0) = Nothing
+            configured(0) = oldconfigured
             startpath = oldstartpath
             maxcams = oldmaxcams
             Hooks = oldhooks
             devicelist = olddevicelist
+            abort = oldabort
             dialogs.Dispose()
         End Try
     End Sub
