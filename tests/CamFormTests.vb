@@ -112,7 +112,7 @@ Public Class CamFormTests
         Click(FormMain.ButtonDevice)
         form = Application.OpenForms.OfType(Of frmCamForm).Single
 
-        Dim size As String = CStr(form.ComboBoxVoutputsize.Items(form.ComboBoxVoutputsize.Items.Count - 1))
+        Dim size As String = form.ComboBoxVoutputsize.Items.Cast(Of String).First(Function(x) x <> fvcx(0).cam_property.outputsize)
         form.ComboBoxVoutputsize.SelectedItem = size
         form.FrameRate.Text = "0.5"
         Handler(form, "framerate_leaving", form.FrameRate)
@@ -182,6 +182,7 @@ Public Class CamFormTests
         form = Nothing
         fvcx(0).shutdown()
         Assert.False(fvcx(0).ptz_property.active)
+        fvcx(0).Dispose()
         NewCamera("TPZOnly", False)
         Assert.True(fvcx(0).ptz_property.active)
         AssertHead(Function() HeadAt(50, 50))
