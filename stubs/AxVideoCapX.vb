@@ -241,12 +241,6 @@ Namespace AxVIDEOCAPXLib
         Public Function GetProfileName(ByVal index As Integer) As String
             Return If(index >= 0 AndAlso index < profilenames.Length, "Windows Media Video " & WMTVersion & " " & profilenames(index), "")
         End Function
-        Public Function UploadFrame(ByVal host As String, ByVal user As String, ByVal password As String, ByVal dir As String, ByVal file As String, ByVal port As Integer, ByVal quality As Integer) As Boolean
-            Return False
-        End Function
-        Public Function GetCapFileSize() As Long
-            Return 0
-        End Function
         Public Sub ShowVideoSourceDlg()
         End Sub
         Public Sub ShowVideoFormatDlg()
