@@ -241,14 +241,6 @@ Namespace AxVIDEOCAPXLib
         Public Function GetProfileName(ByVal index As Integer) As String
             Return If(index >= 0 AndAlso index < profilenames.Length, "Windows Media Video " & WMTVersion & " " & profilenames(index), "")
         End Function
-        Public Function StartBroadcast(ByVal port As Integer, ByVal clients As Integer) As Integer
-            Return 1
-        End Function
-        Public Function StartBroadcastPush(ByVal url As String, ByVal user As String, ByVal password As String) As Integer
-            Return 1
-        End Function
-        Public Sub StopBroadcast()
-        End Sub
         Public Sub ShowVideoSourceDlg()
         End Sub
         Public Sub ShowVideoFormatDlg()
