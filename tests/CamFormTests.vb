@@ -324,6 +324,8 @@ Public Class CamFormTests
             fvcx(0).shutdown()
             fvcx(0).Dispose()
         Finally
+            ' The settings the test saved for its device, which another class's new camera would read.
+            If configured(0).device > "" AndAlso Directory.Exists(configdir() & "\cam" & configured(0).device) Then Directory.Delete(configdir() & "\cam" & configured(0).device, True)
             fvcx(0) = Nothing
             configured(0) = oldconfigured
             startpath = oldstartpath

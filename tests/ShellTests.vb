@@ -24,7 +24,12 @@ Public Class ShellTests
     Private ReadOnly savedstarted As Boolean = started
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If current IsNot Nothing Then CloseMain(current)
+        ' A test that failed leaves its window open: closing it validates the focused box, which may ask.
+        If current IsNot Nothing Then
+            Using d As New Dialogs("OK")
+                CloseMain(current)
+            End Using
+        End If
         If savedfile Is Nothing Then File.Delete(configfile) Else File.WriteAllBytes(configfile, savedfile)
         config = saved
         startpath = savedpath
@@ -201,6 +206,8 @@ Public Class ShellTests
             SaveTestConfig()
             Dim f As frmMain = StartMain()
             Dim device As String = devicelist(0)
+            ' A new camera: no settings saved for this device before (another test may have left some).
+            If Directory.Exists(configdir() & "\cam" & device) Then Directory.Delete(configdir() & "\cam" & device, True)
             ' The add window is answered from the main window's message loop while it waits.
             f.BeginInvoke(New MethodInvoker(Sub()
                                                 Dim a As frmAddFvcx = Application.OpenForms.OfType(Of frmAddFvcx).First

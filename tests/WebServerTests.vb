@@ -9,7 +9,22 @@ Imports System.Threading
 ''' The built-in web server (area E), started as the main window starts it and asked over loopback.
 ''' </summary>
 Public Class WebServerTests
-    Implements IDisposable
+    Implements IDisposable, IClassFixture(Of WebServerTests.MainWindowCloser)
+
+    ''' <summary>Closes the main window the tests share when the class is done, so that its timers
+    ''' and handlers don't act on the next class's cameras; clears the abort that disposing sets.</summary>
+    Public Class MainWindowCloser
+        Implements IDisposable
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If main Is Nothing Then Exit Sub
+            Using d As New Dialogs("OK")
+                main.Dispose()
+            End Using
+            If FormMain Is main Then FormMain = Nothing
+            main = Nothing
+            abort = False
+        End Sub
+    End Class
 
     Private Shared main As frmMain
     Private ReadOnly saved As frmMain.configstruc
