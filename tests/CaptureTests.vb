@@ -18,12 +18,16 @@ Public Class CaptureTests
     Private ReadOnly oldmaxcams As Integer = maxcams
     Private ReadOnly oldhooks As clsHooks = Hooks
     Private ReadOnly olddevicelist As String() = devicelist
+    Private ReadOnly oldmyinitdone As Boolean = myinitdone
 
     Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
 
     ''' <summary>Camera 0 on a generated device, or on a URL camera when url is given.</summary>
     Private Function StartCamera(ByVal url As String, ByVal change As CamChange) As VideoCaptureForm
         StartUpSteps()
+        ' No main window here: the frame timer waits for its init (a main window of another test
+        ' sets it), so only the test steps the frames.
+        myinitdone = False
         startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"   ' the program folder: the test's output folder
         Hooks = New clsHooks
         maxcams = licenser.check_cam_licenses()
@@ -64,6 +68,7 @@ Public Class CaptureTests
         maxcams = oldmaxcams
         Hooks = oldhooks
         devicelist = olddevicelist
+        myinitdone = oldmyinitdone
         d.Dispose()
     End Sub
 
