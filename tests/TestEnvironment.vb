@@ -18,6 +18,7 @@ Public Module TestEnvironment
     ''' <summary>The steps RunApplication takes after its checks, up to set_config.</summary>
     Public Sub StartUpSteps()
         UseOwnConfigFolder()
+        abort = False   ' as at a start; disposing a main window sets it
         ServerLogQueue = New Queue
         logger = New Log
         frmMain.init_config()

@@ -257,7 +257,9 @@ Public Class WebServerTests
         Assert.Equal(404, Fetch("/missing.html").Status)
         Assert.NotEqual(200, Fetch("/../config.xml").Status)
         Assert.Equal("127.0.0.1", caller_address)
-        Assert.Contains(ServerLogQueue.ToArray.Cast(Of String), Function(l) l.Contains("127.0.0.1 GET /page.html HTTP/1.0"))
+        ' The line waits in the queue until the window's timer moves it into the window's log.
+        Dim queued As String() = ServerLogQueue.ToArray.Cast(Of String).ToArray
+        Assert.Contains("127.0.0.1 GET /page.html HTTP/1.0", String.Join(vbLf, queued) & vbLf & ServerLog.Text)
         Assert.Contains("""GET /page.html HTTP/1.0"" 200 30", File.ReadAllText(config.LogFile))
 
         config.AllowCache = True
