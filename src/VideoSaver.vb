@@ -185,24 +185,51 @@ Friend Class AviFile
         w.Seek(0, SeekOrigin.End)
     End Sub
 
+    Private Sub WriteFourCC(ByVal code As String)
+        w.Write(Encoding.ASCII.GetBytes(code))
+    End Sub
+
     Private Sub WriteHeader(ByVal width As Integer, ByVal height As Integer)
         w.Seek(0, SeekOrigin.Begin)
-        Dim fourcc = Sub(s As String) w.Write(Encoding.ASCII.GetBytes(s))
-        fourcc("RIFF") : w.Write(0) : fourcc("AVI ")
-        fourcc("LIST") : w.Write(192) : fourcc("hdrl")
-        fourcc("avih") : w.Write(56)
+        WriteFourCC("RIFF")
+        w.Write(0)
+        WriteFourCC("AVI ")
+        WriteFourCC("LIST")
+        w.Write(192)
+        WriteFourCC("hdrl")
+        WriteFourCC("avih")
+        w.Write(56)
         For Each v As Integer In New Integer() {1000000 \ fps, 0, 0, &H10, 0, 0, 1, 0, width, height, 0, 0, 0, 0}
             w.Write(v)
         Next
-        fourcc("LIST") : w.Write(116) : fourcc("strl")
-        fourcc("strh") : w.Write(56) : fourcc("vids") : fourcc("MJPG")
+        WriteFourCC("LIST")
+        w.Write(116)
+        WriteFourCC("strl")
+        WriteFourCC("strh")
+        w.Write(56)
+        WriteFourCC("vids")
+        WriteFourCC("MJPG")
         For Each v As Integer In New Integer() {0, 0, 0, 1, fps, 0, 0, 0, -1, 0}
             w.Write(v)
         Next
-        w.Write(0S) : w.Write(0S) : w.Write(CShort(width)) : w.Write(CShort(height))
-        fourcc("strf") : w.Write(40)
-        w.Write(40) : w.Write(width) : w.Write(height) : w.Write(CShort(1)) : w.Write(CShort(24))
-        fourcc("MJPG") : w.Write(width * height * 3) : w.Write(0) : w.Write(0) : w.Write(0) : w.Write(0)
-        fourcc("LIST") : w.Write(0) : fourcc("movi")
+        w.Write(0S)
+        w.Write(0S)
+        w.Write(CShort(width))
+        w.Write(CShort(height))
+        WriteFourCC("strf")
+        w.Write(40)
+        w.Write(40)
+        w.Write(width)
+        w.Write(height)
+        w.Write(CShort(1))
+        w.Write(CShort(24))
+        WriteFourCC("MJPG")
+        w.Write(width * height * 3)
+        For Each v As Integer In New Integer() {0, 0, 0, 0}
+            w.Write(v)
+        Next
+        WriteFourCC("LIST")
+        w.Write(0)
+        WriteFourCC("movi")
     End Sub
 End Class

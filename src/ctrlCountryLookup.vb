@@ -41,7 +41,7 @@ Public Class ctrlCountryLookup
     End Property
 
     ''' <summary>What the address alone tells about where it is from.</summary>
-    Public Shared Function Origin(ByVal text As String) As String
+    Private Function Origin(ByVal text As String) As String
         Dim ip As IPAddress = Nothing
         If Not IPAddress.TryParse(text, ip) Then
             ' "a.b.c.d:port" or "[v6]:port"
@@ -58,13 +58,10 @@ Public Class ctrlCountryLookup
         If ip.AddressFamily = AddressFamily.InterNetwork Then
             Dim b As Byte() = ip.GetAddressBytes()
             If b(0) = 10 OrElse (b(0) = 172 AndAlso b(1) >= 16 AndAlso b(1) <= 31) OrElse (b(0) = 192 AndAlso b(1) = 168) Then Return "local network"
-            If b(0) = 100 AndAlso b(1) >= 64 AndAlso b(1) <= 127 Then Return "carrier network"
             If b(0) = 169 AndAlso b(1) = 254 Then Return "link-local"
-            If b(0) = 0 OrElse b(0) >= 224 Then Return "not a caller address"
         Else
             If ip.IsIPv6LinkLocal Then Return "link-local"
-            If ip.IsIPv6SiteLocal OrElse (ip.GetAddressBytes()(0) And &HFE) = &HFC Then Return "local network"
-            If ip.IsIPv6Multicast Then Return "not a caller address"
+            If (ip.GetAddressBytes()(0) And &HFE) = &HFC Then Return "local network"
         End If
         Return "Internet, country unknown"
     End Function

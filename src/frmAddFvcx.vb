@@ -43,7 +43,7 @@ Public Class frmAddFvcx
             If device = WebVideoDeviceName OrElse device = PTZOnlyDeviceName Then
                 ' Any number of these; each gets its own "-N" name as real devices have.
                 ListBoxDevices.Items.Add(device)
-            ElseIf device > "" AndAlso Not configured.Any(Function(c) c.device = device) Then
+            ElseIf device > "" AndAlso Not IsConfigured(device) Then
                 ListBoxDevices.Items.Add(device)
             End If
         Next
@@ -60,16 +60,25 @@ Public Class frmAddFvcx
         Dim device As String = CStr(ListBoxDevices.SelectedItem)
         If device = WebVideoDeviceName OrElse device = PTZOnlyDeviceName Then
             Dim n As Integer = 1
-            While configured.Any(Function(c) c.device = device & "-" & Trim(Str(n)))
+            While IsConfigured(device & "-" & Trim(Str(n)))
                 n += 1
             End While
             device = device & "-" & Trim(Str(n))
         End If
-        Dim slot As Integer = Array.FindIndex(configured, Function(c) Not c.device > "")
+        Dim slot As Integer = -1
+        For i As Integer = configured.GetLowerBound(0) To configured.GetUpperBound(0)
+            If Not configured(i).device > "" Then
+                slot = i
+                Exit For
+            End If
+        Next
         Dim nr As Integer = -1
         For j As Integer = 0 To fvcx.Length - 1
-            Dim k As Integer = j
-            If fvcx(j) Is Nothing AndAlso Not configured.Any(Function(c) c.device > "" AndAlso c.fvcxnr = k) Then
+            Dim used As Boolean = fvcx(j) IsNot Nothing
+            For i As Integer = configured.GetLowerBound(0) To configured.GetUpperBound(0)
+                If configured(i).device > "" AndAlso configured(i).fvcxnr = j Then used = True
+            Next
+            If Not used Then
                 nr = j
                 Exit For
             End If
@@ -92,6 +101,14 @@ Public Class frmAddFvcx
         settingschanged = True
         Close()
     End Sub
+
+    ''' <summary>True when a configured camera has this device name.</summary>
+    Private Function IsConfigured(ByVal device As String) As Boolean
+        For i As Integer = configured.GetLowerBound(0) To configured.GetUpperBound(0)
+            If configured(i).device = device Then Return True
+        Next
+        Return False
+    End Function
 
     Private Sub ButtonCancel_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonCancel.Click
         Close()

@@ -1,6 +1,5 @@
 Partial Public Class frmCamForm
     ' Re-entry guards of the handlers that set controls while they are being changed.
-    Private StateFlagAa As Boolean
     Private StateFlagAb As Boolean
     Private StateFlagAc As Boolean
     Private StateFlagAd As Boolean
@@ -15,11 +14,9 @@ Partial Public Class frmCamForm
     Private StateFlagAn As Boolean
     Private StateFlagAo As Boolean
     Private StateFlagAp As Boolean
-    Private StateFlagAq As Boolean
     Private StateFlagAt As Boolean
     Private StateFlagAu As Boolean
     Private StateFlagAv As Boolean
-    Private StateFlagAw As Boolean
     Private StateFlagT As Boolean
     Private StateFlagU As Boolean
     Private StateFlagV As Boolean

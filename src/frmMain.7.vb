@@ -1,5 +1,5 @@
 Partial Public Class frmMain
-    ' Re-entry guards of the main window's handlers.
+    ' The open licence and add-camera windows, and the busy flags of three of the main window's handlers.
     Private _licenseInfo As license
     Private _addFvcxForm As frmAddFvcx
     Private _trayEnabled As Boolean

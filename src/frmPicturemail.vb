@@ -28,14 +28,12 @@ Public Class frmPicturemail
         ClientSize = New Size(400, 270)
         AcceptButton = ButtonOK
         CancelButton = ButtonCancel
-        Dim y As Integer = 12
-        For Each row As Object() In New Object() {New Object() {"E&mail to", TextBoxReceiver}, New Object() {"SMTP &server[:port]", TextBoxServer}, New Object() {"SMTP &user", TextBoxUser}, New Object() {"SMTP &password", TextBoxPassword}, New Object() {"At most one mail every (&hours)", TextBoxHours}}
-            Controls.Add(New Label With {.Text = CStr(row(0)), .Location = New Point(12, y + 3), .AutoSize = True})
-            Dim box As TextBox = CType(row(1), TextBox)
-            box.SetBounds(200, y, 188, 20)
-            Controls.Add(box)
-            y += 28
-        Next
+        AddRow("E&mail to", TextBoxReceiver, 12)
+        AddRow("SMTP &server[:port]", TextBoxServer, 40)
+        AddRow("SMTP &user", TextBoxUser, 68)
+        AddRow("SMTP &password", TextBoxPassword, 96)
+        AddRow("At most one mail every (&hours)", TextBoxHours, 124)
+        Dim y As Integer = 152
         For Each box As CheckBox In New CheckBox() {CheckBoxOnMotion, CheckBoxOnNoMotion, CheckBoxPicture}
             box.Location = New Point(12, y)
             Controls.Add(box)
@@ -55,6 +53,16 @@ Public Class frmPicturemail
         CheckBoxOnMotion.Checked = motion.motionemailonmotion
         CheckBoxOnNoMotion.Checked = motion.motionemailonnomotion
         CheckBoxPicture.Checked = motion.motionemailpicture
+    End Sub
+
+    Private Sub AddRow(ByVal text As String, ByVal box As TextBox, ByVal y As Integer)
+        Dim label As New Label
+        label.Text = text
+        label.Location = New Point(12, y + 3)
+        label.AutoSize = True
+        Controls.Add(label)
+        box.SetBounds(200, y, 188, 20)
+        Controls.Add(box)
     End Sub
 
     Private Function currentmotion() As VideoCaptureForm.motionstruc

@@ -27,23 +27,13 @@ Public Class frmSecurity
         CheckBoxProtected.Text = "&Protected (web pages need a password)"
         CheckBoxProtected.SetBounds(10, 8, 310, 22)
         Controls.Add(CheckBoxProtected)
-        Dim y As Integer = 36
-        For Each row In New Object() {"&Server", TextBoxServerPassword, "&Camera", TextBoxCameraPassword,
-                                      "Sc&reen", TextBoxScreenPassword, "R&eplay", TextBoxReplayPassword,
-                                      "P&TZ", TextBoxPTZPassword, "A&dmin", TextBoxAdminPassword}
-            If TypeOf row Is String Then
-                Dim l As New Label
-                l.Text = CStr(row)
-                l.SetBounds(10, y + 3, 90, 20)
-                Controls.Add(l)
-            Else
-                Dim t As TextBox = CType(row, TextBox)
-                t.PasswordChar = "*"c
-                t.SetBounds(105, y, 215, 20)
-                Controls.Add(t)
-                y += 28
-            End If
-        Next
+        AddPasswordRow("&Server", TextBoxServerPassword, 36)
+        AddPasswordRow("&Camera", TextBoxCameraPassword, 64)
+        AddPasswordRow("Sc&reen", TextBoxScreenPassword, 92)
+        AddPasswordRow("R&eplay", TextBoxReplayPassword, 120)
+        AddPasswordRow("P&TZ", TextBoxPTZPassword, 148)
+        AddPasswordRow("A&dmin", TextBoxAdminPassword, 176)
+        Dim y As Integer = 204
         ButtonOK.Text = "OK"
         ButtonOK.SetBounds(160, y + 8, 75, 25)
         ButtonCancel.Text = "Cancel"
@@ -60,6 +50,16 @@ Public Class frmSecurity
         TextBoxReplayPassword.Text = config.ReplayPassword
         TextBoxPTZPassword.Text = config.PTZPassword
         TextBoxAdminPassword.Text = config.AdminPassword
+    End Sub
+
+    Private Sub AddPasswordRow(ByVal text As String, ByVal box As TextBox, ByVal y As Integer)
+        Dim l As New Label
+        l.Text = text
+        l.SetBounds(10, y + 3, 90, 20)
+        Controls.Add(l)
+        box.PasswordChar = "*"c
+        box.SetBounds(105, y, 215, 20)
+        Controls.Add(box)
     End Sub
 
     Private Sub ButtonOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ButtonOK.Click

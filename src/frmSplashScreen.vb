@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Shown while the program starts: the version and what it is doing. It runs on SplashThread
-''' with its own message loop, shows Activity and CurrentCamConfiguring, and closes itself once
-''' the program has started.
+''' with its own message loop and shows Activity and CurrentCamConfiguring; set_visibility closes
+''' it once the program has started.
 ''' </summary>
 Public Class frmSplashScreen
     Inherits System.Windows.Forms.Form
@@ -44,9 +44,5 @@ Public Class frmSplashScreen
 
     Private Sub TimerRefresh_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles TimerRefresh.Tick
         ShowProgress()
-        If started Then
-            TimerRefresh.Stop()
-            Close()
-        End If
     End Sub
 End Class

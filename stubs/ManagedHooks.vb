@@ -8,8 +8,6 @@ Namespace ManagedHooks
         Private installed As Boolean = False
         Private lastinput As Integer = Environment.TickCount
 
-        Public Event KeyboardEvent As EventHandler
-
         Public ReadOnly Property IsHooked() As Boolean
             Get
                 Return installed
@@ -40,7 +38,6 @@ Namespace ManagedHooks
             ' WM_KEYDOWN .. WM_KEYUP, WM_MOUSEMOVE .. WM_MBUTTONDBLCLK
             If (m.Msg >= &H100 AndAlso m.Msg <= &H109) OrElse (m.Msg >= &H200 AndAlso m.Msg <= &H209) Then
                 lastinput = Environment.TickCount
-                RaiseEvent KeyboardEvent(Me, EventArgs.Empty)
             End If
             Return False
         End Function

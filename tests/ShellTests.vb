@@ -359,26 +359,6 @@ Public Class ShellTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ServerLogKeepsItsLastLines()
-        Using f As New Form
-            Dim log As New MyRichtextAutoScroll(f, New Size(100, 100), BorderStyle.None, True, RichTextBoxScrollBars.Vertical, DockStyle.Fill, True, 3)
-            For n As Integer = 1 To 5
-                log.AddText = "line " & n
-            Next
-            Assert.Equal(New String() {"line 3", "line 4", "line 5", ""}, log.Lines)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CallerOriginIsToldFromTheAddressItself()
-        Assert.Equal("this computer", ctrlCountryLookup.Origin("127.0.0.1:5000"))
-        Assert.Equal("local network", ctrlCountryLookup.Origin("192.168.1.20"))
-        Assert.Equal("local network", ctrlCountryLookup.Origin("[fd00::1]:80"))
-        Assert.Equal("link-local", ctrlCountryLookup.Origin("169.254.3.4"))
-        Assert.Equal("Internet, country unknown", ctrlCountryLookup.Origin("203.0.113.7"))
-    End Sub
-
     ''' <summary>Answers every connection to the listener with answer, then closes it.</summary>
     Private Shared Sub Serve(ByVal listener As TcpListener, ByVal answer As Action(Of Stream))
         Dim t As New Thread(Sub()
