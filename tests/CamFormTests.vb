@@ -12,22 +12,12 @@ Public Class CamFormTests
     Private Shared tpdone As Boolean = False
     Private ReadOnly dialogs As New Dialogs("Yes")
     Private form As frmCamForm
-    ' Program state the tests change, put back afterwards.
-    Private ReadOnly oldstartpath As String = startpath
-    Private ReadOnly oldmaxcams As Integer = maxcams
-    Private ReadOnly oldhooks As clsHooks = Hooks
-    Private ReadOnly olddevicelist As String() = devicelist
-    Private ReadOnly oldabort As Boolean = abort
-    Private ReadOnly oldformmain As frmMain = FormMain
+    Private ReadOnly savedState As New SavedState
     Private ReadOnly oldconfigured As frmMain.camentry = configured(0)
     Private mainwindow As frmMain
 
     Public Sub New()
         StartUpSteps()
-        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
-        maxcams = licenser.check_cam_licenses()
-        Hooks = New clsHooks
-        abort = False   ' as at a start; closing a main or chat window sets it
         If Not tpdone Then frmMain.init_tp_devices()
         tpdone = True
     End Sub
@@ -40,7 +30,7 @@ Public Class CamFormTests
         Dim dir As String = configdir() & "\cam" & device
         If fresh AndAlso Directory.Exists(dir) Then Directory.Delete(dir, True)
         Assert.True(fvcx(0).setDevice(device, 0, 0))
-        WaitFor(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
+        WaitUntil(Function() fvcx(0).zoomer IsNot Nothing AndAlso fvcx(0).ptzStatus() = "idle")
         Thread.Sleep(300)
         configured(0).device = device
         configured(0).fvcxnr = 0
@@ -52,19 +42,6 @@ Public Class CamFormTests
         form.Show()
         Application.DoEvents()
     End Sub
-
-    Private Shared Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
-        Dim until As Integer = Environment.TickCount + ms
-        Do
-            Try
-                If cond() Then Return True
-            Catch ex As NullReferenceException
-            End Try
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop While Environment.TickCount < until
-        Return False
-    End Function
 
     ''' <summary>Runs the form's own (private) handler for an event of sender.</summary>
     Private Shared Sub Handler(ByVal target As Object, ByVal name As String, ByVal sender As Object, Optional ByVal e As EventArgs = Nothing)
@@ -86,7 +63,7 @@ Public Class CamFormTests
             Dim f As Form = box.FindForm
             f.Location = New Point(f.Left - Math.Max(0, target.X - screen.Width + box.Width), f.Top - Math.Max(0, target.Y - screen.Height + box.Height))
         End If
-        Assert.True(WaitFor(Function()
+        Assert.True(WaitUntil(Function()
                                 Cursor.Position = box.PointToScreen(pt)
                                 Return box.PointToClient(Cursor.Position) = pt
                             End Function))
@@ -95,7 +72,7 @@ Public Class CamFormTests
 
     Private Shared Sub AssertHead(ByVal at As Func(Of Boolean))
         Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
-        Assert.True(WaitFor(at), "head at " & CamControl.LMReadPan(h) & "," & CamControl.LMReadTilt(h) & " zoom " & CamControl.LMReadZoom(h) & " " & fvcx(0).ptzStatus())
+        Assert.True(WaitUntil(at), "head at " & CamControl.LMReadPan(h) & "," & CamControl.LMReadTilt(h) & " zoom " & CamControl.LMReadZoom(h) & " " & fvcx(0).ptzStatus())
     End Sub
 
     Private Shared Function HeadAt(ByVal pan As Integer, ByVal tilt As Integer) As Boolean
@@ -155,7 +132,7 @@ Public Class CamFormTests
         PressAt(form.PictureBoxAim, 0.75, 0.25)
         AssertHead(Function() HeadAt(50, 50))
         form.TabControl.SelectedTab = form.PTZ
-        Assert.True(WaitFor(Function() form.LabelHorizt.Text = " 50" AndAlso form.LabelVertt.Text = " 50"))
+        Assert.True(WaitUntil(Function() form.LabelHorizt.Text = " 50" AndAlso form.LabelVertt.Text = " 50"))
         Using b As New Bitmap(200, 100), g As Graphics = Graphics.FromImage(b)
             utils.DrawPTZRect(0, g, 200, 100, 6)
             Assert.Equal(Color.Red.ToArgb, b.GetPixel(153, 25).ToArgb)
@@ -188,25 +165,12 @@ Public Class CamFormTests
         AssertHead(Function() HeadAt(50, 50))
     End Sub
 
-    Private Shared Function FreePort() As Integer
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-    End Function
-
-    Private Shared Function Logged(ByVal part As String) As Boolean
-        SyncLock ServerLogQueue.SyncRoot
-            Return ServerLogQueue.Cast(Of String).Any(Function(l) l.Contains(part))
-        End SyncLock
-    End Function
-
     <Fact>
     Public Sub VideoServerOptionsStartABroadcastThatCountsItsClients()
         Dim device As String = NewCamera("")
         OpenForm(device)
         form.CheckBoxCam.Checked = True
-        Assert.True(WaitFor(Function() fvcx(0).cam_property.camrunning))
+        Assert.True(WaitUntil(Function() fvcx(0).cam_property.camrunning))
         Dim port As Integer = FreePort()
         form.BeginInvoke(Sub()
                              Dim dlg = Application.OpenForms.OfType(Of frmVSOptions).Single
@@ -224,21 +188,21 @@ Public Class CamFormTests
         Assert.Equal({port.ToString, "1", CStr(fvcx(0).vcx.GetProfileName(0))}, {vs.vport, vs.vclients, vs.vprofile})
         Assert.Equal({0, 0}, {vs.vaudiodevice, vs.vaudiochannel})
 
-        Assert.True(WaitFor(Function() form.CheckBoxVserver.Enabled))
+        Assert.True(WaitUntil(Function() form.CheckBoxVserver.Enabled))
         form.CheckBoxVserver.Checked = True
         Assert.True(fvcx(0).vserver_property.vserverrunning)
         Assert.False(form.ButtonRecording.Enabled)
         Using viewer As New Net.Sockets.TcpClient("127.0.0.1", port)
-            Assert.True(WaitFor(Function() Logged("requested videostream " & device & ": 1 client active")))
+            Assert.True(WaitUntil(Function() Logged("requested videostream " & device & ": 1 client active")))
             Using second As New Net.Sockets.TcpClient("127.0.0.1", port) With {.ReceiveTimeout = 5000}
                 Assert.Equal(0, second.GetStream.Read(New Byte(0) {}, 0, 1))
             End Using
             Assert.False(Logged("2 clients"))
         End Using
-        Assert.True(WaitFor(Function() Logged("ended videostream " & device & ": video server idle")))
+        Assert.True(WaitUntil(Function() Logged("ended videostream " & device & ": video server idle")))
 
         form.CheckBoxVserver.Checked = False
-        Assert.True(WaitFor(Function() Not fvcx(0).vserver_property.vserverrunning))
+        Assert.True(WaitUntil(Function() Not fvcx(0).vserver_property.vserverrunning))
         Dim again As New Net.Sockets.TcpListener(Net.IPAddress.Any, port)
         again.Start()
         again.Stop()
@@ -287,7 +251,7 @@ Public Class CamFormTests
             Assert.True(dialogs.WaitFor("Frame Rate"))
 
             form.CheckBoxCam.Checked = True
-            Assert.True(WaitFor(Function() fvcx(0).getCurrentImage IsNot Nothing, 10000))
+            Assert.True(WaitUntil(Function() fvcx(0).getCurrentImage IsNot Nothing, 10000))
             Using frame As New Bitmap(fvcx(0).getCurrentImage)
                 Dim c As Color = frame.GetPixel(frame.Width \ 2, frame.Height \ 2)
                 Assert.True(c.B > 200 AndAlso c.R < 50, c.ToString)
@@ -320,7 +284,6 @@ Public Class CamFormTests
                 form.Dispose()
             End If
             If mainwindow IsNot Nothing Then mainwindow.Dispose()
-            FormMain = oldformmain
             fvcx(0).shutdown()
             fvcx(0).Dispose()
         Finally
@@ -328,11 +291,7 @@ Public Class CamFormTests
             If configured(0).device > "" AndAlso Directory.Exists(configdir() & "\cam" & configured(0).device) Then Directory.Delete(configdir() & "\cam" & configured(0).device, True)
             fvcx(0) = Nothing
             configured(0) = oldconfigured
-            startpath = oldstartpath
-            maxcams = oldmaxcams
-            Hooks = oldhooks
-            devicelist = olddevicelist
-            abort = oldabort
+            savedState.Restore()
             dialogs.Dispose()
         End Try
     End Sub

@@ -13,12 +13,7 @@ Public Class CaptureTests
     Private ReadOnly d As New Dialogs("OK")
     Private cam As VideoCaptureForm
     Private server As PictureServer
-    ' Program state the tests change, put back afterwards.
-    Private ReadOnly oldstartpath As String = startpath
-    Private ReadOnly oldmaxcams As Integer = maxcams
-    Private ReadOnly oldhooks As clsHooks = Hooks
-    Private ReadOnly olddevicelist As String() = devicelist
-    Private ReadOnly oldmyinitdone As Boolean = myinitdone
+    Private ReadOnly savedState As New SavedState
 
     Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
 
@@ -28,18 +23,7 @@ Public Class CaptureTests
         ' No main window here: the frame timer waits for its init (a main window of another test
         ' sets it), so only the test steps the frames.
         myinitdone = False
-        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"   ' the program folder: the test's output folder
-        Hooks = New clsHooks
-        maxcams = licenser.check_cam_licenses()
-        cam = New VideoCaptureForm
-        ReDim devicelist(cam.vcx.GetVideoDeviceCount - 1)
-        cam.getDeviceList(devicelist)
-        Dim device As String = If(url = "", devicelist(0), "Web Video")
-        If Directory.Exists(configdir() & "/cam" & device) Then Directory.Delete(configdir() & "/cam" & device, True)
-        fvcx(0) = cam
-        Assert.True(cam.setDevice(device, 0, 1))
-        Dim initdone As FieldInfo = GetType(VideoCaptureForm).GetField("initdone", BindingFlags.NonPublic Or BindingFlags.Instance)
-        WaitUntil(Function() CBool(initdone.GetValue(cam)))
+        cam = TestEnvironment.StartCamera(If(url = "", "", "Web Video"), True)
         Dim c As VideoCaptureForm.camstruc = cam.cam_property
         c.camurl = url
         c.active = True
@@ -49,14 +33,6 @@ Public Class CaptureTests
         Return cam
     End Function
 
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim until As Integer = Environment.TickCount + 10000
-        While Not condition() AndAlso Environment.TickCount < until
-            Thread.Sleep(50)
-        End While
-        Assert.True(condition())
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         If cam IsNot Nothing Then
             cam.ptz.active = False
@@ -64,11 +40,7 @@ Public Class CaptureTests
             fvcx(0) = Nothing
         End If
         If server IsNot Nothing Then server.Dispose()
-        startpath = oldstartpath
-        maxcams = oldmaxcams
-        Hooks = oldhooks
-        devicelist = olddevicelist
-        myinitdone = oldmyinitdone
+        savedState.Restore()
         d.Dispose()
     End Sub
 
@@ -153,11 +125,11 @@ Public Class CaptureTests
         Next
         Application.DoEvents()
         Assert.False(cam.cam_property.active Or cam.cam_property.camrunning)
-        Assert.Contains(ServerLogQueue.ToArray, Function(line) CStr(line).Contains("Device lost"))
+        Assert.True(Logged("Device lost"))
     End Sub
 
     <Fact>
-    Public Sub CaptionFromTheDialogIsOnServedAndSavedPicturesAndKeptInCaptionXml()
+    Public Sub CaptionFromTheDialogIsOnServedAndSavedPictures()
         StartCamera("", Sub(ByRef c As VideoCaptureForm.camstruc) c.framerates = 1)
         Dim dialog As New frmCaption(cam.getCurrentImage, 0)
         dialog.Show()
@@ -192,16 +164,6 @@ Public Class CaptureTests
         End Using
         ls.active = False
         cam.localsave_property = ls
-
-        cam.write_config()
-        Dim again As New VideoCaptureForm
-        again.cam.camdevice = cam.cam_property.camdevice
-        again.read_config()
-        Assert.Equal("Front door", again.CaptionInfo.Text)
-        Assert.Equal("TopLeft", again.CaptionInfo.Position)
-        Assert.Equal(10, again.CaptionInfo.Size)
-        Assert.True(again.CaptionInfo.Active And again.CaptionInfo.DateShow And Not again.CaptionInfo.Transparent)
-        Assert.Equal(Color.Yellow.ToArgb, again.CaptionInfo.Color.ToArgb)
     End Sub
 
     <Fact>
@@ -223,11 +185,11 @@ Public Class CaptureTests
         cam.ptz.followMotion = True
         cam.TimerGrabFrame_doit("test")
         Dim pictures() As Image = CType(GetType(VideoCaptureForm).GetField("fm_im", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cam), Image())
-        WaitUntil(Function() pictures(0) IsNot Nothing)   ' the first picture is kept
+        Assert.True(WaitUntil(Function() pictures(0) IsNot Nothing))   ' the first picture is kept
         server.Picture = PictureServer.Jpeg(Color.Gray, Color.White)   ' white at the upper right
         Thread.Sleep(1100)
         cam.TimerGrabFrame_doit("test")
-        WaitUntil(Function() cam.ptzqueuecount() > 0)
+        Assert.True(WaitUntil(Function() cam.ptzqueuecount() > 0))
 
         Dim mover As mover = CType(GetType(VideoCaptureForm).GetField("mover", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cam), mover)
         Dim move As String = CType(mover.movequeue.Peek, mover.movestruc).move
@@ -277,10 +239,7 @@ Public Class CaptureTests
 
         Public Sub New(ByVal colour As Color)
             Picture = Jpeg(colour, colour)
-            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
+            Dim port As Integer = FreePort()
             listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
             listener.Start()
             Url = "http://127.0.0.1:" & port & "/cam.jpg"

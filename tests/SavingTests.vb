@@ -14,33 +14,14 @@ Public Class SavingTests
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "saving-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly d As New Dialogs("OK")
     Private ReadOnly cam As VideoCaptureForm
-    ' Program state the tests change, put back afterwards.
-    Private ReadOnly oldstartpath As String = startpath
-    Private ReadOnly oldmaxcams As Integer = maxcams
-    Private ReadOnly oldhooks As clsHooks = Hooks
-    Private ReadOnly olddevicelist As String() = devicelist
-    Private ReadOnly oldconfig As frmMain.configstruc
+    Private ReadOnly savedState As New SavedState
 
     Public Sub New()
         StartUpSteps()
-        oldconfig = config
         Directory.CreateDirectory(dir)
-        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & "\"
-        Hooks = New clsHooks
-        maxcams = licenser.check_cam_licenses()
         config.Email = "cam@test.example"
         config.UserName = "Cam"
-        cam = New VideoCaptureForm
-        ReDim devicelist(cam.vcx.GetVideoDeviceCount - 1)
-        cam.getDeviceList(devicelist)
-        If Directory.Exists(configdir() & "/cam" & devicelist(0)) Then Directory.Delete(configdir() & "/cam" & devicelist(0), True)
-        fvcx(0) = cam
-        Assert.True(cam.setDevice(devicelist(0), 0, 1))
-        Dim initdone As FieldInfo = GetType(VideoCaptureForm).GetField("initdone", BindingFlags.NonPublic Or BindingFlags.Instance)
-        Assert.True(WaitUntil(Function() CBool(initdone.GetValue(cam))))
-        Dim c As VideoCaptureForm.camstruc = cam.cam_property
-        c.active = True
-        cam.cam_property = c
+        cam = StartCamera("")
         cam.TimerGrabFrame_doit("test")
         started = True
     End Sub
@@ -52,11 +33,7 @@ Public Class SavingTests
         started = False
         cam.shutdown()
         fvcx(0) = Nothing
-        startpath = oldstartpath
-        maxcams = oldmaxcams
-        Hooks = oldhooks
-        devicelist = olddevicelist
-        config = oldconfig
+        savedState.Restore()
         d.Dispose()
         Try
             Directory.Delete(dir, True)
@@ -79,22 +56,6 @@ Public Class SavingTests
         m.imagetime = If(time > "", time, myDateString())
         cam.motionpiclocalsave_property = m
     End Sub
-
-    Private Shared Function WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 10000) As Boolean
-        Dim until As Integer = Environment.TickCount + ms
-        Do
-            If condition() Then Return True
-            Application.DoEvents()
-            Thread.Sleep(50)
-        Loop While Environment.TickCount < until
-        Return condition()
-    End Function
-
-    Private Shared Function LogHas(ByVal part As String) As Boolean
-        SyncLock ServerLogQueue.SyncRoot
-            Return ServerLogQueue.ToArray.Any(Function(l) CStr(l).Contains(part))
-        End SyncLock
-    End Function
 
     Private Shared Function OnMotion(ByVal m As VideoCaptureForm.motionstruc) As VideoCaptureForm.motionstruc
         m.motioncheck = True
@@ -199,7 +160,7 @@ Public Class SavingTests
             cam.ftp_property = ft
             Thread.Sleep(1200)
             Dim lastsave As Date = cam.ftplastsave
-            Assert.True(WaitUntil(Function() LogHas("Warning: FTP Upload to 127.0.0.1 as cam on port " & server.Port & " failed")))
+            Assert.True(WaitUntil(Function() Logged("Warning: FTP Upload to 127.0.0.1 as cam on port " & server.Port & " failed")))
             Thread.Sleep(1200)
             Assert.Equal(lastsave, cam.ftplastsave)
         End Using

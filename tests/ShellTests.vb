@@ -14,10 +14,7 @@ Public Class ShellTests
     Private Shared current As frmMain
     Private ReadOnly configfile As String = OwnConfigFile()
     Private ReadOnly savedfile As Byte() = If(File.Exists(configfile), File.ReadAllBytes(configfile), Nothing)
-    Private ReadOnly saved As frmMain.configstruc = config
-    Private ReadOnly savedpath As String = startpath
-    Private ReadOnly savedmaxcams As Integer = maxcams
-    Private ReadOnly saveddevices As String() = devicelist
+    Private ReadOnly savedState As New SavedState
     Private ReadOnly savedconfigured As frmMain.camentry() = CType(configured.Clone, frmMain.camentry())
     Private ReadOnly savedcommands As frmMain.CommandEntry() = CType(CurrentCommands.Clone, frmMain.CommandEntry())
     Private ReadOnly savedproxies As frmMain.ProxyEntry() = CType(CurrentProxies.Clone, frmMain.ProxyEntry())
@@ -31,10 +28,7 @@ Public Class ShellTests
             End Using
         End If
         If savedfile Is Nothing Then File.Delete(configfile) Else File.WriteAllBytes(configfile, savedfile)
-        config = saved
-        startpath = savedpath
-        maxcams = savedmaxcams
-        devicelist = saveddevices
+        savedState.Restore()
         Array.Copy(savedconfigured, configured, configured.Length)
         Array.Copy(savedcommands, CurrentCommands, CurrentCommands.Length)
         Array.Copy(savedproxies, CurrentProxies, CurrentProxies.Length)
@@ -66,13 +60,9 @@ Public Class ShellTests
         Next
         Array.Clear(CurrentCommands, 0, CurrentCommands.Length)
         Array.Clear(CurrentProxies, 0, CurrentProxies.Length)
-        If Hooks Is Nothing Then Hooks = New clsHooks
-        ' The program folder with img\ and the sounds (the test host runs from elsewhere).
-        startpath = AppDomain.CurrentDomain.BaseDirectory & "\"
         ' The capture control RunApplication creates, and the device search it runs.
         GetType(frmMain).GetField("_vcxForm", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, New VideoCaptureForm)
         frmMain.init_capture_devices()
-        maxcams = licenser.check_cam_licenses()
         StartUpSteps()
         set_debug()
         current = New frmMain
@@ -376,16 +366,6 @@ Public Class ShellTests
         t.IsBackground = True
         t.Start()
     End Sub
-
-    Private Shared Function WaitUntil(ByVal test As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
-        Dim until As Integer = Environment.TickCount + ms
-        Do
-            If test() Then Return True
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop While Environment.TickCount < until
-        Return test()
-    End Function
 
     Private Shared Sub Click(ByVal c As Object)
         c.GetType.GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {EventArgs.Empty})

@@ -27,11 +27,7 @@ Public Class WebServerTests
     End Class
 
     Private Shared main As frmMain
-    Private ReadOnly saved As frmMain.configstruc
-    Private ReadOnly savedpath As String = startpath
-    Private ReadOnly savedmaxcams As Integer = maxcams
-    Private ReadOnly savedhooks As clsHooks = Hooks
-    Private ReadOnly saveddevices As String() = devicelist
+    Private ReadOnly savedState As New SavedState
     Private ReadOnly dialogs As New Dialogs("OK")
     Private ReadOnly port As Integer
 
@@ -50,29 +46,20 @@ Public Class WebServerTests
     Public Sub New()
         StartUpSteps()
         If main Is Nothing Then main = New frmMain
-        If Hooks Is Nothing Then Hooks = New clsHooks
         FormMain = main
-        saved = config
-        startpath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim free As New TcpListener(IPAddress.Loopback, 0)
-        free.Start()
-        port = CType(free.LocalEndpoint, IPEndPoint).Port
-        free.Stop()
+        port = FreePort()
         config.DataDir = Path.Combine(ConfigHome, "www")
         Directory.CreateDirectory(config.DataDir)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ServerOn(False)
-        config = saved
-        startpath = savedpath
         For i As Integer = 0 To fvcx.GetUpperBound(0)
             If fvcx(i) IsNot Nothing AndAlso fvcx(i).cam_property.camrunning Then fvcx(i).shutdown()
             fvcx(i) = Nothing
         Next
-        maxcams = savedmaxcams
-        Hooks = savedhooks
-        devicelist = saveddevices
+        savedState.Restore()
+        FormMain = main
         MainReconfigured = False
         MainWriteConfig = False
         dialogs.Dispose()
@@ -134,27 +121,6 @@ Public Class WebServerTests
         Return fvcx(nr)
     End Function
 
-    ''' <summary>Camera 0 as myinit makes it: the capture stand-in's first device, switched on.</summary>
-    Private Function RealCamera() As VideoCaptureForm
-        maxcams = licenser.check_cam_licenses()
-        Dim cam As New VideoCaptureForm
-        ReDim devicelist(cam.vcx.GetVideoDeviceCount - 1)
-        cam.getDeviceList(devicelist)
-        fvcx(0) = cam
-        Assert.True(cam.setDevice(devicelist(0), 0, 1))
-        Dim until As Integer = Environment.TickCount + 10000
-        While Not CBool(Field(cam, "initdone")) AndAlso Environment.TickCount < until
-            Thread.Sleep(50)
-        End While
-        Dim c As VideoCaptureForm.camstruc = cam.cam_property
-        c.active = True
-        cam.cam_property = c
-        While cam.getCurrentImage Is Nothing AndAlso Environment.TickCount < until
-            Thread.Sleep(50)
-        End While
-        Return cam
-    End Function
-
     Private Shared Function Field(ByVal obj As Object, ByVal name As String) As Object
         Return obj.GetType.GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(obj)
     End Function
@@ -185,7 +151,8 @@ Public Class WebServerTests
 
     <Fact>
     Public Sub CurrentJpgAndMjpegServeTheCamerasFrameAndSaveOnWebAccess()
-        Dim cam0 As VideoCaptureForm = RealCamera()
+        Dim cam0 As VideoCaptureForm = StartCamera("")
+        Assert.True(WaitUntil(Function() cam0.getCurrentImage IsNot Nothing))
         Dim cam1 As VideoCaptureForm = Camera(1)
         Dim savedir As String = Path.Combine(ConfigHome, "websave")
         Directory.CreateDirectory(savedir)
@@ -204,12 +171,7 @@ Public Class WebServerTests
             Assert.True(pic1.GetPixel(10, 10).B > 200 AndAlso pic1.GetPixel(10, 10).R < 60)
         End Using
         Assert.Equal(before + 2, framesSent)
-        Dim waited As Integer = 0
-        While Not File.Exists(Path.Combine(savedir, "web.jpg")) AndAlso waited < 50
-            Thread.Sleep(100)
-            waited += 1
-        End While
-        Assert.True(File.Exists(Path.Combine(savedir, "web.jpg")))
+        Assert.True(WaitUntil(Function() File.Exists(Path.Combine(savedir, "web.jpg"))))
         Assert.Equal(404, Fetch("/current2.jpg").Status)
 
         ' /highres.jpg: a picture at the largest size the device lists.
@@ -257,9 +219,7 @@ Public Class WebServerTests
         Assert.Equal(404, Fetch("/missing.html").Status)
         Assert.NotEqual(200, Fetch("/../config.xml").Status)
         Assert.Equal("127.0.0.1", caller_address)
-        ' The line waits in the queue until the window's timer moves it into the window's log.
-        Dim queued As String() = ServerLogQueue.ToArray.Cast(Of String).ToArray
-        Assert.Contains("127.0.0.1 GET /page.html HTTP/1.0", String.Join(vbLf, queued) & vbLf & ServerLog.Text)
+        Assert.True(Logged("127.0.0.1 GET /page.html HTTP/1.0"))
         Assert.Contains("""GET /page.html HTTP/1.0"" 200 30", File.ReadAllText(config.LogFile))
 
         config.AllowCache = True
