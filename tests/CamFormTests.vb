@@ -53,19 +53,6 @@ Public Class CamFormTests
         Application.DoEvents()
     End Sub
 
-    Private Shared Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
-        Dim until As Integer = Environment.TickCount + ms
-        Do
-            Try
-                If cond() Then Return True
-            Catch ex As NullReferenceException
-            End Try
-            Application.DoEvents()
-            Thread.Sleep(20)
-        Loop While Environment.TickCount < until
-        Return False
-    End Function
-
     ''' <summary>Runs the form's own (private) handler for an event of sender.</summary>
     Private Shared Sub Handler(ByVal target As Object, ByVal name As String, ByVal sender As Object, Optional ByVal e As EventArgs = Nothing)
         target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {sender, If(e, EventArgs.Empty)})
@@ -187,13 +174,6 @@ Public Class CamFormTests
         Assert.True(fvcx(0).ptz_property.active)
         AssertHead(Function() HeadAt(50, 50))
     End Sub
-
-    Private Shared Function FreePort() As Integer
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-    End Function
 
     Private Shared Function Logged(ByVal part As String) As Boolean
         SyncLock ServerLogQueue.SyncRoot

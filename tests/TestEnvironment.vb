@@ -25,4 +25,26 @@ Public Module TestEnvironment
         frmMain.read_config()
         frmMain.set_config(True)
     End Sub
+
+    ''' <summary>Waits for cond, handling the window messages meanwhile.</summary>
+    Public Function WaitFor(ByVal cond As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
+        Dim until As Integer = Environment.TickCount + ms
+        Do
+            Try
+                If cond() Then Return True
+            Catch ex As NullReferenceException
+            End Try
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop While Environment.TickCount < until
+        Return False
+    End Function
+
+    ''' <summary>A loopback port free at the moment.</summary>
+    Public Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
 End Module

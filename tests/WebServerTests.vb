@@ -232,6 +232,30 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub VideoAddressStartsTheOnDemandServerAgainForTheNextViewer()
+        Dim cam As VideoCaptureForm = RealCamera()
+        Dim vs As VideoCaptureForm.vserverstruc = cam.vserver_property
+        vs.vport = FreePort().ToString
+        vs.vclients = "1"
+        vs.vprofile = CStr(cam.vcx.GetProfileName(0))
+        vs.vaudiodevice = 0
+        vs.vaudiochannel = 0
+        vs.vsondemand = True
+        vs.active = True
+        cam.vserver_property = vs
+        ServerOn(True)
+        ' A viewer leaves: the on-demand server stops, its port closes.
+        Using viewer As New TcpClient("127.0.0.1", CInt(vs.vport))
+        End Using
+        Assert.True(WaitFor(Function() Not cam.vserver_property.vserverrunning))
+        Assert.Equal("http://127.0.0.1:" & vs.vport & "/", Fetch("/video").Text)
+        ' The next viewer is taken and counted: its leaving stops the server again.
+        Using viewer As New TcpClient("127.0.0.1", CInt(vs.vport))
+        End Using
+        Assert.True(WaitFor(Function() Not cam.vserver_property.vserverrunning))
+    End Sub
+
+    <Fact>
     Public Sub TheSiteServesTheDataDirectory()
         File.WriteAllText(Path.Combine(config.DataDir, "page.html"), "<p><!--#include file=""part.inc""--> from <!--#echo var=""REMOTE_ADDR""--></p>")
         File.WriteAllText(Path.Combine(config.DataDir, "part.inc"), "included")
