@@ -303,12 +303,11 @@ Public Function send_email(ByVal sender As String, ByVal receiver As String, ByV
     If bodyhtml > "" Then
         avHtml.LinkedResources.Add(icon)
     End If
-    ' Exactly one view is added, so HTML mail carries no plain-text part and body is used only
-    ' when bodyhtml is empty.
+    ' The plain-text view always goes first; HTML mail adds its view after it (a lone HTML view
+    ' would go out without its linked resources).
+    oMessage.AlternateViews.Add(avText)
     If bodyhtml > "" Then
         oMessage.AlternateViews.Add(avHtml)
-    Else
-        oMessage.AlternateViews.Add(avText)
     End If
     ' A send failure returns False and writes a warning; success is logged to the server log.
     Try

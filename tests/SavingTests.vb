@@ -320,7 +320,9 @@ Public Class SavingTests
             Motion(160, "20260101-000001-000")
             Assert.True(WaitUntil(Function() smtp.Mails.Count = 1))
             Dim first As Integer = Environment.TickCount
-            Assert.Contains("aPicture", smtp.Mails(0))
+            ' The picture and the icon go with the mail as its linked resources.
+            Assert.Contains("content-id: <apicture>", smtp.Mails(0).ToLower)
+            Assert.Contains("content-id: <icon>", smtp.Mails(0).ToLower)
             Assert.Contains("owner@test.example", smtp.Mails(0))
             Motion(160, "20260101-000002-000")
             Assert.True(WaitUntil(Function() File.Exists(Path.Combine(dir, "20260101-000002-000.jpg"))))
