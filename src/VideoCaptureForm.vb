@@ -2410,18 +2410,22 @@ vserverout:
             End If
         End If
 
-        If Not send_email(config.UserName & " <" & config.Email & ">", motion.motionemail, motion.emailserver, motion.emailuser, motion.emailpassword, _
-                       email_subject, email_message, email_html, filename) Then
-            ' A failed send switches off the matching email option of local save.
-            If motiondetected Then
-                localsave.motion.motionemailonmotion = False
-            Else
-                localsave.motion.motionemailonnomotion = False
+        ' A malformed address throws out of send_email to the caller; the lock is released anyway.
+        Try
+            If Not send_email(config.UserName & " <" & config.Email & ">", motion.motionemail, motion.emailserver, motion.emailuser, motion.emailpassword, _
+                           email_subject, email_message, email_html, filename) Then
+                ' A failed send switches off the matching email option of local save.
+                If motiondetected Then
+                    localsave.motion.motionemailonmotion = False
+                Else
+                    localsave.motion.motionemailonnomotion = False
+                End If
             End If
-        End If
 
-        motion.motionemaillastsent = Environment.TickCount
-        senderemaillocked = False
+            motion.motionemaillastsent = Environment.TickCount
+        Finally
+            senderemaillocked = False
+        End Try
 
     End Function
 

@@ -296,15 +296,21 @@ Public Class SavingTests
     End Sub
 
     <Fact>
-    Public Sub MotionMailReachesTheReceiverAtMostOncePerHoursSetting()
+    Public Sub MotionMailWithItsPictureReachesTheCorrectedReceiverAtMostOncePerHoursSetting()
         Using smtp As New SmtpReceiver
             Dim ls = cam.localsave_property
             ls.LocalSaveDir = dir
             ls.LocalSaveTimeFile = True
             ls.saveinterval = 1
             ls.motion = OnMotion(ls.motion)
+            ' A malformed receiver fails with a message; once corrected below, mail goes out.
+            ls.motion.motionemail = "owner"
+            ls.motion.emailserver = "127.0.0.1:" & smtp.Port
+            ls.motion.motionemailonmotion = True
             ls.active = True
             cam.localsave_property = ls
+            Motion(160)
+            Assert.True(d.WaitFor("Picture Email"))
             Using mailform As New frmPicturemail(0, "Local Save")
                 mailform.Show()
                 mailform.TextBoxReceiver.Text = "owner@test.example"
