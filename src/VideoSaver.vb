@@ -92,8 +92,8 @@ Public Class VideoSaver
 
     ''' <summary>
     ''' One step of a single-frame recording: SingleFrameWeb adds the current frame,
-    ''' SingleFrameMotion adds it while motion at or above the trigger (or the auto level) was seen
-    ''' within the last svkeeprecording seconds.
+    ''' SingleFrameMotion adds a frame grabbed now while motion at or above the trigger (or the auto
+    ''' level) was seen within the last svkeeprecording seconds.
     ''' </summary>
     Public Sub dovideosave(ByVal level As Integer, ByVal autolevel As Integer)
         SyncLock Me
@@ -108,7 +108,7 @@ Public Class VideoSaver
             ElseIf videosave.svrecordtype <> "SingleFrameWeb" Then
                 Exit Sub
             End If
-            Dim image As Image = fvcx(fvcxnr).getCurrentImage()
+            Dim image As Image = If(videosave.svrecordtype = "SingleFrameMotion", fvcx(fvcxnr).vcxGrabFrame(), fvcx(fvcxnr).getCurrentImage())
             If image Is Nothing Then image = fvcx(fvcxnr).vcxGrabFrame()
             If image Is Nothing Then Exit Sub
             If videosave.svstorecaption Then

@@ -106,7 +106,7 @@ Public Class SavingTests
     End Function
 
     ''' <summary>Frames of a Motion-JPEG AVI file, checked: RIFF/AVI header, index, decodable JPEGs.</summary>
-    Private Shared Function AviFrames(ByVal file As String, Optional ByRef moviend As Integer = 0) As Integer
+    Private Shared Function AviFrames(ByVal file As String, Optional ByRef moviend As Integer = 0, Optional ByRef distinct As Integer = 0) As Integer
         Dim b() As Byte = IO.File.ReadAllBytes(file)
         Dim text = Function(pos As Integer) System.Text.Encoding.ASCII.GetString(b, pos, 4)
         Assert.Equal("RIFF", text(0))
@@ -117,13 +117,16 @@ Public Class SavingTests
         moviend = idx
         Assert.Equal("idx1", text(idx))
         Assert.Equal(frames * 16, BitConverter.ToInt32(b, idx + 4))
+        Dim seen As New HashSet(Of String)
         For i As Integer = 0 To frames - 1
             Dim offset As Integer = 220 + BitConverter.ToInt32(b, idx + 16 + i * 16)
             Assert.Equal("00dc", text(offset))
+            seen.Add(Convert.ToBase64String(b, offset + 8, BitConverter.ToInt32(b, offset + 4)))
             Using img As Image = Image.FromStream(New MemoryStream(b, offset + 8, BitConverter.ToInt32(b, offset + 4)))
                 Assert.True(img.Width > 0)
             End Using
         Next
+        distinct = seen.Count
         Return frames
     End Function
 
@@ -251,6 +254,8 @@ Public Class SavingTests
             vs.svtimelimitactive = True
             vs.svtimelimit = 2
             vs.svsizelimitactive = False
+            ' The camera makes 10 pictures a second, more than the recording's 5.
+            Dim c = cam.cam_property : c.framerates = 10 : cam.cam_property = c
             For Each type As String In New String() {"RealTime", "SingleFrameMotion"}
                 vs.svrecordtype = type
                 vs.svfilename = type & ".avi"
