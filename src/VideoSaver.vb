@@ -34,9 +34,9 @@ Public Class VideoSaver
         End Set
     End Property
 
-    ''' <summary>The file the recording goes to: time stamp or svfilename, extension per svfiletype.</summary>
+    ''' <summary>The file the recording goes to: time stamp or svfilename, extension per svfiletype (RealTime) or .avi.</summary>
     Private Function videofilename() As String
-        Dim ext As String = "." & If(videosave.svfiletype > "", videosave.svfiletype.ToLower, "avi")
+        Dim ext As String = "." & If(videosave.svfiletype > "" And videosave.svrecordtype = "RealTime", videosave.svfiletype.ToLower, "avi")
         Dim name As String
         If videosave.svfilenametimebased Or videosave.svfilename = "" Then
             name = utils.myDateString() & ext

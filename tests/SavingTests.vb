@@ -277,9 +277,10 @@ Public Class SavingTests
                 Assert.Equal("Start &Recording", form.ButtonRecording.Text)
             Next
 
-            ' One frame per web access, until the file passes 1 MB.
+            ' One frame per web access, until the file passes 1 MB; named .avi though the type is WMV.
             vs.svrecordtype = "SingleFrameWeb"
-            vs.svfilename = "web.avi"
+            vs.svfiletype = "WMV"
+            vs.svfilename = "web"
             vs.svtimelimitactive = False
             vs.svsizelimitactive = True
             vs.svsizelimit = 1
