@@ -67,7 +67,7 @@ Public Class SavingTests
     End Function
 
     ''' <summary>Frames of a Motion-JPEG AVI file, checked: RIFF/AVI header, index, decodable JPEGs.</summary>
-    Private Shared Function AviFrames(ByVal file As String, Optional ByRef moviend As Integer = 0) As Integer
+    Private Shared Function AviFrames(ByVal file As String, Optional ByRef moviend As Integer = 0, Optional ByRef distinct As Integer = 0) As Integer
         Dim b() As Byte = IO.File.ReadAllBytes(file)
         Dim text = Function(pos As Integer) System.Text.Encoding.ASCII.GetString(b, pos, 4)
         Assert.Equal("RIFF", text(0))
@@ -78,13 +78,16 @@ Public Class SavingTests
         moviend = idx
         Assert.Equal("idx1", text(idx))
         Assert.Equal(frames * 16, BitConverter.ToInt32(b, idx + 4))
+        Dim seen As New HashSet(Of String)
         For i As Integer = 0 To frames - 1
             Dim offset As Integer = 220 + BitConverter.ToInt32(b, idx + 16 + i * 16)
             Assert.Equal("00dc", text(offset))
+            seen.Add(Convert.ToBase64String(b, offset + 8, BitConverter.ToInt32(b, offset + 4)))
             Using img As Image = Image.FromStream(New MemoryStream(b, offset + 8, BitConverter.ToInt32(b, offset + 4)))
                 Assert.True(img.Width > 0)
             End Using
         Next
+        distinct = seen.Count
         Return frames
     End Function
 
@@ -212,6 +215,8 @@ Public Class SavingTests
             vs.svtimelimitactive = True
             vs.svtimelimit = 2
             vs.svsizelimitactive = False
+            ' The camera makes 10 pictures a second, more than the recording's 5.
+            Dim c = cam.cam_property : c.framerates = 10 : cam.cam_property = c
             For Each type As String In New String() {"RealTime", "SingleFrameMotion"}
                 vs.svrecordtype = type
                 vs.svfilename = type & ".avi"
@@ -233,9 +238,10 @@ Public Class SavingTests
                 Assert.Equal("Start &Recording", form.ButtonRecording.Text)
             Next
 
-            ' One frame per web access, until the file passes 1 MB.
+            ' One frame per web access, until the file passes 1 MB; named .avi though the type is WMV.
             vs.svrecordtype = "SingleFrameWeb"
-            vs.svfilename = "web.avi"
+            vs.svfiletype = "WMV"
+            vs.svfilename = "web"
             vs.svtimelimitactive = False
             vs.svsizelimitactive = True
             vs.svsizelimit = 1
@@ -257,15 +263,21 @@ Public Class SavingTests
     End Sub
 
     <Fact>
-    Public Sub MotionMailReachesTheReceiverAtMostOncePerHoursSetting()
+    Public Sub MotionMailWithItsPictureReachesTheCorrectedReceiverAtMostOncePerHoursSetting()
         Using smtp As New SmtpReceiver
             Dim ls = cam.localsave_property
             ls.LocalSaveDir = dir
             ls.LocalSaveTimeFile = True
             ls.saveinterval = 1
             ls.motion = OnMotion(ls.motion)
+            ' A malformed receiver fails with a message; once corrected below, mail goes out.
+            ls.motion.motionemail = "owner"
+            ls.motion.emailserver = "127.0.0.1:" & smtp.Port
+            ls.motion.motionemailonmotion = True
             ls.active = True
             cam.localsave_property = ls
+            Motion(160)
+            Assert.True(d.WaitFor("Picture Email"))
             Using mailform As New frmPicturemail(0, "Local Save")
                 mailform.Show()
                 mailform.TextBoxReceiver.Text = "owner@test.example"
@@ -281,7 +293,9 @@ Public Class SavingTests
             Motion(160, "20260101-000001-000")
             Assert.True(WaitUntil(Function() smtp.Mails.Count = 1))
             Dim first As Integer = Environment.TickCount
-            Assert.Contains("aPicture", smtp.Mails(0))
+            ' The picture and the icon go with the mail as its linked resources.
+            Assert.Contains("content-id: <apicture>", smtp.Mails(0).ToLower)
+            Assert.Contains("content-id: <icon>", smtp.Mails(0).ToLower)
             Assert.Contains("owner@test.example", smtp.Mails(0))
             Motion(160, "20260101-000002-000")
             Assert.True(WaitUntil(Function() File.Exists(Path.Combine(dir, "20260101-000002-000.jpg"))))
