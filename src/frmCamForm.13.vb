@@ -24,4 +24,9 @@ Partial Public Class frmCamForm
     Private StateFlagU As Boolean
     Private StateFlagV As Boolean
     Private StateFlagZ As Boolean
+
+    ''' <summary>Closing checks no box (Mono's close checks every one, Windows' the one being edited): each box is checked when the user leaves it.</summary>
+    Public Overrides Function ValidateChildren() As Boolean
+        Return True
+    End Function
 End Class

@@ -216,4 +216,9 @@ Partial Public Class frmMain
         Me.Activate()
         NotifyIcon1.Visible = config.MinimizeToTray
     End Sub
+
+    ''' <summary>Closing checks no box (Mono's close checks every one, Windows' the one being edited): each box is checked when the user leaves it.</summary>
+    Public Overrides Function ValidateChildren() As Boolean
+        Return True
+    End Function
 End Class

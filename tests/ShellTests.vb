@@ -232,6 +232,32 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub SettingsAndMainWindowCloseWithDefaultSettingsAndABoxLeftIsChecked()
+        Using d As New Dialogs("No")
+            SaveTestConfig("Generated Camera-1")
+            If Directory.Exists(configdir() & "\camGenerated Camera-1") Then Directory.Delete(configdir() & "\camGenerated Camera-1", True)
+            Dim f As frmMain = StartMain()
+            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+            f.ListViewDevices.Items(0).Selected = True
+            Click(f.ButtonDevice)
+            Dim form As frmCamForm = Application.OpenForms.OfType(Of frmCamForm).Single
+            form.TabControl.SelectedTab = form.LocalStorage
+            form.TextBoxLocalSaveDir.Select()
+            form.TextBoxLocalSaveDir.Text = "/no/such/dir"
+            form.TextBoxLocalSaveFile.Select()
+            Assert.True(d.WaitFor("Directory /no/such/dir not found"))
+            form.TextBoxLocalSaveDir.Text = ConfigHome
+            form.TextBoxLocalSaveFile.Select()
+            form.Close()
+            Assert.True(WaitUntil(Function() form.IsDisposed))
+            f.Close()
+            Assert.True(f.IsDisposed)
+            CloseMain(f)
+            Assert.Single(d.Seen.Where(Function(s) s.Contains("not found") Or s.Contains("Proxy URL")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EveryAddedWebVideoCameraGetsItsOwnName()
         Using d As New Dialogs("OK")
             SaveTestConfig()
