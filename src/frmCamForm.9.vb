@@ -154,7 +154,7 @@ Partial Public Class frmCamForm
     End Sub
 
     Private Sub LabelRecordingSetVisible(ByVal visible As Boolean)
-        If LabelRecording.InvokeRequired Then
+        If Me.InvokeRequired Then
             Dim d As New LabelRecordingSetVisibleCallback(AddressOf LabelRecordingSetVisible)
             Try
                 Me.Invoke(d, New Object() {visible})
