@@ -83,6 +83,7 @@ Public Class frmAddFvcx
         configured(slot).configuring = False
         Try
             fvcx(nr) = New VideoCaptureForm
+            Dim handle As IntPtr = fvcx(nr).Handle
             fvcx(nr).setDevice(device, nr, nr + 1)
             UpdateServerLog = "Camera " & device & " added"
         Catch ex As Exception

@@ -23,6 +23,8 @@ Partial Public Class frmMain
                 Activity = "Start camera"
                 Try
                     fvcx(nr) = New VideoCaptureForm
+                    ' Its handle on this thread: the frame timer and the control's calls are marshalled to it.
+                    Dim handle As IntPtr = fvcx(nr).Handle
                     If Not fvcx(nr).setDevice(configured(i).device, nr, nr + 1) Then
                         WarningServerLog = "Device " & configured(i).device & " not found"
                     End If

@@ -258,6 +258,49 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub CameraKeepsItsFramesAndRecordsWithItsSettingsWindowOpenAndAfter()
+        Using d As New Dialogs("No")
+            SaveTestConfig("Generated Camera-1")
+            If Directory.Exists(configdir() & "\camGenerated Camera-1") Then Directory.Delete(configdir() & "\camGenerated Camera-1", True)
+            Dim f As frmMain = StartMain()
+            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+            f.ListViewDevices.Items(0).Selected = True
+            Click(f.LabelCamrunning)
+            Click(f.ButtonDevice)
+            Dim form As frmCamForm = Application.OpenForms.OfType(Of frmCamForm).Single
+            ' The frame timer's pictures go on changing (the generated ball moves).
+            Dim framesgoon = Function() As Boolean
+                                 Dim frame As Byte() = fvcx(0).PictureMemory.getbytes
+                                 Return WaitUntil(Function() Not fvcx(0).PictureMemory.getbytes.SequenceEqual(frame), 3000)
+                             End Function
+            Assert.True(WaitUntil(Function() form.GroupBoxLive.Contains(fvcx(0).vcx)))
+            Assert.True(framesgoon())
+
+            ' A real-time recording of at most 4 s, the recording label blinking.
+            form.TabControl.SelectedTab = form.VideoSave
+            form.TextBoxVideoSaveDir.Text = ConfigHome
+            form.CheckBoxTimeFile.Checked = False
+            form.TextBoxVideoFilename.Text = "open.avi"
+            If File.Exists(Path.Combine(ConfigHome, "open.avi")) Then File.Delete(Path.Combine(ConfigHome, "open.avi"))
+            form.RadioButtonRealtime.Checked = True
+            form.CheckBoxTimeLimit.Checked = True
+            form.TextBoxVideoSeconds.Select()
+            form.TextBoxVideoSeconds.Text = "4"
+            form.TextBoxVideoFilename.Select()
+            Click(form.ButtonRecording)
+            Assert.True(WaitUntil(Function() form.LabelRecording.Visible))
+            Assert.True(WaitUntil(Function() Not form.LabelRecording.Visible))
+            Assert.True(WaitUntil(Function() Not fvcx(0).videosave_property.svactive, 10000))
+            Assert.True(New FileInfo(Path.Combine(ConfigHome, "open.avi")).Length > 10000)
+
+            form.Close()
+            Assert.True(form.IsDisposed)
+            Assert.True(framesgoon())
+            CloseMain(f)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EveryAddedWebVideoCameraGetsItsOwnName()
         Using d As New Dialogs("OK")
             SaveTestConfig()
