@@ -57,6 +57,8 @@ Public Class appclass
                     Case "videosaveClass" : .videosave_property = CType(toStruc(myData.videosave, .videosave_property), VideoCaptureForm.videosavestruc)
                     Case Else : Return
                 End Select
+                ' The zoomer sizes the pictures, as set_read_values and the settings window hand it the output size.
+                If register = "camClass" Then .zoomer.OutputSize(.cam_property.outputsize)
                 .Reconfigured = True
                 If permanent Then .write_config()
             End With

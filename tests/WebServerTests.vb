@@ -311,6 +311,24 @@ Public Class WebServerTests
     End Sub
 
     <Fact>
+    Public Sub OutputSizeSetInTheAdminPagesSizesThePictures()
+        config.AdminPassword = "adm"
+        Dim cam As VideoCaptureForm = RealCamera()
+        ServerOn(True)
+        Fetch("/server-admin/rEgIsTeRcamClass?x", "adm", "rEgIsTeR=camClass&acam=0&outputsize=160x120")
+        Assert.Equal("160x120", cam.cam_property.outputsize)
+        ' The frame timer's next picture has the new size.
+        Dim size As Size
+        Dim until As Integer = Environment.TickCount + 5000
+        Do
+            Using pic As New Bitmap(New MemoryStream(Fetch("/current.jpg").Body))
+                size = pic.Size
+            End Using
+        Loop Until size = New Size(160, 120) OrElse Environment.TickCount > until
+        Assert.Equal(New Size(160, 120), size)
+    End Sub
+
+    <Fact>
     Public Sub CommandsProxiesAndChatAnswerOnTheirAddresses()
         Dim keep() As frmMain.CommandEntry = CType(CurrentCommands.Clone, frmMain.CommandEntry())
         Dim keepProxies() As frmMain.ProxyEntry = CType(CurrentProxies.Clone, frmMain.ProxyEntry())
