@@ -116,8 +116,9 @@ Namespace AxVIDEOCAPXLib
         Private urlfailures As Integer
         Private WithEvents previewtimer As New Timer
 
-        ' The generated devices; both offer the same formats.
-        Private Shared ReadOnly devicenames As String() = {"Generated Camera", "Generated Camera"}
+        ' The generated devices; both offer the same formats. The second is named as a camera with a
+        ' pan/tilt head (a Logitech Orbit), so that its settings window offers the head.
+        Private Shared ReadOnly devicenames As String() = {"Generated Camera", "Logitech Orbit (generated)"}
         Private Shared ReadOnly devicesizes As Size() = {New Size(160, 120), New Size(320, 240), New Size(640, 480), New Size(1280, 960)}
         Private Const devicerate As Integer = 30
         ' Colour code 0 is the control's number for RGB24.

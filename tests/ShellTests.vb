@@ -39,6 +39,7 @@ Public Class ShellTests
         Array.Copy(savedcommands, CurrentCommands, CurrentCommands.Length)
         Array.Copy(savedproxies, CurrentProxies, CurrentProxies.Length)
         For i As Integer = 0 To fvcx.Length - 1
+            If fvcx(i) IsNot Nothing AndAlso fvcx(i).cam_property.camrunning Then fvcx(i).shutdown()
             fvcx(i) = Nothing
         Next
         started = savedstarted
@@ -231,16 +232,22 @@ Public Class ShellTests
         End Using
     End Sub
 
+    ''' <summary>Starts the main window with a new camera on device and opens its settings window from the camera list.</summary>
+    Private Shared Function OpenSettingsWindow(ByVal device As String) As frmCamForm
+        SaveTestConfig(device)
+        If Directory.Exists(configdir() & "\cam" & device) Then Directory.Delete(configdir() & "\cam" & device, True)
+        Dim f As frmMain = StartMain()
+        Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+        f.ListViewDevices.Items(0).Selected = True
+        Click(f.ButtonDevice)
+        Return Application.OpenForms.OfType(Of frmCamForm).Single
+    End Function
+
     <Fact>
     Public Sub SettingsAndMainWindowCloseWithDefaultSettingsAndABoxLeftIsChecked()
         Using d As New Dialogs("No")
-            SaveTestConfig("Generated Camera-1")
-            If Directory.Exists(configdir() & "\camGenerated Camera-1") Then Directory.Delete(configdir() & "\camGenerated Camera-1", True)
-            Dim f As frmMain = StartMain()
-            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
-            f.ListViewDevices.Items(0).Selected = True
-            Click(f.ButtonDevice)
-            Dim form As frmCamForm = Application.OpenForms.OfType(Of frmCamForm).Single
+            Dim form As frmCamForm = OpenSettingsWindow("Generated Camera-1")
+            Dim f As frmMain = current
             form.TabControl.SelectedTab = form.LocalStorage
             form.TextBoxLocalSaveDir.Select()
             form.TextBoxLocalSaveDir.Text = "/no/such/dir"
@@ -260,14 +267,8 @@ Public Class ShellTests
     <Fact>
     Public Sub CameraKeepsItsFramesAndRecordsWithItsSettingsWindowOpenAndAfter()
         Using d As New Dialogs("No")
-            SaveTestConfig("Generated Camera-1")
-            If Directory.Exists(configdir() & "\camGenerated Camera-1") Then Directory.Delete(configdir() & "\camGenerated Camera-1", True)
-            Dim f As frmMain = StartMain()
-            Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
-            f.ListViewDevices.Items(0).Selected = True
-            Click(f.LabelCamrunning)
-            Click(f.ButtonDevice)
-            Dim form As frmCamForm = Application.OpenForms.OfType(Of frmCamForm).Single
+            Dim form As frmCamForm = OpenSettingsWindow("Generated Camera-1")
+            form.CheckBoxCam.Checked = True
             ' The frame timer's pictures go on changing (the generated ball moves).
             Dim framesgoon = Function() As Boolean
                                  Dim frame As Byte() = fvcx(0).PictureMemory.getbytes
@@ -296,7 +297,27 @@ Public Class ShellTests
             form.Close()
             Assert.True(form.IsDisposed)
             Assert.True(framesgoon())
-            CloseMain(f)
+            CloseMain(current)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CaptureCameraWithAHeadTurnsItToFollowMotion()
+        Using d As New Dialogs("No")
+            frmMain.init_tp_devices()
+            Dim form As frmCamForm = OpenSettingsWindow("Logitech Orbit (generated)-1")
+            form.TabControl.SelectedTab = form.PTZ
+            Assert.True(form.CheckBoxSphere.Visible And form.CheckBoxFollowMotion.Visible)
+            form.ComboBoxSphere.SelectedItem = "Logitech PTZ-1"
+            form.CheckBoxSphere.Checked = True
+            Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
+            Assert.True(WaitUntil(Function() CamControl.LSBusy(h) = 0 And CamControl.LMReadPan(h) = 0 And CamControl.LMReadTilt(h) = 0))
+            form.CheckBoxFollowMotion.Checked = True
+            form.CheckBoxCam.Checked = True
+            ' The generated ball moves: the head turns toward it.
+            Assert.True(WaitUntil(Function() CamControl.LMReadPan(h) <> 0 Or CamControl.LMReadTilt(h) <> 0, 10000))
+            form.Close()
+            CloseMain(current)
         End Using
     End Sub
 
