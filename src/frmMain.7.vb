@@ -23,6 +23,8 @@ Partial Public Class frmMain
                 Activity = "Start camera"
                 Try
                     fvcx(nr) = New VideoCaptureForm
+                    ' Its handle on this thread: the frame timer and the control's calls are marshalled to it.
+                    Dim handle As IntPtr = fvcx(nr).Handle
                     If Not fvcx(nr).setDevice(configured(i).device, nr, nr + 1) Then
                         WarningServerLog = "Device " & configured(i).device & " not found"
                     End If
@@ -216,4 +218,9 @@ Partial Public Class frmMain
         Me.Activate()
         NotifyIcon1.Visible = config.MinimizeToTray
     End Sub
+
+    ''' <summary>Closing checks no box (Mono's close checks every one, Windows' the one being edited): each box is checked when the user leaves it.</summary>
+    Public Overrides Function ValidateChildren() As Boolean
+        Return True
+    End Function
 End Class

@@ -33,6 +33,7 @@ Public Class ShellTests
         Array.Copy(savedcommands, CurrentCommands, CurrentCommands.Length)
         Array.Copy(savedproxies, CurrentProxies, CurrentProxies.Length)
         For i As Integer = 0 To fvcx.Length - 1
+            If fvcx(i) IsNot Nothing AndAlso fvcx(i).cam_property.camrunning Then fvcx(i).shutdown()
             fvcx(i) = Nothing
         Next
         started = savedstarted
@@ -218,6 +219,95 @@ Public Class ShellTests
             Assert.Null(fvcx(0))
             Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 0))
             CloseMain(f)
+        End Using
+    End Sub
+
+    ''' <summary>Starts the main window with a new camera on device and opens its settings window from the camera list.</summary>
+    Private Shared Function OpenSettingsWindow(ByVal device As String) As frmCamForm
+        SaveTestConfig(device)
+        If Directory.Exists(configdir() & "\cam" & device) Then Directory.Delete(configdir() & "\cam" & device, True)
+        Dim f As frmMain = StartMain()
+        Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 1))
+        f.ListViewDevices.Items(0).Selected = True
+        Click(f.ButtonDevice)
+        Return Application.OpenForms.OfType(Of frmCamForm).Single
+    End Function
+
+    <Fact>
+    Public Sub SettingsAndMainWindowCloseWithDefaultSettingsAndABoxLeftIsChecked()
+        Using d As New Dialogs("No")
+            Dim form As frmCamForm = OpenSettingsWindow("Generated Camera-1")
+            Dim f As frmMain = current
+            form.TabControl.SelectedTab = form.LocalStorage
+            form.TextBoxLocalSaveDir.Select()
+            form.TextBoxLocalSaveDir.Text = "/no/such/dir"
+            form.TextBoxLocalSaveFile.Select()
+            Assert.True(d.WaitFor("Directory /no/such/dir not found"))
+            form.TextBoxLocalSaveDir.Text = ConfigHome
+            form.TextBoxLocalSaveFile.Select()
+            form.Close()
+            Assert.True(WaitUntil(Function() form.IsDisposed))
+            f.Close()
+            Assert.True(f.IsDisposed)
+            CloseMain(f)
+            Assert.Single(d.Seen.Where(Function(s) s.Contains("not found") Or s.Contains("Proxy URL")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CameraKeepsItsFramesAndRecordsWithItsSettingsWindowOpenAndAfter()
+        Using d As New Dialogs("No")
+            Dim form As frmCamForm = OpenSettingsWindow("Generated Camera-1")
+            form.CheckBoxCam.Checked = True
+            ' The frame timer's pictures go on changing (the generated ball moves).
+            Dim framesgoon = Function() As Boolean
+                                 Dim frame As Byte() = fvcx(0).PictureMemory.getbytes
+                                 Return WaitUntil(Function() Not fvcx(0).PictureMemory.getbytes.SequenceEqual(frame), 3000)
+                             End Function
+            Assert.True(WaitUntil(Function() form.GroupBoxLive.Contains(fvcx(0).vcx)))
+            Assert.True(framesgoon())
+
+            ' A real-time recording of at most 4 s, the recording label blinking.
+            form.TabControl.SelectedTab = form.VideoSave
+            form.TextBoxVideoSaveDir.Text = ConfigHome
+            form.CheckBoxTimeFile.Checked = False
+            form.TextBoxVideoFilename.Text = "open.avi"
+            If File.Exists(Path.Combine(ConfigHome, "open.avi")) Then File.Delete(Path.Combine(ConfigHome, "open.avi"))
+            form.RadioButtonRealtime.Checked = True
+            form.CheckBoxTimeLimit.Checked = True
+            form.TextBoxVideoSeconds.Select()
+            form.TextBoxVideoSeconds.Text = "4"
+            form.TextBoxVideoFilename.Select()
+            Click(form.ButtonRecording)
+            Assert.True(WaitUntil(Function() form.LabelRecording.Visible))
+            Assert.True(WaitUntil(Function() Not form.LabelRecording.Visible))
+            Assert.True(WaitUntil(Function() Not fvcx(0).videosave_property.svactive, 10000))
+            Assert.True(New FileInfo(Path.Combine(ConfigHome, "open.avi")).Length > 10000)
+
+            form.Close()
+            Assert.True(form.IsDisposed)
+            Assert.True(framesgoon())
+            CloseMain(current)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CaptureCameraWithAHeadTurnsItToFollowMotion()
+        Using d As New Dialogs("No")
+            frmMain.init_tp_devices()
+            Dim form As frmCamForm = OpenSettingsWindow("Logitech Orbit (generated)-1")
+            form.TabControl.SelectedTab = form.PTZ
+            Assert.True(form.CheckBoxSphere.Visible And form.CheckBoxFollowMotion.Visible)
+            form.ComboBoxSphere.SelectedItem = "Logitech PTZ-1"
+            form.CheckBoxSphere.Checked = True
+            Dim h As Integer = CamControl.OpenDevice(CamControl.HeadPath)
+            Assert.True(WaitUntil(Function() CamControl.LSBusy(h) = 0 And CamControl.LMReadPan(h) = 0 And CamControl.LMReadTilt(h) = 0))
+            form.CheckBoxFollowMotion.Checked = True
+            form.CheckBoxCam.Checked = True
+            ' The generated ball moves: the head turns toward it.
+            Assert.True(WaitUntil(Function() CamControl.LMReadPan(h) <> 0 Or CamControl.LMReadTilt(h) <> 0, 10000))
+            form.Close()
+            CloseMain(current)
         End Using
     End Sub
 
