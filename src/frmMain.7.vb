@@ -219,8 +219,8 @@ Partial Public Class frmMain
         NotifyIcon1.Visible = config.MinimizeToTray
     End Sub
 
-    ''' <summary>Closing checks no box (Mono's close checks every one, Windows' the one being edited): each box is checked when the user leaves it.</summary>
+    ''' <summary>Closing checks the box being edited, as on Windows (Mono's close checks every box).</summary>
     Public Overrides Function ValidateChildren() As Boolean
-        Return True
+        Return ValidateActiveControl(Me)
     End Function
 End Class

@@ -228,4 +228,12 @@ Module utils
             g.DrawRectangle(p, x - size \ 2, y - size \ 2, size, size)
         End Using
     End Sub
+
+    ''' <summary>Raises Validating of the form's box being edited; False when its handler cancels.</summary>
+    Public Function ValidateActiveControl(ByVal form As ContainerControl) As Boolean
+        If form.ActiveControl Is Nothing Then Return True
+        Dim e As New System.ComponentModel.CancelEventArgs
+        GetType(Control).GetMethod("OnValidating", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.ActiveControl, New Object() {e})
+        Return Not e.Cancel
+    End Function
 End Module

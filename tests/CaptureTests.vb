@@ -14,6 +14,7 @@ Public Class CaptureTests
     Private cam As VideoCaptureForm
     Private server As PictureServer
     Private ReadOnly savedState As New SavedState
+    Private ReadOnly oldmyinitdone As Boolean = myinitdone
 
     Private Delegate Sub CamChange(ByRef c As VideoCaptureForm.camstruc)
 
@@ -41,6 +42,7 @@ Public Class CaptureTests
         End If
         If server IsNot Nothing Then server.Dispose()
         savedState.Restore()
+        myinitdone = oldmyinitdone
         d.Dispose()
     End Sub
 

@@ -243,14 +243,20 @@ Public Class ShellTests
             form.TextBoxLocalSaveDir.Text = "/no/such/dir"
             form.TextBoxLocalSaveFile.Select()
             Assert.True(d.WaitFor("Directory /no/such/dir not found"))
+            ' The box being edited is checked when the window closes.
+            form.TextBoxLocalSaveDir.Select()
+            form.TextBoxLocalSaveDir.Text = "/no/such/other"
+            form.Close()
+            Assert.True(d.WaitFor("Directory /no/such/other not found"))
+            Assert.False(form.IsDisposed)
             form.TextBoxLocalSaveDir.Text = ConfigHome
-            form.TextBoxLocalSaveFile.Select()
             form.Close()
             Assert.True(WaitUntil(Function() form.IsDisposed))
+            Assert.Equal(ConfigHome, fvcx(0).localsave_property.LocalSaveDir)
             f.Close()
             Assert.True(f.IsDisposed)
             CloseMain(f)
-            Assert.Single(d.Seen.Where(Function(s) s.Contains("not found") Or s.Contains("Proxy URL")))
+            Assert.Equal(2, d.Seen.Where(Function(s) s.Contains("not found") Or s.Contains("Proxy URL")).Count)
         End Using
     End Sub
 

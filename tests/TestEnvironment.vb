@@ -93,7 +93,6 @@ Public Module TestEnvironment
         Private ReadOnly olddevicelist As String() = devicelist
         Private ReadOnly oldconfig As frmMain.configstruc = config
         Private ReadOnly oldformmain As frmMain = FormMain
-        Private ReadOnly oldmyinitdone As Boolean = myinitdone
 
         Public Sub Restore()
             startpath = oldstartpath
@@ -102,7 +101,6 @@ Public Module TestEnvironment
             devicelist = olddevicelist
             config = oldconfig
             FormMain = oldformmain
-            myinitdone = oldmyinitdone
             abort = False
         End Sub
     End Class

@@ -297,7 +297,7 @@ Public Class WebServerTests
     <Fact>
     Public Sub OutputSizeSetInTheAdminPagesSizesThePictures()
         config.AdminPassword = "adm"
-        Dim cam As VideoCaptureForm = RealCamera()
+        Dim cam As VideoCaptureForm = StartCamera("")
         ServerOn(True)
         Fetch("/server-admin/rEgIsTeRcamClass?x", "adm", "rEgIsTeR=camClass&acam=0&outputsize=160x120")
         Assert.Equal("160x120", cam.cam_property.outputsize)
