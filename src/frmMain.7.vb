@@ -200,10 +200,14 @@ Partial Public Class frmMain
         settingschanged = True
     End Sub
 
-    ''' <summary>Minimized, the window goes to the tray when config.MinimizeToTray is set.</summary>
+    ''' <summary>
+    ''' Minimized, the window goes to the tray when config.MinimizeToTray is set; only as it becomes
+    ''' minimized, since Show from the tray raises Resize while it still reads Minimized.
+    ''' </summary>
     Private Sub frmMain_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
+        Dim wasminimized As Boolean = Mainminimized
         Mainminimized = (Me.WindowState = FormWindowState.Minimized)
-        If Mainminimized AndAlso config.MinimizeToTray Then
+        If Mainminimized AndAlso Not wasminimized AndAlso config.MinimizeToTray Then
             NotifyIcon1.Visible = True
             Me.Hide()
         End If
@@ -213,6 +217,7 @@ Partial Public Class frmMain
     Private Sub NotifyIcon1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles NotifyIcon1.Click
         Me.Show()
         Me.WindowState = FormWindowState.Normal
+        Mainminimized = False
         Me.Activate()
         NotifyIcon1.Visible = config.MinimizeToTray
     End Sub

@@ -251,19 +251,23 @@ Public Class ShellTests
 
     <Fact>
     Public Sub MinimizeGoesToTheTrayAndTheIconBringsTheWindowBack()
-        Using d As New Dialogs("OK")
-            SaveTestConfig()
-            Dim f As frmMain = StartMain()
-            f.CheckBoxTray.Checked = True
-            Assert.True(f.NotifyIcon1.Visible)
-            ' Xvfb has no window manager that could minimize: hide as frmMain_Resize does then.
-            f.Hide()
-            Click(f.NotifyIcon1)
-            Assert.True(f.Visible)
-            Assert.Equal(FormWindowState.Normal, f.WindowState)
-            Assert.True(config.MinimizeToTray)
-            CloseMain(f)
-        End Using
+        Dim wm As Process = StartWindowManager()
+        Try
+            Using d As New Dialogs("OK")
+                SaveTestConfig()
+                Dim f As frmMain = StartMain()
+                f.CheckBoxTray.Checked = True
+                Assert.True(f.NotifyIcon1.Visible)
+                f.WindowState = FormWindowState.Minimized
+                Assert.True(WaitUntil(Function() Not f.Visible), "hidden into the tray")
+                Click(f.NotifyIcon1)
+                Assert.True(WaitUntil(Function() f.Visible AndAlso f.WindowState = FormWindowState.Normal), "shown again")
+                Assert.True(config.MinimizeToTray)
+                CloseMain(f)
+            End Using
+        Finally
+            wm.Kill()
+        End Try
     End Sub
 
     <Fact>

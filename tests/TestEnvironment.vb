@@ -25,4 +25,11 @@ Public Module TestEnvironment
         frmMain.read_config()
         frmMain.set_config(True)
     End Sub
+
+    ''' <summary>Starts a window manager on the test display, as minimizing needs one; kill it after.</summary>
+    Public Function StartWindowManager() As Process
+        Dim wm As Process = Process.Start("openbox")
+        Threading.Thread.Sleep(1000)
+        Return wm
+    End Function
 End Module
