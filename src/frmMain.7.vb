@@ -63,8 +63,9 @@ Partial Public Class frmMain
             If Not Me.IsHandleCreated Then Me.CreateHandle()
             Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
         Else
-            If config.StartMinimized Then Me.WindowState = FormWindowState.Minimized
             Me.Show()
+            ' Application.Run shows and activates its main form when the loop starts: minimize then.
+            If config.StartMinimized Then Me.BeginInvoke(New MethodInvoker(Sub() Me.WindowState = FormWindowState.Minimized))
         End If
     End Sub
 

@@ -271,6 +271,27 @@ Public Class ShellTests
     End Sub
 
     <Fact>
+    Public Sub StartMinimizedWithTheTrayOnStartsInTheTray()
+        Dim wm As Process = StartWindowManager()
+        Try
+            Using d As New Dialogs("OK")
+                SaveTestConfig()
+                config.StartMinimized = True
+                config.MinimizeToTray = True
+                SaveConfig(config, configdir() & "\config.xml", False)
+                Dim f As frmMain = StartMain()
+                ' What Application.Run does to its main form as its loop starts.
+                f.Visible = True
+                f.Activate()
+                Assert.True(WaitUntil(Function() Not f.Visible AndAlso f.WindowState = FormWindowState.Minimized))
+                CloseMain(f)
+            End Using
+        Finally
+            wm.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PasswordsAreStoredInTheConfiguration()
         Using d As New Dialogs("OK")
             SaveTestConfig()
