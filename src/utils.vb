@@ -139,12 +139,16 @@ Module utils
         Return ""
     End Function
 
-    ''' <summary>Turns the debug log in the config folder on or off as config.Debug says.</summary>
+    ''' <summary>
+    ''' Turns the debug log in the config folder on or off as config.Debug says; each line is on
+    ''' disk once written.
+    ''' </summary>
     Public Sub set_debug()
         debugactive = config.Debug
         If logger Is Nothing Then Exit Sub
         If debugactive Then
             If logger.LogFile = "" Then logger.LogFile = configdir() & "\debug.log"
+            logger.setFlushmode(True)
         Else
             logger.close()
         End If

@@ -354,7 +354,6 @@ Public Class ShellTests
             Assert.True(WaitUntil(Function() ServerLog.Text.Contains("restarted"), 15000), ServerLog.Text)
             Assert.Contains("SelfCheck Cam " & WebVideoDeviceName & "-1 failed, restarting", ServerLog.Text)
             Assert.True(fvcx(0).cam_property.camrunning)
-            logger.flush()
             Assert.Contains("SelfTest starting web server", File.ReadAllText(logger.LogFile))
             f.CheckBoxServer.Checked = False
             CloseMain(f)
@@ -373,11 +372,10 @@ Public Class ShellTests
             If File.Exists(debuglog) Then File.Delete(debuglog)
             f.CheckBoxDebug.Checked = True
             UpdateServerLog = "written with debug on"
+            Assert.Contains("written with debug on", File.ReadAllText(debuglog))
             f.CheckBoxDebug.Checked = False
             UpdateServerLog = "written with debug off"
-            Dim text As String = File.ReadAllText(debuglog)
-            Assert.Contains("written with debug on", text)
-            Assert.DoesNotContain("written with debug off", text)
+            Assert.DoesNotContain("written with debug off", File.ReadAllText(debuglog))
             f.CheckBoxRunOnStartUp.Checked = True
             Assert.True(config.AutoStart)
             CloseMain(f)
