@@ -7,7 +7,8 @@ Partial Class frmChat
                 components.Dispose()
             End If
         End If
-        If Not FormMain Is Nothing Then
+        ' Not from the finalizer: at exit it runs after the main window is gone.
+        If disposing AndAlso Not FormMain Is Nothing Then
             FormMain.CheckboxChatSetChecked(False)
         End If
 

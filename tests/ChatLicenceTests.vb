@@ -1,3 +1,6 @@
+Imports System.Reflection
+Imports System.Threading
+
 ''' <summary>
 ''' Area F: the owner's chat window and the licence dialogs, on the real forms. Keys used here are
 ''' ones the licence checks reject.
@@ -86,6 +89,32 @@ Public Class ChatLicenceTests
         Finally
             CloseMainWindow()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProgramEndsCleanlyWithTheChatOpen()
+        OpenMainWindow()
+        Dim failure As Exception = Nothing
+        Try
+            FormMain.CheckBoxChat.Checked = True
+            Dim open As frmChat = chat
+            Using d As New Dialogs("OK")
+                FormMain.Close()
+            End Using
+            ' At the end the finalizer thread finalizes the chat window left open.
+            Dim finalizer As New Thread(Sub()
+                                            Try
+                                                GetType(ComponentModel.Component).GetMethod("Finalize", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(open, Nothing)
+                                            Catch ex As Exception
+                                                failure = ex
+                                            End Try
+                                        End Sub)
+            finalizer.Start()
+            finalizer.Join()
+        Finally
+            CloseMainWindow()
+        End Try
+        Assert.Null(failure)
     End Sub
 
     <Fact>
