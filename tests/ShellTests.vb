@@ -337,19 +337,44 @@ Public Class ShellTests
 
     <Fact>
     Public Sub MinimizeGoesToTheTrayAndTheIconBringsTheWindowBack()
-        Using d As New Dialogs("OK")
-            SaveTestConfig()
-            Dim f As frmMain = StartMain()
-            f.CheckBoxTray.Checked = True
-            Assert.True(f.NotifyIcon1.Visible)
-            ' Xvfb has no window manager that could minimize: hide as frmMain_Resize does then.
-            f.Hide()
-            Click(f.NotifyIcon1)
-            Assert.True(f.Visible)
-            Assert.Equal(FormWindowState.Normal, f.WindowState)
-            Assert.True(config.MinimizeToTray)
-            CloseMain(f)
-        End Using
+        Dim wm As Process = StartWindowManager()
+        Try
+            Using d As New Dialogs("OK")
+                SaveTestConfig()
+                Dim f As frmMain = StartMain()
+                f.CheckBoxTray.Checked = True
+                Assert.True(f.NotifyIcon1.Visible)
+                f.WindowState = FormWindowState.Minimized
+                Assert.True(WaitUntil(Function() Not f.Visible), "hidden into the tray")
+                Click(f.NotifyIcon1)
+                Assert.True(WaitUntil(Function() f.Visible AndAlso f.WindowState = FormWindowState.Normal), "shown again")
+                Assert.True(config.MinimizeToTray)
+                CloseMain(f)
+            End Using
+        Finally
+            wm.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartMinimizedWithTheTrayOnStartsInTheTray()
+        Dim wm As Process = StartWindowManager()
+        Try
+            Using d As New Dialogs("OK")
+                SaveTestConfig()
+                config.StartMinimized = True
+                config.MinimizeToTray = True
+                SaveConfig(config, configdir() & "\config.xml", False)
+                Dim f As frmMain = StartMain()
+                ' What Application.Run does to its main form as its loop starts.
+                f.Visible = True
+                f.Activate()
+                Assert.True(WaitUntil(Function() Not f.Visible AndAlso f.WindowState = FormWindowState.Minimized))
+                CloseMain(f)
+            End Using
+        Finally
+            wm.Kill()
+        End Try
     End Sub
 
     <Fact>
@@ -415,7 +440,6 @@ Public Class ShellTests
             Assert.True(WaitUntil(Function() ServerLog.Text.Contains("restarted"), 15000), ServerLog.Text)
             Assert.Contains("SelfCheck Cam " & WebVideoDeviceName & "-1 failed, restarting", ServerLog.Text)
             Assert.True(fvcx(0).cam_property.camrunning)
-            logger.flush()
             Assert.Contains("SelfTest starting web server", File.ReadAllText(logger.LogFile))
             f.CheckBoxServer.Checked = False
             CloseMain(f)
@@ -434,11 +458,10 @@ Public Class ShellTests
             If File.Exists(debuglog) Then File.Delete(debuglog)
             f.CheckBoxDebug.Checked = True
             UpdateServerLog = "written with debug on"
+            Assert.Contains("written with debug on", File.ReadAllText(debuglog))
             f.CheckBoxDebug.Checked = False
             UpdateServerLog = "written with debug off"
-            Dim text As String = File.ReadAllText(debuglog)
-            Assert.Contains("written with debug on", text)
-            Assert.DoesNotContain("written with debug off", text)
+            Assert.DoesNotContain("written with debug off", File.ReadAllText(debuglog))
             f.CheckBoxRunOnStartUp.Checked = True
             Assert.True(config.AutoStart)
             CloseMain(f)

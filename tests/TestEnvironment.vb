@@ -85,6 +85,13 @@ Public Module TestEnvironment
         probe.Stop()
     End Function
 
+    ''' <summary>Starts a window manager on the test display, as minimizing needs one; kill it after.</summary>
+    Public Function StartWindowManager() As Process
+        Dim wm As Process = Process.Start("openbox")
+        Thread.Sleep(1000)
+        Return wm
+    End Function
+
     ''' <summary>The program state tests change, taken when made and put back by Restore.</summary>
     Public Class SavedState
         Private ReadOnly oldstartpath As String = startpath
