@@ -333,17 +333,25 @@ Namespace AxVIDEOCAPXLib
         ''' <summary>The JPEG at url (user and password in the URL are sent as basic authentication), scaled to the video size.</summary>
         Private Function FetchUrl(ByVal url As String) As Bitmap
             Dim uri As New Uri(url)
-            Dim request As Net.HttpWebRequest = CType(Net.WebRequest.Create(uri.GetComponents(UriComponents.HttpRequestUrl, UriFormat.UriEscaped)), Net.HttpWebRequest)
-            request.Timeout = 5000
-            request.ReadWriteTimeout = 5000
-            If uri.UserInfo > "" Then
-                request.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(Uri.UnescapeDataString(uri.UserInfo))))
-            End If
-            Using response As Net.WebResponse = request.GetResponse(), body As IO.Stream = response.GetResponseStream(), copy As New IO.MemoryStream
-                body.CopyTo(copy)
-                copy.Position = 0
-                Using picture As Image = Image.FromStream(copy)
-                    Return Scaled(picture, VideoWidth, VideoHeight)
+            ' A plain HTTP/1.0 request on its own connection: the server closes it after the picture.
+            Using client As New Net.Sockets.TcpClient(uri.Host, uri.Port)
+                client.ReceiveTimeout = 5000
+                client.SendTimeout = 5000
+                Dim request As String = "GET " & uri.PathAndQuery & " HTTP/1.0" & vbCrLf & "Host: " & uri.Authority & vbCrLf
+                If uri.UserInfo > "" Then
+                    request &= "Authorization: Basic " & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(Uri.UnescapeDataString(uri.UserInfo))) & vbCrLf
+                End If
+                Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(request & vbCrLf)
+                client.GetStream().Write(bytes, 0, bytes.Length)
+                Using copy As New IO.MemoryStream
+                    client.GetStream().CopyTo(copy)
+                    Dim answer As Byte() = copy.ToArray
+                    Dim head As String = System.Text.Encoding.ASCII.GetString(answer)
+                    Dim headend As Integer = head.IndexOf(vbCrLf & vbCrLf)
+                    If headend < 0 OrElse head.Split(" "c)(1) <> "200" Then Throw New Net.WebException("No picture at " & url)
+                    Using body As New IO.MemoryStream(answer, headend + 4, answer.Length - headend - 4), picture As Image = Image.FromStream(body)
+                        Return Scaled(picture, VideoWidth, VideoHeight)
+                    End Using
                 End Using
             End Using
         End Function
