@@ -48,12 +48,6 @@ Public Class CamFormTests
         target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, {sender, If(e, EventArgs.Empty)})
     End Sub
 
-    ''' <summary>A click as the control gets it from the mouse.</summary>
-    Private Shared Sub Click(ByVal c As Control)
-        GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
-        Application.DoEvents()
-    End Sub
-
     ''' <summary>A mouse press on box at (fx, fy) of its size; the handler reads the cursor position.</summary>
     Private Shared Sub PressAt(ByVal box As Control, ByVal fx As Double, ByVal fy As Double)
         Dim pt As New Point(CInt(box.Width * fx), CInt(box.Height * fy))

@@ -485,8 +485,4 @@ Public Class ShellTests
         t.IsBackground = True
         t.Start()
     End Sub
-
-    Private Shared Sub Click(ByVal c As Object)
-        c.GetType.GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {EventArgs.Empty})
-    End Sub
 End Class

@@ -85,6 +85,12 @@ Public Module TestEnvironment
         probe.Stop()
     End Function
 
+    ''' <summary>A click as the control or tray icon gets it from the mouse.</summary>
+    Public Sub Click(ByVal c As Object)
+        c.GetType.GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {EventArgs.Empty})
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>Starts a window manager on the test display, as minimizing needs one; kill it after.</summary>
     Public Function StartWindowManager() As Process
         Dim wm As Process = Process.Start("openbox")
