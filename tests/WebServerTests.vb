@@ -303,12 +303,12 @@ Public Class WebServerTests
         Assert.Equal("160x120", cam.cam_property.outputsize)
         ' The frame timer's next picture has the new size.
         Dim size As Size
-        Dim until As Integer = Environment.TickCount + 5000
-        Do
-            Using pic As New Bitmap(New MemoryStream(Fetch("/current.jpg").Body))
-                size = pic.Size
-            End Using
-        Loop Until size = New Size(160, 120) OrElse Environment.TickCount > until
+        WaitUntil(Function()
+                      Using pic As New Bitmap(New MemoryStream(Fetch("/current.jpg").Body))
+                          size = pic.Size
+                      End Using
+                      Return size = New Size(160, 120)
+                  End Function, 5000)
         Assert.Equal(New Size(160, 120), size)
     End Sub
 
