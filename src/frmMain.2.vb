@@ -113,31 +113,31 @@ Partial Public Class frmMain
                     If (fvcx(configured(v).fvcxnr).cam_property.active And Not fvcx(configured(v).fvcxnr).cam_property.camrunning) Then
                         Dim max As Integer = 300
                         Dim count As Integer = 0
-                        CurrentCamConfiguring = fvcx(v).camName
+                        CurrentCamConfiguring = fvcx(configured(v).fvcxnr).camName
 
-                        If debugactive Then logger.write("Waiting for " & fvcx(v).camName & " to get ready")
+                        If debugactive Then logger.write("Waiting for " & fvcx(configured(v).fvcxnr).camName & " to get ready")
                         Activity = "Waiting..."
                         ' Waits at most 301 rounds of 100 ms, about 30 seconds per camera;
                         ' DoEvents keeps the message loop running so form and control events are
                         ' still processed while the constructor blocks.
-                        While count <= max And Not fvcx(v).cam_property.camrunning
+                        While count <= max And Not fvcx(configured(v).fvcxnr).cam_property.camrunning
                             count = count + 1
                             Application.DoEvents()
                             Thread.Sleep(100)
                         End While
-                        If fvcx(v).cam_property.camrunning Then
+                        If fvcx(configured(v).fvcxnr).cam_property.camrunning Then
 
-                            If debugactive Then logger.write(fvcx(v).camName & " ok")
+                            If debugactive Then logger.write(fvcx(configured(v).fvcxnr).camName & " ok")
                             Activity = "ok"
                         Else
                             Activity = "failed to start"
-                            If debugactive Then logger.write(fvcx(v).camName & " failed to start")
+                            If debugactive Then logger.write(fvcx(configured(v).fvcxnr).camName & " failed to start")
                             ' The property value is read, changed and assigned back as a whole, so
                             ' the change goes through the cam_property setter.
                             Dim cpStruc As VideoCaptureForm.camstruc
-                            cpStruc = fvcx(v).cam_property
+                            cpStruc = fvcx(configured(v).fvcxnr).cam_property
                             cpStruc.active = False
-                            fvcx(v).cam_property = cpStruc
+                            fvcx(configured(v).fvcxnr).cam_property = cpStruc
 
                         End If
                     End If

@@ -439,8 +439,8 @@ Partial Public Class frmMain
     Private Sub LabelCamrunning_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LabelCamrunning.Click
         Dim cams As VideoCaptureForm.camstruc
         Me.Cursor = Cursors.WaitCursor
-        ' An empty device name marks an unused slot.
-        If configured(currentcamnr).device > "" Then
+        ' An empty device name marks an unused slot; -1 means no camera is selected.
+        If currentcamnr > -1 AndAlso configured(currentcamnr).device > "" Then
             Try
                 cams = fvcx(configured(currentcamnr).fvcxnr).cam_property
                 cams.active = Not cams.active
@@ -457,7 +457,7 @@ Partial Public Class frmMain
         Dim ptzs As VideoCaptureForm.PtzSettings
 
         Me.Cursor = Cursors.WaitCursor
-        If configured(currentcamnr).device > "" Then
+        If currentcamnr > -1 AndAlso configured(currentcamnr).device > "" Then
             ptzs = fvcx(configured(currentcamnr).fvcxnr).ptz_property
             ptzs.active = Not ptzs.active
             fvcx(configured(currentcamnr).fvcxnr).ptz_property = ptzs
@@ -470,13 +470,15 @@ Partial Public Class frmMain
         Dim vsrs As VideoCaptureForm.vserverstruc
 
         Me.Cursor = Cursors.WaitCursor
-        If fvcx(configured(currentcamnr).fvcxnr).videosave_property.active Then
-            MsgBox("You can't start the Video Server while Video Save is active", MsgBoxStyle.Information, "Video Server can't start")
+        If currentcamnr > -1 AndAlso configured(currentcamnr).device > "" Then
+            If fvcx(configured(currentcamnr).fvcxnr).videosave_property.active Then
+                MsgBox("You can't start the Video Server while Video Save is active", MsgBoxStyle.Information, "Video Server can't start")
+            End If
+            vsrs = fvcx(configured(currentcamnr).fvcxnr).vserver_property
+            vsrs.active = Not vsrs.active
+            fvcx(configured(currentcamnr).fvcxnr).vserver_property = vsrs
+            fvcx(configured(currentcamnr).fvcxnr).Reconfigured = True
         End If
-        vsrs = fvcx(configured(currentcamnr).fvcxnr).vserver_property
-        vsrs.active = Not vsrs.active
-        fvcx(configured(currentcamnr).fvcxnr).vserver_property = vsrs
-        fvcx(configured(currentcamnr).fvcxnr).Reconfigured = True
         Me.Cursor = Cursors.Default
     End Sub
 

@@ -161,7 +161,9 @@ Partial Public Class frmMain
                 CommandList.Items.Insert(index, CurrentCommands(index).name)
                 CommandList.SelectedIndex = index
             Catch
-
+                ' Every slot is in use: the placeholder goes again and the user is told.
+                If CommandNumber.Text = "new" Then CommandList.Items.RemoveAt(index)
+                MsgBox("No more than " & maxcommands & " commands can be saved", MsgBoxStyle.Exclamation, "Commands")
             End Try
         End If
         globals.settingschanged = True
@@ -220,6 +222,7 @@ Partial Public Class frmMain
     Private Sub ButtonCommandDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonCommandDelete.Click
         Dim index As Integer
         Dim actindex As Integer
+        If CommandList.SelectedIndex < 0 Then Exit Sub
         If MsgBox("delete this command", MsgBoxStyle.OkCancel + MsgBoxStyle.Information, "Commands") <> MsgBoxResult.Ok Then Exit Sub
 
         Try
@@ -254,16 +257,24 @@ Partial Public Class frmMain
         Try
             System.Diagnostics.Process.Start(config.LogiSphereURL)
         Catch ex As Exception
-
+            MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Server Test")
         End Try
     End Sub
 
     Private Sub ButtonTestPicture_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonTestPicture.Click
-        Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPic)
+        Try
+            Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPic)
+        Catch ex As Exception
+            MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Picture Test")
+        End Try
     End Sub
 
     Private Sub ButtonTestCam_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonTestCam.Click
-        Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPage)
+        Try
+            Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPage)
+        Catch ex As Exception
+            MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Cam Test")
+        End Try
     End Sub
 
     Private Sub CheckBoxServer_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxServer.CheckedChanged
@@ -387,9 +398,10 @@ Partial Public Class frmMain
         End If
 
         Dim tboxLogFolder As String = GetPath(curlogdir, "Select the folder for the web access log")
+        ' An empty selection (the dialog was cancelled) keeps the configured log file.
+        If tboxLogFolder = "" Then Exit Sub
         ' A folder that already ends in a backslash, such as C:\, gets access.log appended
-        ' directly. An empty selection also takes this branch, because -1 equals Length - 1, and
-        ' it yields just access.log.
+        ' directly.
         If tboxLogFolder.LastIndexOf("\") = tboxLogFolder.Length - 1 Then
             tboxLogFolder = tboxLogFolder + "access.log"
         Else
@@ -500,6 +512,7 @@ Partial Public Class frmMain
                 Me.Cursor = Cursors.Default
             Catch ex As Exception
                 If debugactive Then logger.write("ButtonDevice_Click error " + ex.Message)
+                Me.Cursor = Cursors.Default
             End Try
             _trayEnabled = False
         End If
@@ -579,6 +592,7 @@ Partial Public Class frmMain
     Private Sub ButtonProxyDelete_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonProxyDelete.Click
         Dim index As Integer
         Dim actindex As Integer
+        If ListBoxProxies.SelectedIndex < 0 Then Exit Sub
         If MsgBox("delete this proxy", MsgBoxStyle.OkCancel + MsgBoxStyle.Information, "Proxies") <> MsgBoxResult.Ok Then Exit Sub
 
         Try
@@ -638,7 +652,9 @@ Partial Public Class frmMain
                 ListBoxProxies.Items.Insert(index, CurrentProxies(index).name)
                 ListBoxProxies.SelectedIndex = index
             Catch
-
+                ' Every slot is in use: the placeholder goes again and the user is told.
+                If ProxyNumber.Text = "new" Then ListBoxProxies.Items.RemoveAt(index)
+                MsgBox("No more than " & maxproxies & " proxies can be saved", MsgBoxStyle.Exclamation, "Proxies")
             End Try
         End If
         globals.settingschanged = True
@@ -646,7 +662,11 @@ Partial Public Class frmMain
 
 
     Private Sub ButtonProxyTest_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonProxyTest.Click
-        Dim p1 As Process = System.Diagnostics.Process.Start(TextBoxProxyURL.Text)
+        Try
+            Dim p1 As Process = System.Diagnostics.Process.Start(TextBoxProxyURL.Text)
+        Catch ex As Exception
+            MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Proxy Test")
+        End Try
 
     End Sub
 

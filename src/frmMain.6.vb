@@ -382,9 +382,8 @@ Partial Public Class frmMain
         Dim ct() As String
         Dim j As Integer
 
-        ' Each configured device string claims the next camera slot for every detected device name
-        ' it contains. i counts matches, so one entry that contains two device names fills two
-        ' slots. fvcxnr equals the slot index.
+        ' Each configured device string claims the next camera slot once, when it contains a
+        ' detected device name. fvcxnr equals the slot index.
         If config.WebCamDevices Is Nothing = False Then
             If startup Then
                 i = 0
@@ -396,6 +395,7 @@ Partial Public Class frmMain
                                     configured(i).device = config.WebCamDevices(b)
                                     configured(i).fvcxnr = i
                                     i += 1
+                                    Exit For
                                 End If
                             End If
                         Next id

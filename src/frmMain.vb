@@ -30,15 +30,16 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Declare binds to the ANSI entry point named in Alias, so String arguments are marshalled as
-    ''' ANSI text. In VB.NET, Long is 64 bits wide.
+    ''' ANSI text. Window handles are pointer-sized, hence IntPtr.
     ''' </summary>
-    Public Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As Long, ByVal hWnd2 As Long, ByVal lpsz1 As String, ByVal lpsz2 As String) As Long
+    Public Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As IntPtr, ByVal hWnd2 As IntPtr, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
     ''' <summary>
     ''' This also binds to the ANSI export. The first argument is the buffer that receives the
-    ''' copied text, so that String must already be long enough to hold the result. The second
-    ''' argument is passed as a raw address.
+    ''' copied text, so that String must already be long enough to hold the result; a ByVal String
+    ''' of a Declare is copied back to the caller. The second argument is passed as a raw,
+    ''' pointer-sized address.
     ''' </summary>
-    Public Declare Function strcpy Lib "kernel32" Alias "lstrcpyA" (ByVal lpString1 As String, ByVal lpString2 As Long) As Long
+    Public Declare Function strcpy Lib "kernel32" Alias "lstrcpyA" (ByVal lpString1 As String, ByVal lpString2 As IntPtr) As IntPtr
 
     ''' <summary>
     ''' These are Win32 window style bits and are meant to be Or'ed together. For example, WS_CHILD

@@ -182,6 +182,11 @@ Public Class ShellTests
             CloseMain(f)
 
             f = StartMain()
+            ' Delete with no command or proxy chosen deletes nothing.
+            f.TabControl.SelectedTab = f.Commands
+            f.ButtonCommandDelete.PerformClick()
+            f.TabControl.SelectedTab = f.Proxy
+            f.ButtonProxyDelete.PerformClick()
             Assert.Equal(New Object() {"second"}, f.CommandList.Items.Cast(Of Object).ToArray)
             Assert.Equal("secondpage", CurrentCommands(0).address)
             Assert.Equal("Text", CurrentCommands(0).show)
@@ -215,6 +220,10 @@ Public Class ShellTests
             Click(f.LabelCamrunning)
             Assert.False(fvcx(0).cam_property.active)
             f.ButtonRemoveCam.PerformClick()
+            ' The labels are still shown until the next timer tick; with no camera chosen they do nothing.
+            Click(f.LabelCamrunning)
+            Click(f.Labelptzrunning)
+            Click(f.LabelVserverRunning)
             Assert.Equal("", configured(0).device)
             Assert.Null(fvcx(0))
             Assert.True(WaitUntil(Function() f.ListViewDevices.Items.Count = 0))

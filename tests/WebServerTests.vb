@@ -128,6 +128,13 @@ Public Class WebServerTests
     <Fact>
     Public Sub ServerGoesOnAndOffAndTheSelfCheckRestartsIt()
         ServerOn(True)
+        ' Testing an empty picture address says that the test failed.
+        main.TabControl.SelectedTab = main.ServerPage
+        Dim picture As String = main.tbPURL.Text
+        main.tbPURL.Text = ""
+        main.ButtonTestPicture.PerformClick()
+        Assert.True(dialogs.WaitFor("Picture Test|Test failed"))
+        main.tbPURL.Text = picture
         Dim watch As Stopwatch = Stopwatch.StartNew
         Dim r As Reply = Fetch("/SelfTest")
         Assert.Equal(200, r.Status)
