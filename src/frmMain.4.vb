@@ -151,6 +151,7 @@ Partial Public Class frmMain
         ' web server check
         If serverrunning Then
             Dim request As WebRequest
+            Dim response As WebResponse = Nothing
             If debugactive Then logger.write("SelfTest webserver")
             Try
                 ' The port comes from the text box, while a restart uses config.Port.
@@ -161,7 +162,7 @@ Partial Public Class frmMain
                 ' throw here and mark the server as failed.
                 request.Timeout = 1000
 
-                Dim response As WebResponse = request.GetResponse()
+                response = request.GetResponse()
                 Dim sr As StreamReader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.ASCII)
                 ' The body is read and discarded; only getting a complete response matters.
                 Dim ss As String = sr.ReadToEnd
@@ -172,6 +173,9 @@ Partial Public Class frmMain
             Catch ex As Exception
                 If debugactive Then logger.write("selftest error 2 " & ex.Message & " " & ex.StackTrace)
                 selfcheck_ok = False
+            Finally
+                ' Closing the response also closes its stream when reading it failed.
+                If response IsNot Nothing Then response.Close()
             End Try
             If Not selfcheck_ok Then
                 If debugactive Then logger.write("SelfTest webserver restart")
