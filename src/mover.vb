@@ -36,6 +36,7 @@ Public Class mover
     Public movequeue As MoveQueueClass
     Private doMoveQueue As MoveQueueClass 'internal queued movenumbers (wait for domove value
     Private doMyMoveQueue As MoveQueueClass 'internal queued movenumbers (only used in domove
+    Private ReadOnly doMoveLock As New Object 'held by the DoMove thread driving the head
     Private moverabort As Boolean = False 'cancel the active workers
     Private Worker As System.Threading.Thread
 
@@ -393,8 +394,9 @@ Public Class mover
                     Monitor.Exit(movequeue)
                 End Try
             End While
-            ' Drops entries still queued when moverabort ended the loop.
-            doMyMoveQueue.Clear()
+            ' Drops entries still queued when moverabort ended the loop; a move another thread
+            ' queued meanwhile is left for its own drain.
+            If moverabort Then doMyMoveQueue.Clear()
 
         Catch ex As Exception
             If globals.debugactive Then
@@ -571,6 +573,8 @@ Public Class mover
         Dim hsteps, vsteps, zsteps As Integer
         Dim hvalue, vvalue, zvalue As Integer
 
+        ' One DoMove thread drives the head at a time; a later one finds what is left queued.
+        Monitor.Enter(doMoveLock)
         Try
             ismoving = True  'track also domove
             While doMoveQueue.Count > 0 AndAlso Not moverabort
@@ -589,6 +593,7 @@ Public Class mover
                 moveh = 5
                 movev = 0
                 movez = 0
+                zvalue = 0
 
                 vsteps = mm.move.IndexOf("-", moveponr) + 1
                 hsteps = mm.move.IndexOf(",", vsteps) + 1
@@ -600,8 +605,9 @@ Public Class mover
                         zvalue = mm.move.Substring(zsteps, mm.move.Length - zsteps)
                     End If
                 Catch ex As Exception
-                    ' A parse failure is only logged; the values that failed keep their previous
-                    ' content, 0 on the first entry, and the move below still runs.
+                    ' A parse failure is only logged; a position value that failed keeps its
+                    ' previous content, 0 on the first entry, a zoom part 0, and the move below
+                    ' still runs.
                     If debugactive Then
                         globals.logger.write(camname & " position error " & mm.move & " " & ex.Message & ex.StackTrace & ex.Source)
                     End If
@@ -646,9 +652,12 @@ Public Class mover
             lastmoving = System.Environment.TickCount
             ismoving = False 'track also domove
         Catch ex As Exception
+            ismoving = False
             If globals.debugactive Then
                 globals.logger.write(camname & " DoMove Error: " & ex.Message)
             End If
+        Finally
+            Monitor.Exit(doMoveLock)
         End Try
     End Sub
 

@@ -147,6 +147,11 @@ Public Class CamFormTests
         AssertHead(Function() CamControl.LMReadZoom(h) = 50)
         fvcx(0).ptzEnqueue("pos-50,-50,20", 0)
         AssertHead(Function() HeadAt(50, -50) AndAlso CamControl.LMReadZoom(h) = 70)
+        ' Two positions asked in quick succession, as /ptz?move=pos-... asks them: the head goes
+        ' there once and is idle after.
+        fvcx(0).ptzEnqueue("pos--50,-50")
+        fvcx(0).ptzEnqueue("pos--50,-50")
+        AssertHead(Function() HeadAt(-50, -50))
 
         ' The next start opens the head and moves it to the saved position.
         form.Close()
