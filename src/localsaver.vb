@@ -95,46 +95,52 @@ Public Class LocalSaver
             Exit Sub
         End If
         dm = True
-        If localsave.motion.motioncheck Then
-            If debugactive Then logger.write("local save timer motion check")
-            motionpic = fvcx(fvcxnr).motionpiclocalsave
+        Try
+            If localsave.motion.motioncheck Then
+                If debugactive Then logger.write("local save timer motion check")
+                motionpic = fvcx(fvcxnr).motionpiclocalsave
 
-            If motionpic.motionlevel >= localsave.motion.MotionTrigger Then
-                ' The level is reset before saving, so the same motion is not saved again on the
-                ' next tick.
-                motionpic.motionlevel = 0
-                fvcx(fvcxnr).motionpiclocalsave_property = motionpic
-                Dim s As String
-                If localsave.LocalSaveTimeFile Then
-                    ' In time-file mode the file is named after the picture's own capture time,
-                    ' not the time of saving.
-                    s = localsave.LocalSaveDir & "\" & motionpic.imagetime & ".jpg"
-                    doLocalSave(motionpic.image, s)
-                Else
-                    s = doLocalSave(img2bytes(motionpic.image))
+                If motionpic.motionlevel >= localsave.motion.MotionTrigger Then
+                    ' The level is reset before saving, so the same motion is not saved again on the
+                    ' next tick.
+                    motionpic.motionlevel = 0
+                    fvcx(fvcxnr).motionpiclocalsave_property = motionpic
+                    Dim s As String
+                    If localsave.LocalSaveTimeFile Then
+                        ' In time-file mode the file is named after the picture's own capture time,
+                        ' not the time of saving.
+                        s = localsave.LocalSaveDir & "\" & motionpic.imagetime & ".jpg"
+                        doLocalSave(motionpic.image, s)
+                        If fvcx(fvcxnr).localsavelastloc <> s Then s = ""
+                    Else
+                        s = doLocalSave(img2bytes(motionpic.image))
+                    End If
+                    ' s is "" after a failed save (the byte overload returns "", and a time file
+                    ' counts as saved only once it is the last saved location), so no email is
+                    ' sent for it.
+                    If localsave.motion.motionemailonmotion And s > "" Then
+                        Try
+                            fvcx(fvcxnr).motionemail_send(s, localsave.motion, True, "", "")
+                            If debugactive Then
+                                logger.write("sent picture by email to " & localsave.motion.motionemail)
+                            End If
+                        Catch ex As Exception
+                            ' MsgBox blocks this tick until it is dismissed, and dm stays True
+                            ' meanwhile, so later ticks skip. Email on motion is then switched off so
+                            ' the dialog does not repeat every tick.
+                            MsgBox("Picture Email " & fvcx(fvcxnr).camName() & " failed " & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, "Picture Email")
+                            localsave.motion.motionemailonmotion = False
+                            If debugactive Then logger.write("failed to email picture " & ex.Message)
+                        End Try
+                    End If
                 End If
-                ' The byte overload returns "" on failure, so no email is sent for a failed save.
-                If localsave.motion.motionemailonmotion And s > "" Then
-                    Try
-                        fvcx(fvcxnr).motionemail_send(s, localsave.motion, True, "", "")
-                        If debugactive Then
-                            logger.write("sent picture by email to " & localsave.motion.motionemail)
-                        End If
-                    Catch ex As Exception
-                        ' MsgBox blocks this tick until it is dismissed, and dm stays True
-                        ' meanwhile, so later ticks skip. Email on motion is then switched off so
-                        ' the dialog does not repeat every tick.
-                        MsgBox("Picture Email " & fvcx(fvcxnr).camName() & " failed " & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, "Picture Email")
-                        localsave.motion.motionemailonmotion = False
-                        If debugactive Then logger.write("failed to email picture " & ex.Message)
-                    End Try
-                End If
+            Else
+                If debugactive Then logger.write("local save timer")
+                doLocalSave()
             End If
-        Else
-            If debugactive Then logger.write("local save timer")
-            doLocalSave()
-        End If
-        dm = False
+        Finally
+            dm = False
+        End Try
     End Sub
 
     ''' <summary>
@@ -153,6 +159,7 @@ Public Class LocalSaver
             fvcx(fvcxnr).localsavelastloc = f
 
         Catch ex As Exception
+            If localsavewriter IsNot Nothing Then localsavewriter.Close()
             WarningServerLog = "Error saving picture: " & ex.Message
         End Try
     End Sub
@@ -180,6 +187,7 @@ Public Class LocalSaver
             fvcx(fvcxnr).localsavelastloc = f
 
         Catch ex As Exception
+            If localsavewriter IsNot Nothing Then localsavewriter.Close()
             If debugactive Then logger.write("local save error " & ex.Message)
             Return ""
         End Try

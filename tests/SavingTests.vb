@@ -130,6 +130,15 @@ Public Class SavingTests
         Using img As Image = Image.FromStream(New MemoryStream(bytes))
             Assert.Equal(160, img.Width)
         End Using
+
+        ' Motion whose grab gave no picture saves nothing; the next motion is saved again.
+        Dim m = cam.motionpiclocalsave_property
+        m.image = Nothing
+        m.motionlevel = 100
+        cam.motionpiclocalsave_property = m
+        Assert.True(WaitUntil(Function() cam.motionpiclocalsave_property.motionlevel = 0))
+        Motion(640)
+        Assert.True(WaitUntil(Function() New FileInfo(snap).Length > bytes.Length))
     End Sub
 
     <Fact>
