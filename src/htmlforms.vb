@@ -134,11 +134,11 @@ Module htmlforms
             Case "text"
                 str = createInputElementText(name, value)
             Case "System.Int32"
-                str = "<input type=""text"" name=""" & name & """ size=8 maxsize=6 value=""" & value & """>"
+                str = "<input type=""text"" name=""" & name & """ size=8 maxsize=6 value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
             Case "System.Double"
-                str = "<input type=""text"" name=""" & name & """ size=8 maxsize=6 value=""" & value & """>"
+                str = "<input type=""text"" name=""" & name & """ size=8 maxsize=6 value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
             Case "System.String"
-                str = "<input type=""text"" name=""" & name & """  size=40 maxsize=250 value=""" & value & """>"
+                str = "<input type=""text"" name=""" & name & """  size=40 maxsize=250 value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
             Case "submit"
                 str = createInputElementSubmit(name, value)
             Case "checkbox"
@@ -156,7 +156,7 @@ Module htmlforms
     End Function
     Public Function createInputElementText(ByVal name As String, ByVal value As String) As String
         Dim str As String
-        str = "<input type=""text"" name=""" & name & """ value=""" & value & """>"
+        str = "<input type=""text"" name=""" & name & """ value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
         Return str
     End Function
     Public Function createInputElementSubmit(ByVal name As String, ByVal value As String) As String
@@ -171,9 +171,9 @@ Module htmlforms
         Dim ende As Integer = values.GetUpperBound(0)
         For i = start To ende
             If values(i) = selected Then
-                str = str & vbCrLf & "<input type=radio name=""" & name & """ value=""" & values(i) & """ selected><b>" & values(i) & "</b><br>"
+                str = str & vbCrLf & "<input type=radio name=""" & name & """ value=""" & values(i) & """ checked><b>" & values(i) & "</b><br>"
             Else
-                str = str & vbCrLf & "<option value=""" & values(i) & """> " & values(i) & "<br>"
+                str = str & vbCrLf & "<input type=radio name=""" & name & """ value=""" & values(i) & """> " & values(i) & "<br>"
             End If
         Next
         str = str & "</select>"
@@ -430,8 +430,8 @@ Module htmlforms
                 End Try
             Else
                 Try
-                    value = Convert.ChangeType(value, fld.FieldType)
-                    fld.SetValue(obj, value)
+                    Dim myvalue As Object = Convert.ChangeType(value, fld.FieldType)
+                    fld.SetValue(obj, myvalue)
                 Catch ex As Exception
                     If debugactive Then logger.write("Error in setvalueform_cont case else  field" & field & " " & ex.Message & vbCrLf & ex.StackTrace)
                 End Try

@@ -281,6 +281,12 @@ Public Class WebServerTests
         Assert.True(cam.Reconfigured)
         Assert.Contains("<maxmjpeg>77</maxmjpeg>", File.ReadAllText(configdir() & "\camTest Cam-0\cam.xml"))
 
+        ' A name with quotes and markup comes back whole in its box, as the browser reads it.
+        Fetch("/server-admin/rEgIsTeRcamClass?x", "adm", "rEgIsTeR=camClass&acam=0&name=say+%22hi%22+%3Cb%3E")
+        Assert.Equal("say ""hi"" <b>", cam.cam_property.name)
+        Dim box As Match = Regex.Match(Fetch("/server-admin/rEgIsTeRcamClass?acam=00&x", "adm").Text, "name=""name"" [^>]*value=""([^""]*)""")
+        Assert.Equal("say ""hi"" <b>", WebUtility.HtmlDecode(box.Groups(1).Value))
+
         Fetch("/server-admin/rEgIsTeRlocalsaveClass?x", "adm", "rEgIsTeR=localsaveClass&acam=0&MotionTrigger=33")
         Assert.Equal(33, cam.localsave_property.motion.MotionTrigger)
 
