@@ -46,6 +46,8 @@ Public Class frmChat
         TimerUsers = New Timers.Timer
         TimerUsers.AutoReset = True
         TimerUsers.Interval = 5000
+        ' Elapsed changes the user list box, so it runs on the window's thread.
+        TimerUsers.SynchronizingObject = Me
         TimerUsers.Start()
 
         ' vars
@@ -153,7 +155,7 @@ searchdone:
                 If found = False Then
                     Try
                         ' change my own listbox entry
-                        SyncLock users
+                        SyncLock users.SyncRoot
                             users.Remove(element)
                             users.Add(newone)
                         End SyncLock
@@ -272,12 +274,14 @@ searchdone:
             newone.tick = tick
             newone.user = user
             found = False
-            For Each element In users
-                If element.user = newone.user Then
-                    found = True
-                    GoTo searchdone
-                End If
-            Next
+            SyncLock users.SyncRoot
+                For Each element In users
+                    If element.user = newone.user Then
+                        found = True
+                        GoTo searchdone
+                    End If
+                Next
+            End SyncLock
 searchdone:
             If found = False Then
                 SyncLock users.SyncRoot
@@ -386,8 +390,8 @@ searchdone:
 
     Private Shared modtimer As Boolean
     ''' <summary>
-    ''' Runs on a thread-pool thread, not the UI thread. If the previous pass is still running,
-    ''' modtimer makes this one skip. Each pass drops a user whose last entry is more than 10000 ms
+    ''' Runs on the chat window's thread (the timer's SynchronizingObject). If the previous pass is
+    ''' still running, modtimer makes this one skip. Each pass drops a user whose last entry is more than 10000 ms
     ''' old, so with the 5000 ms interval an idle user disappears 10 to 15 seconds after their last
     ''' entry.
     ''' </summary>
@@ -407,19 +411,22 @@ searchdone:
             Do
                 ' Only one idle user is picked per scan, and it is removed after leaving the For
                 ' Each. Removing from an ArrayList while enumerating it throws, so the Do loop
-                ' rescans until nobody is past the limit.
-                For Each element In users
-                    ' find an element that has changed
-                    ' dont remove myself
-                    ' are we out of tickes ?
-                    If element.user <> config.ChatUser Then
-                        If element.tick < limit Then
-                            withticker = element
-                            found = False
-                            GoTo finish
+                ' rescans until nobody is past the limit. A web user's entry changes the list on
+                ' the server's thread, so the scan holds its lock.
+                SyncLock users.SyncRoot
+                    For Each element In users
+                        ' find an element that has changed
+                        ' dont remove myself
+                        ' are we out of tickes ?
+                        If element.user <> config.ChatUser Then
+                            If element.tick < limit Then
+                                withticker = element
+                                found = False
+                                GoTo finish
+                            End If
                         End If
-                    End If
-                Next
+                    Next
+                End SyncLock
 finish:
                 ' is there anybody that has passed the time limit ?
                 If found = False Then

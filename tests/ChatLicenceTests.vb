@@ -64,6 +64,39 @@ Public Class ChatLicenceTests
             Assert.Contains("Owner: hi web", log)
             chat.CheckBoxChatLog.Checked = False
 
+            ' The window's own timer drops an idle user while another web user keeps sending from
+            ' the server's thread; the list box is changed on the window's thread only, and the
+            ' debug file shows no error of the timer or the entries.
+            Dim debuglog As String = configdir() & "/debug.log"
+            If File.Exists(debuglog) Then File.Delete(debuglog)
+            FormMain.CheckBoxDebug.Checked = True
+            frmChat.OnChatEntry("sleeper", "zzz")
+            idle.user = "sleeper"
+            frmChat.users.Remove(frmChat.users.Cast(Of frmChat.ChatUserEntry).First(Function(u) u.user = "sleeper"))
+            frmChat.users.Add(idle)
+            Dim chatting As Boolean = True
+            Dim web As New Thread(Sub()
+                                      While chatting
+                                          frmChat.OnChatEntry("chatter", "")
+                                      End While
+                                  End Sub)
+            Dim crosscheck As Boolean = Control.CheckForIllegalCrossThreadCalls
+            Control.CheckForIllegalCrossThreadCalls = True
+            Try
+                web.Start()
+                Assert.True(WaitUntil(Function() Not frmChat.ListBoxUsers.Items.Contains("sleeper"), 12000))
+            Finally
+                chatting = False
+                web.Join()
+                Control.CheckForIllegalCrossThreadCalls = crosscheck
+            End Try
+            FormMain.CheckBoxDebug.Checked = False
+            Assert.True(frmChat.TimerUsers.Enabled)
+            Assert.Contains("chatter", frmChat.ListBoxUsers.Items.Cast(Of String))
+            Dim debugtext As String = If(File.Exists(debuglog), File.ReadAllText(debuglog), "")
+            Assert.DoesNotContain("chat timer", debugtext)
+            Assert.DoesNotContain("error in checkuser", debugtext)
+
             chat.Close()
             Application.DoEvents()
             Assert.False(FormMain.CheckBoxChat.Checked)
@@ -71,6 +104,7 @@ Public Class ChatLicenceTests
         Finally
             CloseMainWindow()
             File.Delete(configdir() & "\chatlog.txt")
+            File.Delete(configdir() & "/debug.log")
         End Try
     End Sub
 
