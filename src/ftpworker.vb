@@ -43,6 +43,7 @@ Class ftpworker
     Public Sub upload()
 
         Dim ftpfailed As Boolean = False
+        Dim clsFTP As clsFTP = Nothing
         Try
 
             Dim tmpftpfile As String
@@ -51,7 +52,7 @@ Class ftpworker
             ' "current.jpg.tmp" while the old frame stays in place.
             tmpftpfile = ftpfile & ".tmp"
             If havepicture = True Then
-                Dim clsFTP As clsFTP = New clsFTP(ftphost, ftpdir, ftpuser, ftppassword, ftpport)
+                clsFTP = New clsFTP(ftphost, ftpdir, ftpuser, ftppassword, ftpport)
                 ' A failed directory change only warns, and the upload still runs.
                 If clsFTP.ChangeDirectory(ftpdir) = False Then
                     MsgBox("FTP Change Directory failed", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "FTP Upload")
@@ -76,6 +77,7 @@ Class ftpworker
                 End If
             End If
         Catch ex As Exception
+            If clsFTP IsNot Nothing Then clsFTP.CloseConnection()
             If debugactive = True Then
                 logger.write("FTP Upload to " & ftphost & " as " & ftpuser & " on port " & ftpport & " failed, Error " & ex.Message)
             End If

@@ -317,6 +317,11 @@ Public Function send_email(ByVal sender As String, ByVal receiver As String, ByV
         send_email = False
         WarningServerLog = "send email error : " & ex.Message
         If debugactive = True Then logger.write("problems sending email: " & ex.Message)
+    Finally
+        ' The message disposes its views and their linked resources; the icon of plain-text mail
+        ' is in none of them.
+        oMessage.Dispose()
+        icon.Dispose()
     End Try
 End Function
 End Module

@@ -17,7 +17,7 @@ Public Class Log
             Return logFilePath
         End Get
         Set(ByVal Value As String)
-            If Value = "" And opened Then
+            If Value <> logFilePath And opened Then
                 close()
             End If
             logFilePath = Value
@@ -47,52 +47,55 @@ Public Class Log
 
     Public Sub write(ByVal entry As String)
         Try
-            ' An empty path turns logging off entirely.
-            If logFilePath > "" Then
-                If abort Then Return
-                If Not opened Then
-                    Try
-                        writer = New StreamWriter(logFilePath, True)
-                        opened = True
-                    Catch ex As Exception
-                        MsgBox("Could not open file " & logFilePath & " " & ex.Message, MsgBoxStyle.Critical, "Write Failure")
-                    End Try
-                End If
-                Dim i As Integer = Environment.TickCount
-                ' lasttime moves only when a line is really written, so the 60 s window counts
-                ' from that line. Example: written at 0 s, repeats at 10 s and 50 s are counted,
-                ' and at 61 s a "repeated 2 times" line is written before the entry itself.
-                If (ignorerepeated And i < lasttime + 60000) And entry = lastline Then
-                    repeated += 1
-                    repeatedtime = TimeString()
-                    Return
-                End If
-                ' If opening failed, writer is Nothing, SyncLock throws, and the outer Catch drops
-                ' the entry silently.
-                SyncLock writer
-                    Try
-                        If repeated > 0 Then
-                            writer.WriteLine(repeatedtime & " previous line repeated " & Str(repeated) & " times")
-                            repeated = 0
-                            repeatedtime = ""
-                        End If
-                        If notime Then
-                            writer.WriteLine(entry)
-                        Else
-                            writer.WriteLine(TimeString() & " " & entry)
-                        End If
-                        If flushmode Then
-                            writer.Close()
-                            opened = False
-                        End If
-                        lasttime = Environment.TickCount
-                        lastline = entry
+            ' Threads of timer ticks write at once: the writer and its fields change under one lock.
+            SyncLock Me
+                ' An empty path turns logging off entirely.
+                If logFilePath > "" Then
+                    If abort Then Return
+                    If Not opened Then
+                        Try
+                            writer = New StreamWriter(logFilePath, True)
+                            opened = True
+                        Catch ex As Exception
+                            MsgBox("Could not open file " & logFilePath & " " & ex.Message, MsgBoxStyle.Critical, "Write Failure")
+                        End Try
+                    End If
+                    Dim i As Integer = Environment.TickCount
+                    ' lasttime moves only when a line is really written, so the 60 s window counts
+                    ' from that line. Example: written at 0 s, repeats at 10 s and 50 s are counted,
+                    ' and at 61 s a "repeated 2 times" line is written before the entry itself.
+                    If (ignorerepeated And i < lasttime + 60000) And entry = lastline Then
+                        repeated += 1
+                        repeatedtime = TimeString()
+                        Return
+                    End If
+                    ' If opening failed, writer is Nothing, SyncLock throws, and the outer Catch drops
+                    ' the entry silently.
+                    SyncLock writer
+                        Try
+                            If repeated > 0 Then
+                                writer.WriteLine(repeatedtime & " previous line repeated " & Str(repeated) & " times")
+                                repeated = 0
+                                repeatedtime = ""
+                            End If
+                            If notime Then
+                                writer.WriteLine(entry)
+                            Else
+                                writer.WriteLine(TimeString() & " " & entry)
+                            End If
+                            If flushmode Then
+                                writer.Close()
+                                opened = False
+                            End If
+                            lasttime = Environment.TickCount
+                            lastline = entry
 
-                    Catch ex As Exception
-                        MsgBox("Could not write to file " & logFilePath & " " & ex.Message, MsgBoxStyle.Critical, "Write Failure")
-                    End Try
-                End SyncLock
-            End If
+                        Catch ex As Exception
+                            MsgBox("Could not write to file " & logFilePath & " " & ex.Message, MsgBoxStyle.Critical, "Write Failure")
+                        End Try
+                    End SyncLock
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
 
@@ -102,12 +105,14 @@ Public Class Log
     ''' Also clears the path, so later writes are ignored until LogFile is set again.
     ''' </summary>
     Public Sub close()
-        Try
-            writer.Close()
-        Catch
-        End Try
-        opened = False
-        logFilePath = ""
+        SyncLock Me
+            Try
+                writer.Close()
+            Catch
+            End Try
+            opened = False
+            logFilePath = ""
+        End SyncLock
     End Sub
 
     Public Sub New(ByVal dotime As Boolean, ByVal ignoredoubles As Boolean)
