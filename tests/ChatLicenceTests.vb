@@ -89,8 +89,8 @@ Public Class ChatLicenceTests
                 chatting = False
                 web.Join()
                 Control.CheckForIllegalCrossThreadCalls = crosscheck
+                FormMain.CheckBoxDebug.Checked = False
             End Try
-            FormMain.CheckBoxDebug.Checked = False
             Assert.True(frmChat.TimerUsers.Enabled)
             Assert.Contains("chatter", frmChat.ListBoxUsers.Items.Cast(Of String))
             Dim debugtext As String = If(File.Exists(debuglog), File.ReadAllText(debuglog), "")
