@@ -391,9 +391,9 @@ searchdone:
     Private Shared modtimer As Boolean
     ''' <summary>
     ''' Runs on the chat window's thread (the timer's SynchronizingObject). If the previous pass is
-    ''' still running, modtimer makes this one skip. Each pass drops a user whose last entry is more than 10000 ms
-    ''' old, so with the 5000 ms interval an idle user disappears 10 to 15 seconds after their last
-    ''' entry.
+    ''' still running, modtimer makes this one skip. Each pass drops a user whose last entry is more
+    ''' than 10000 ms old, so with the 5000 ms interval an idle user disappears 10 to 15 seconds after
+    ''' their last entry.
     ''' </summary>
     Public Shared Sub TimerUsers_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerUsers.Elapsed
         ' interval = 5 seconds
