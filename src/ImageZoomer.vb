@@ -109,6 +109,7 @@ Public Class ImageZoomer
             targetGraph.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
 
             targetGraph.DrawImage(image, outputrectangle, targetrectangle, ui)
+            targetGraph.Dispose()
         Catch e As Exception
             If debugactive Then logger.write("getimage " & e.Message)
         End Try

@@ -1988,8 +1988,8 @@ vserverout:
         Activity = "configure video server"
         Me.vcx.WMTVersion = Me.vserver.vwmtversion
         If Me.vserver.vprofile > "" Then
-            ' The server is started here only when the stored profile index is above 0.
-            If vserver.currentvsprofile > 0 Then
+            ' The server is started here only when the stored profile was found in the list.
+            If vserver.currentvsprofile > -1 Then
                 If Me.vserver.active Then
                     manage_vserver(True)
                 End If
@@ -2100,7 +2100,7 @@ vserverout:
                             SetInputVideoSize(Me.cam.inputvideosize)
 
                             Dim idx2 As Integer
-                            For idx2 = 1 To Me.camvideosizes.Length - 1
+                            For idx2 = 0 To Me.camvideosizes.Length - 1
                                 If Me.camvideosizes(idx2) = Me.cam.inputvideosize Then
                                     InputVideoSize = idx2
                                     Exit For
@@ -2556,7 +2556,7 @@ vserverout:
         If Me.vcx.InvokeRequired = True Then
             If globals.debugactive Then globals.logger.write("vcxConnected invoked")
             Dim d As New vcxConnectedCallback(AddressOf vcxConnected)
-            Me.Invoke(d, connected)
+            returnvalue = CBool(Me.Invoke(d, connected))
         Else
             Try
                 vcx.Connected = connected
@@ -2666,8 +2666,8 @@ vserverout:
                         If globals.debugactive Then globals.logger.write("videoinput.txt error " & ex.Message)
                     End Try
                 Next
-                ' Two or fewer usable entries switch input selection off.
-                If videoinputcounter <= 2 Then
+                ' Fewer than two usable entries switch input selection off.
+                If videoinputcounter < 2 Then
                     If globals.debugactive Then globals.logger.write(Me.camName & " Video Input switching off as there was only one entry in  " & configvideoinputfile)
                     Me.cam.hasVideoInputs = False
                 End If

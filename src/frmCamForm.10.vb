@@ -354,12 +354,13 @@ Partial Public Class frmCamForm
         Me.Cursor = Cursors.Default
         WebVideoUrlDialog.Activate()
         ' This blocks until the URL dialog reports closed, while still pumping messages. An
-        ' existing dialog is reused rather than opened twice.
-        Do Until WebVideoUrlDialog.isClosed
+        ' existing dialog is reused rather than opened twice; a click made meanwhile waits for the
+        ' same dialog and, ending first, closes it and clears the field.
+        Do Until WebVideoUrlDialog Is Nothing OrElse WebVideoUrlDialog.isClosed
             System.Windows.Forms.Application.DoEvents()
             Thread.Sleep(50)
         Loop
-        WebVideoUrlDialog.Close()
+        If WebVideoUrlDialog IsNot Nothing Then WebVideoUrlDialog.Close()
         WebVideoUrlDialog = Nothing
         If saveframerate <> fvcx(CamIndex).cam_property.framerates Then FrameRate.Text = fvcx(CamIndex).cam_property.framerates
     End Sub
@@ -542,14 +543,14 @@ Partial Public Class frmCamForm
                 Select Case SelectedTabText
                     Case "Capture"
                         Try
-                            PictureBoxDeliver.Image = fvcx(CamIndex).PictureMemory.getimage()
+                            PictureBoxSetImage(PictureBoxDeliver, fvcx(CamIndex).PictureMemory.getimage())
                         Catch ex As Exception
                             If debugactive Then logger.write("camform TimerCamFormFrame Capture Error " & ex.Message)
                         End Try
 
                     Case "PTZ"
                         Try
-                            PictureBoxDeliverPTZ.Image = fvcx(CamIndex).PictureMemory.getimage()
+                            PictureBoxSetImage(PictureBoxDeliverPTZ, fvcx(CamIndex).PictureMemory.getimage())
                         Catch ex As Exception
                             If debugactive Then logger.write("camform TimerCamFormFrame PTZ Error " & ex.Message)
                         End Try
@@ -558,6 +559,21 @@ Partial Public Class frmCamForm
             End If
         End If
         StateFlagV = False
+    End Sub
+
+    ''' <summary>
+    ''' Shows a frame in box on the form's thread, as the frame timer runs on a pool thread, and
+    ''' frees the frame it replaces.
+    ''' </summary>
+    Private Sub PictureBoxSetImage(ByVal box As PictureBox, ByVal image As Image)
+        If Me.InvokeRequired Then
+            Dim d As New PictureBoxSetImageCallback(AddressOf PictureBoxSetImage)
+            Me.Invoke(d, New Object() {box, image})
+        Else
+            Dim old As Image = box.Image
+            box.Image = image
+            If old IsNot Nothing Then old.Dispose()
+        End If
     End Sub
 
     Public Sub videocheckconditions()

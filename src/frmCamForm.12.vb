@@ -518,6 +518,7 @@ Partial Public Class frmCamForm
     Public Delegate Sub LabelRecordingSetVisibleCallback(ByVal visible As Boolean)
     Public Delegate Sub LabelVerttSetTextCallback(ByVal text As String)
     Public Delegate Sub LabelVideoServerInfoSetTextCallback(ByVal text As String)
+    Public Delegate Sub PictureBoxSetImageCallback(ByVal box As PictureBox, ByVal image As Image)
     Public Delegate Sub ProgressBarZoomSetValueCallback(ByVal Value As Integer)
     Public Delegate Sub VideoCheckConditionsCallback()
     Public Delegate Sub VserverOptionsSetEnabledCallback(ByVal enabled As Boolean)

@@ -250,8 +250,10 @@ Partial Public Class frmCamForm
             If CheckBoxSphere.Checked And Not oldDevice = ptz.tpdevice Then
                 fvcx(CamIndex).ptzCloseDevice()
                 ' Unchecking fires CheckBoxSphere_CheckedChanged, which sets LightYellow. The next
-                ' line must come after it so that LightCoral is what remains.
+                ' line must come after it so that LightCoral is what remains. The copy stored below
+                ' is off too, as the box now is.
                 CheckBoxSphere.Checked = False
+                ptz.active = False
                 CheckBoxSphere.BackColor = System.Drawing.Color.LightCoral
             End If
             fvcx(CamIndex).ptz_property = ptz
@@ -345,6 +347,8 @@ Partial Public Class frmCamForm
         Static StateFlagAa As Boolean = False
 
         If Framerate_Validating(sender, "Frame Rate") Then
+            ' The capture and replay rates are stored by their own Validated handlers.
+            If sender IsNot FrameRate Then Exit Sub
             Dim cam As VideoCaptureForm.camstruc
             cam = fvcx(CamIndex).cam_property
             cam.framerates = Val(FrameRate.Text)
@@ -361,9 +365,13 @@ Partial Public Class frmCamForm
             Else
                 TimerCamFormFrame.Interval = CInt(1000 / Val(cam.framerates))
             End If
-        Else
-            ' An invalid entry is replaced with the stored frame rate.
+        ElseIf sender Is FrameRate Then
+            ' An invalid entry is replaced with the stored rate of the box that was left.
             FrameRate.Text = fvcx(CamIndex).cam_property.framerates
+        ElseIf sender Is TextBoxVideoCaptureRate Then
+            TextBoxVideoCaptureRate.Text = fvcx(CamIndex).videosave_property.svframerate
+        Else
+            LocalSaveReplayFramerate.Text = fvcx(CamIndex).localsave_property.motion.motionreplayframerate
         End If
     End Sub
     Private Function Framerate_Validating(ByVal sender As Object, ByVal title As String) As Boolean

@@ -234,8 +234,8 @@ Public Class frmVSOptions
         Dim i As Integer
         ' Rejects negative values and any text myCint maps to -1. e.Cancel keeps focus in the box
         ' until the value passes.
-        If myCint(TextBoxVserverPort.Text, -1) < 0 Or Val(TextBoxVserverPort.Text) > 65537 Then
-            MsgBox("please enter a number between 0 and 65536", MsgBoxStyle.Exclamation, "Video Server Port")
+        If myCint(TextBoxVserverPort.Text, -1) < 0 Or Val(TextBoxVserverPort.Text) > 65535 Then
+            MsgBox("please enter a number between 0 and 65535", MsgBoxStyle.Exclamation, "Video Server Port")
             e.Cancel = True
             Exit Sub
         End If

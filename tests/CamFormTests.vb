@@ -87,6 +87,14 @@ Public Class CamFormTests
         form.ComboBoxVoutputsize.SelectedItem = size
         form.FrameRate.Text = "0.5"
         Handler(form, "framerate_leaving", form.FrameRate)
+        ' A recording rate out of range is refused when its box is left: the box and the setting keep the stored rate.
+        Dim rate As Integer = fvcx(0).videosave_property.svframerate
+        form.TextBoxVideoCaptureRate.Text = "50"
+        Handler(form, "framerate_leaving", form.TextBoxVideoCaptureRate)
+        Handler(form, "TextBoxVideoCaptureRate_validated", form.TextBoxVideoCaptureRate)
+        Assert.True(dialogs.WaitFor("Frame Rate"))
+        Assert.Equal(rate, fvcx(0).videosave_property.svframerate)
+        Assert.Equal(CStr(rate), form.TextBoxVideoCaptureRate.Text.Trim)
         form.TextBoxName.Text = "Garden"
         Handler(form, "TextBoxName_validate", form.TextBoxName, New CancelEventArgs)
         form.HScrollBarQuality.Value = 70
@@ -201,6 +209,17 @@ Public Class CamFormTests
         again.Start()
         again.Stop()
         Assert.False(fvcx(0).vserver_property.active)
+
+        ' Saved switched on with the first profile, the server starts with the camera at the next start.
+        form.CheckBoxVserver.Checked = True
+        Assert.True(fvcx(0).vserver_property.vserverrunning)
+        Click(form.ButtonSaveDevices)
+        form.Close()
+        form = Nothing
+        fvcx(0).shutdown()
+        fvcx(0).Dispose()
+        NewCamera(device, False)
+        Assert.True(WaitUntil(Function() fvcx(0).vserver_property.vserverrunning))
     End Sub
 
     <Fact>
@@ -238,6 +257,12 @@ Public Class CamFormTests
             Click(form.ButtonURL)
             Assert.Empty(Application.OpenForms.OfType(Of frmWebVideoURL))
             Assert.Equal(url, fvcx(0).cam_property.camurl)
+
+            ' A second click while the dialog is open waits for the same dialog; both clicks end when it closes.
+            form.BeginInvoke(Sub() Click(form.ButtonURL))
+            form.BeginInvoke(Sub() Application.OpenForms.OfType(Of frmWebVideoURL).Single.Close())
+            Click(form.ButtonURL)
+            Assert.Empty(Application.OpenForms.OfType(Of frmWebVideoURL))
 
             ' A network camera is limited to 1 frame per second.
             form.FrameRate.Text = "2"

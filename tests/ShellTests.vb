@@ -272,6 +272,12 @@ Public Class ShellTests
                              End Function
             Assert.True(WaitUntil(Function() form.GroupBoxLive.Contains(fvcx(0).vcx)))
             Assert.True(framesgoon())
+            ' The Capture tab shows the frames, each one freed when the next replaces it.
+            form.TabControl.SelectedTab = form.DevicePage
+            Assert.True(WaitUntil(Function() form.PictureBoxDeliver.Image IsNot Nothing))
+            Dim shown As Image = form.PictureBoxDeliver.Image
+            Assert.True(WaitUntil(Function() form.PictureBoxDeliver.Image IsNot shown))
+            Assert.Throws(Of ArgumentException)(Function() shown.Width)
 
             ' A real-time recording of at most 4 s, the recording label blinking.
             form.TabControl.SelectedTab = form.VideoSave
