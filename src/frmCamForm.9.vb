@@ -250,11 +250,11 @@ Partial Public Class frmCamForm
             If CheckBoxSphere.Checked And Not oldDevice = ptz.tpdevice Then
                 fvcx(CamIndex).ptzCloseDevice()
                 ' Unchecking fires CheckBoxSphere_CheckedChanged, which sets LightYellow. The next
-                ' line must come after it so that LightCoral is what remains. The copy stored below
-                ' is off too, as the box now is.
+                ' line must come after it so that LightCoral is what remains.
                 CheckBoxSphere.Checked = False
-                ptz.active = False
                 CheckBoxSphere.BackColor = System.Drawing.Color.LightCoral
+                ' The copy stored below is off too, as the box now is.
+                ptz.active = False
             End If
             fvcx(CamIndex).ptz_property = ptz
         Catch ex As System.Exception
