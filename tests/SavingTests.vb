@@ -165,7 +165,8 @@ Public Class SavingTests
             Using img As Image = Image.FromStream(New MemoryStream(File.ReadAllBytes(target)))
                 Assert.Equal(cam.getCurrentImage.Width, img.Width)
             End Using
-            Assert.True(cam.ftplastsave >= before.AddSeconds(-1) AndAlso cam.ftplastsave <= Now)
+            ' The saver notes the save once the worker has closed its connection, after the rename.
+            Assert.True(WaitUntil(Function() cam.ftplastsave >= before.AddSeconds(-1) AndAlso cam.ftplastsave <= Now))
             Assert.EndsWith("up/current.jpg", cam.ftplastloc)
 
             ft.ftppassword = "wrong"
