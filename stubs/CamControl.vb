@@ -21,9 +21,6 @@ Public Class CamControl
     Private Shared zoom As Integer = ZoomMin
     Private Shared busyuntil As Integer = 0
 
-    Public Sub New()
-    End Sub
-
     Public Shared Function GetDevCount() As Integer
         Return 1
     End Function

@@ -76,7 +76,7 @@ Public Class CamFormTests
 
     <Fact>
     Public Sub SettingsOpenFromTheMainWindowAreUsedAndSaved()
-        NewCamera("Web Video")
+        NewCamera(WebVideoDeviceName)
         mainwindow = New frmMain
         FormMain = mainwindow
         FormMain.currentcamnr = 0
@@ -124,8 +124,8 @@ Public Class CamFormTests
 
     <Fact>
     Public Sub PanTiltHeadFollowsClicksZoomsAndRestoresItsPosition()
-        NewCamera("TPZOnly")
-        OpenForm("TPZOnly")
+        NewCamera(PTZOnlyDeviceName)
+        OpenForm(PTZOnlyDeviceName)
         form.ComboBoxSphere.SelectedItem = "Logitech PTZ-1"
         form.CheckBoxSphere.Checked = True
         Assert.True(fvcx(0).ptz_property.active)
@@ -167,7 +167,7 @@ Public Class CamFormTests
         fvcx(0).shutdown()
         Assert.False(fvcx(0).ptz_property.active)
         fvcx(0).Dispose()
-        NewCamera("TPZOnly", False)
+        NewCamera(PTZOnlyDeviceName, False)
         Assert.True(fvcx(0).ptz_property.active)
         AssertHead(Function() HeadAt(50, 50))
     End Sub
@@ -192,7 +192,7 @@ Public Class CamFormTests
                          End Sub)
         Click(form.ButtonConfigureVServer)
         Dim vs As VideoCaptureForm.vserverstruc = fvcx(0).vserver_property
-        Assert.Equal({port.ToString, "1", CStr(fvcx(0).vcx.GetProfileName(0))}, {vs.vport, vs.vclients, vs.vprofile})
+        Assert.Equal({port.ToString, "1", fvcx(0).vcx.GetProfileName(0)}, {vs.vport, vs.vclients, vs.vprofile})
         Assert.Equal({0, 0}, {vs.vaudiodevice, vs.vaudiochannel})
 
         Assert.True(WaitUntil(Function() form.CheckBoxVserver.Enabled))
@@ -241,8 +241,8 @@ Public Class CamFormTests
         server.Start()
         server.BeginGetContext(AddressOf ServeJpeg, New Object() {server, jpeg.ToArray})
         Try
-            NewCamera("Web Video")
-            OpenForm("Web Video")
+            NewCamera(WebVideoDeviceName)
+            OpenForm(WebVideoDeviceName)
             Dim url As String = "http://127.0.0.1:" & port & "/snap.jpg"
             form.BeginInvoke(Sub()
                                  Dim dlg = Application.OpenForms.OfType(Of frmWebVideoURL).Single

@@ -24,7 +24,7 @@ Public Class CaptureTests
         ' No main window here: the frame timer waits for its init (a main window of another test
         ' sets it), so only the test steps the frames.
         myinitdone = False
-        cam = TestEnvironment.StartCamera(If(url = "", "", "Web Video"), True)
+        cam = TestEnvironment.StartCamera(If(url = "", "", WebVideoDeviceName), True)
         Dim c As VideoCaptureForm.camstruc = cam.cam_property
         c.camurl = url
         c.active = True
@@ -250,7 +250,7 @@ Public Class CaptureTests
             t.Start()
         End Sub
 
-        ''' <summary>A 320x240 JPEG of colour with its upper right quarter in corner.</summary>
+        ''' <summary>A 320x240 JPEG of colour with a 120x80 block of corner at its upper right.</summary>
         Public Shared Function Jpeg(ByVal colour As Color, ByVal corner As Color) As Byte()
             Using bm As New Bitmap(320, 240), g As Graphics = Graphics.FromImage(bm), ms As New MemoryStream
                 g.Clear(colour)

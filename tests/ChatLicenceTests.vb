@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Area F: the owner's chat window and the licence dialogs, on the real forms. Keys used here are
+''' The owner's chat window and the licence dialogs, on the real forms. Keys used here are
 ''' ones the licence checks reject.
 ''' </summary>
 Public Class ChatLicenceTests

@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' Area C: local save, FTP upload and FTP test, video recording, motion mail, on camera 0 made and
+''' Local save, FTP upload and FTP test, video recording, motion mail, on camera 0 made and
 ''' switched on as CaptureTests makes it. Servers run on loopback at free ports: pyftpdlib (Debian's
 ''' python3-pyftpdlib) and a small SMTP receiver.
 ''' </summary>

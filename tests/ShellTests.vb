@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 Imports System.Threading
 
 ''' <summary>
-''' The main window and the application shell (area A): each job through frmMain's own handlers,
+''' The main window and the application shell: each job through frmMain's own handlers,
 ''' started as RunApplication starts it behind its expiry check.
 ''' </summary>
 Public Class ShellTests

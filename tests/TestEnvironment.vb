@@ -8,16 +8,16 @@ Imports System.Threading
 ''' check: RunApplication's own calls, in its order. Holds the helpers the test classes share.
 ''' </summary>
 Public Module TestEnvironment
-    Private started As Boolean = False
+    Private ownfolderset As Boolean = False
     Public ReadOnly ConfigHome As String = Path.Combine(Path.GetTempPath(), "logisphere-tests-" & Process.GetCurrentProcess().Id)
 
     ''' <summary>Points the per-user config folder at a folder of this test run.</summary>
     Public Sub UseOwnConfigFolder()
-        If started Then Exit Sub
+        If ownfolderset Then Exit Sub
         Directory.CreateDirectory(ConfigHome)
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", ConfigHome)
         Environment.SetEnvironmentVariable("APPDATA", ConfigHome)
-        started = True
+        ownfolderset = True
     End Sub
 
     ''' <summary>The steps RunApplication takes after its checks, up to set_config, with the

@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 
 ''' <summary>
-''' The built-in web server (area E), started as the main window starts it and asked over loopback.
+''' The built-in web server, started as the main window starts it and asked over loopback.
 ''' </summary>
 Public Class WebServerTests
     Implements IDisposable, IClassFixture(Of WebServerTests.MainWindowCloser)
@@ -206,7 +206,7 @@ Public Class WebServerTests
         Dim vs As VideoCaptureForm.vserverstruc = cam.vserver_property
         vs.vport = FreePort().ToString
         vs.vclients = "1"
-        vs.vprofile = CStr(cam.vcx.GetProfileName(0))
+        vs.vprofile = cam.vcx.GetProfileName(0)
         vs.vaudiodevice = 0
         vs.vaudiochannel = 0
         vs.vsondemand = True
