@@ -4,16 +4,16 @@
 Public Class Overlay
     ''' <summary>
     ''' The caption (date, time and text, placed at caption.Position) on a copy of img. Size is the
-    ''' text height in percent of the picture height. flag True is for pictures that are saved or
+    ''' text height in percent of the picture height. always True is for pictures that are saved or
     ''' sent: they get the caption even when it is switched off for the served picture.
     ''' </summary>
-    Public Function drawText(ByVal img As Image, ByVal caption As VideoCaptureForm.CaptionStruc, ByVal flag As Boolean) As Image
+    Public Function drawText(ByVal img As Image, ByVal caption As VideoCaptureForm.CaptionStruc, ByVal always As Boolean) As Image
         If img Is Nothing Then Return Nothing
         Dim copy As New Bitmap(img.Width, img.Height)
         Using g As Graphics = Graphics.FromImage(copy)
             g.DrawImage(img, 0, 0, img.Width, img.Height)
             Dim text As String = captiontext(caption)
-            If Not (caption.Active Or flag) OrElse text = "" Then Return copy
+            If Not (caption.Active Or always) OrElse text = "" Then Return copy
 
             Dim familyname As String = "Arial"
             Dim style As FontStyle = FontStyle.Regular
@@ -60,8 +60,8 @@ Public Class Overlay
         Return copy
     End Function
 
-    Public Function addoverlay(ByVal img As Image, ByVal caption As VideoCaptureForm.CaptionStruc, ByVal flag As Boolean) As Image
-        Return drawText(img, caption, flag)
+    Public Function addoverlay(ByVal img As Image, ByVal caption As VideoCaptureForm.CaptionStruc, ByVal always As Boolean) As Image
+        Return drawText(img, caption, always)
     End Function
 
     ''' <summary>

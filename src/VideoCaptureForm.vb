@@ -184,7 +184,7 @@ Public Class VideoCaptureForm
     ''' </summary>
     Protected Overrides Sub WndProc(ByRef m As Message)
         'This procedure is to overide the stadart window proc to correct a bug wih user logoff, close on logoff
-        If m.Msg = &H11 Then 'this is a logoff, shutdown, reboot
+        If m.Msg = WM_QUERYENDSESSION Then 'this is a logoff, shutdown, reboot
             If globals.debugactive Then globals.logger.write("frmvcx queryendsession: this is a logoff, shutdown, or reboot")
             globals.abort = True
         End If
@@ -236,7 +236,7 @@ Public Class VideoCaptureForm
         camnr = fcamnr
         dispcamnr = fdispcamnr
 
-        If thisdevice.IndexOf("Web Video") > -1 Or thisdevice.IndexOf("TPZOnly") > -1 Then
+        If thisdevice.IndexOf(WebVideoDeviceName) > -1 Or thisdevice.IndexOf(PTZOnlyDeviceName) > -1 Then
             deviceidx = -2
             cam.camdevice = thisdevice
         Else
@@ -363,7 +363,7 @@ Public Class VideoCaptureForm
                 ' This is a substring match: the first listed entry that contains the requested
                 ' size wins. cam.inputvideosize and cam.outputsize change only when such an entry
                 ' is found.
-                If CStr(camvideosizes(idx)).IndexOf(thisoutputsize) > -1 Then
+                If camvideosizes(idx).IndexOf(thisoutputsize) > -1 Then
                     Me.cam.inputvideosize = thisoutputsize & thisformat
                     Me.cam.outputsize = thisoutputsize
                     Exit For
@@ -378,7 +378,7 @@ Public Class VideoCaptureForm
             ' applied again.
             Zoom(oldzoom)
             returnvalue = ""
-            If globals.debugactive Then RaiseEvent LogEntry("Switched to " & CStr(thisoutputsize) & ", zoom is " & Str(zoomer.zoom) & " now")
+            If globals.debugactive Then RaiseEvent LogEntry("Switched to " & thisoutputsize & ", zoom is " & Str(zoomer.zoom) & " now")
         Else
             returnvalue = "<font color=""red""><b>Error:</b> Resolution not defined</font>"
         End If
@@ -411,7 +411,7 @@ Public Class VideoCaptureForm
         ' and 1280x720 (921600 pixels). The device goes to 1280x720, and 320 and 240 come back
         ' through the ByRef arguments.
         If height = 0 Then
-            Dim maxstr As Integer = -1
+            Dim maxidx As Integer = -1
             Dim x As Integer
             match = thisframeregex.Match(Me.cam.inputvideosize)
 
@@ -428,13 +428,13 @@ Public Class VideoCaptureForm
                             maxwidth = CInt(match.Groups(1).Value)
                             maxheight = CInt(match.Groups(2).Value)
                             maxsize = maxwidth * maxheight
-                            maxstr = x
+                            maxidx = x
                         End If
                     End If
                 Next
-                ' maxstr stays -1 when no listed size parses, and size then keeps its default of
+                ' maxidx stays -1 when no listed size parses, and size then keeps its default of
                 ' 0x0.
-                If maxstr > -1 Then
+                If maxidx > -1 Then
                     size = New Size(maxwidth, maxheight)
                 End If
             Else
@@ -545,7 +545,7 @@ Public Class VideoCaptureForm
             ' ms. The > 0 check keeps a zero rate out of the division.
             If oldfps <> Me.cam.framerates And Me.cam.framerates > 0 Then
                 TimerGrabFrame.Enabled = False
-                TimerGrabFrame.Interval = CInt(1000 / Val(Me.cam.framerates))
+                TimerGrabFrame.Interval = CInt(1000 / Me.cam.framerates)
                 TimerGrabFrame.Enabled = True
                 vcx.CaptureRate = Me.cam.framerates
             End If
@@ -562,7 +562,7 @@ Public Class VideoCaptureForm
 
             If wasactive <> Me.cam.active Then
                 TimerGrabFrame.Enabled = False
-                TimerGrabFrame.Interval = CInt(1000 / Val(Me.cam.framerates))
+                TimerGrabFrame.Interval = CInt(1000 / Me.cam.framerates)
                 TimerGrabFrame.Enabled = True
                 vcx.CaptureRate = Me.cam.framerates
 
@@ -576,7 +576,7 @@ Public Class VideoCaptureForm
             Else
                 If oldfps <> Me.cam.framerates And Me.cam.framerates > 0 Then
                     TimerGrabFrame.Enabled = False
-                    TimerGrabFrame.Interval = CInt(1000 / Val(Me.cam.framerates))
+                    TimerGrabFrame.Interval = CInt(1000 / Me.cam.framerates)
                     TimerGrabFrame.Enabled = True
                     vcx.CaptureRate = Me.cam.framerates
                 End If
@@ -965,7 +965,7 @@ Public Class VideoCaptureForm
 
     Public Sub OnConnectionRequest(ByVal sender As System.Object, ByVal e As AxVIDEOCAPXLib._DVideoCapXEvents_ConnectionRequestEvent)
         If config.AudioFeedback Then
-            player.setfile("wmvstart.wav")
+            player.setfile(soundwmvstart)
             player.PlayWav()
         End If
         ' streamingclients changes only in these two events, and vserver_stop resets it to 0.
@@ -981,7 +981,7 @@ Public Class VideoCaptureForm
 
     Public Sub OnConnectionClosed(ByVal sender As System.Object, ByVal e As AxVIDEOCAPXLib._DVideoCapXEvents_ConnectionClosedEvent)
         If config.AudioFeedback Then
-            player.setfile("wmvstop.wav")
+            player.setfile(soundwmvstop)
             player.PlayWav()
         End If
         streamingclients -= 1
@@ -1004,18 +1004,18 @@ Public Class VideoCaptureForm
     Public Sub SetAudioDevices()
         If globals.debugactive Then globals.logger.write("Set Audio Devices")
         Dim devicenr As Integer
-        Dim returnvalue As String = ""
+        Dim stage As String = ""
         Dim videoconnected As Boolean = vcx.Connected
         Dim VideoDeviceIndex As Integer = vcx.VideoDeviceIndex
         Dim idx As Integer
         Dim channels As Integer
 
         Try
-            returnvalue = "have video devices"
+            stage = "have video devices"
             If vcx.VideoDeviceIndex < 0 Then
                 Exit Sub
             End If
-            returnvalue = "connect"
+            stage = "connect"
             If noaudio Then Exit Sub
             Dim numdevices As Integer = vcx.GetAudioDeviceCount
             ' The audio lists in globals are shared by all cameras and filled only once, by the
@@ -1032,7 +1032,7 @@ Public Class VideoCaptureForm
                     If channels >= 0 Then
                         Me.cam.isTuner = True
                     End If
-                    returnvalue = "connected"
+                    stage = "connected"
                 Else
                     WarningServerLog = "Failed to connect to " & Me.camName
                 End If
@@ -1044,7 +1044,7 @@ Public Class VideoCaptureForm
                 ' device's inputs can be read. At most 11 inputs (0 to 10) are kept, matching the
                 ' second dimension of audiochannels.
                 For devicenr = 0 To vcx.GetAudioDeviceCount() - 1
-                    returnvalue = "read " & vcx.GetAudioDeviceName(devicenr)
+                    stage = "read " & vcx.GetAudioDeviceName(devicenr)
                     vcxConnected(False)
                     vcx.AudioDeviceIndex = devicenr
                     If vcxConnected(True) = True Then
@@ -1060,10 +1060,10 @@ Public Class VideoCaptureForm
                     End If
                 Next
             Catch ex As Exception
-                If globals.debugactive Then globals.logger.write("SetAudioDevice " & returnvalue & " error " & ex.Message)
+                If globals.debugactive Then globals.logger.write("SetAudioDevice " & stage & " error " & ex.Message)
             End Try
         Catch ex As Exception
-            If globals.debugactive Then globals.logger.write("SetAudioDevices " & returnvalue & " Error: " & ex.Message)
+            If globals.debugactive Then globals.logger.write("SetAudioDevices " & stage & " Error: " & ex.Message)
         End Try
     End Sub
 #End Region
@@ -1104,8 +1104,8 @@ Public Class VideoCaptureForm
                 If vcx.InvokeRequired Then
                     If globals.debugactive Then globals.logger.write("VserverStop invoked")
 
-                    Dim e As New VserverStopCallback(AddressOf vserver_stop)
-                    Me.Invoke(e)
+                    Dim d As New VserverStopCallback(AddressOf vserver_stop)
+                    Me.Invoke(d)
                 Else
                     vserver_stop()
                 End If
@@ -1282,7 +1282,7 @@ Public Class VideoCaptureForm
         ' Only listening servers use a local port. Active servers of cameras 0 to 10, other than
         ' this one, are checked for the same port.
         If Not vserver.vsbroadcast Then
-            For i As Integer = 0 To 10
+            For i As Integer = 0 To MaxDevices
                 If i <> Me.camnr Then
                     If Not globals.fvcx(i) Is Nothing Then
                         Dim avs = globals.fvcx(i).vserver_property
@@ -1537,10 +1537,10 @@ vserverout:
                 ' 10 seconds; at 5 fps that is 50 ticks of 200 ms.
                 If video2wait < 1 Then
                     video2wait = cam.framerates * 10
-                    Dim timer As Integer = 10
+                    Dim tries As Integer = 10
                     ' Waits at most 1 second (10 × 100 ms) for PictureMemory.
-                    While Not Me.PictureMemory.ready And timer > 0
-                        timer -= 1
+                    While Not Me.PictureMemory.ready And tries > 0
+                        tries -= 1
                         If globals.debugactive Then globals.logger.write("TimeGrabFrame_Elapsed Waiting for PictureMemory to get ready")
                         Threading.Thread.Sleep(100)
                     End While
@@ -1593,7 +1593,7 @@ vserverout:
                 If globals.debugactive Then globals.logger.write("audio device " & devicename & " added")
             Next
             ' The appended entries get no audio device for the video server.
-            If Me.cam.camdevice.IndexOf("Web Video") > -1 Or Me.cam.camdevice.IndexOf("TPZOnly") > -1 Then
+            If Me.cam.camdevice.IndexOf(WebVideoDeviceName) > -1 Or Me.cam.camdevice.IndexOf(PTZOnlyDeviceName) > -1 Then
                 vserver.vaudiodevice = -1
             End If
         Catch ex As Exception
@@ -1815,9 +1815,9 @@ vserverout:
         cam.framerates = 1.0
         cam.webcamtext = globals.config.Projectinfo
         cam.driverzoom = False
-        cam.minzoom = 1
-        cam.maxzoom = 2
-        cam.outputsize = "320x240"
+        cam.minzoom = defaultminzoom
+        cam.maxzoom = defaultmaxzoom
+        cam.outputsize = defaultoutputsize
         cam.enablehighres = False
 
         CaptionInfo.Font = New Font("Arial", 12, FontStyle.Bold)
@@ -1840,7 +1840,7 @@ vserverout:
         vserver.vspassword = ""
         vserver.currentvsprofile = -1
         vserver.vwmtversion = 8
-        vserver.vclients = "2"
+        vserver.vclients = defaultvclients
         vserver.audiofeedback = False
         vserver.vprofile = ""
         vserver.vaudiodevice = -1
@@ -2064,7 +2064,7 @@ vserverout:
                     Next
                 End If
                 ' The appended entries are accepted without being found in the device list.
-                If devicefound = False And (Not cam.camdevice.StartsWith("Web Video")) And (Not cam.camdevice.StartsWith("TPZOnly")) Then
+                If devicefound = False And (Not cam.camdevice.StartsWith(WebVideoDeviceName)) And (Not cam.camdevice.StartsWith(PTZOnlyDeviceName)) Then
                     RaiseEvent LogEntry("Device " & cam.camdevice & " is not available")
                     cam.active = False
                     cam.camrunning = False
@@ -2089,7 +2089,7 @@ vserverout:
                             Else
                                 Me.cam.isTuner = False
                             End If
-                            Me.cam.hasVideoInputs = CBool(vcx.GetVideoInputCount > 0)
+                            Me.cam.hasVideoInputs = vcx.GetVideoInputCount > 0
                             If Me.cam.hasVideoInputs Then
                                 readwrite_video_inputs()
                                 Me.vcx.VideoInputIndex = cam.selectedVideoInput
@@ -2191,13 +2191,13 @@ vserverout:
 
             ' The type code passed to OpenTiltPanDevice comes from the device name. Unknown names
             ' pass an empty code.
-            If ptz.devicename.IndexOf("Logitech PTZ") > -1 Then
+            If ptz.devicename.IndexOf(spherename) > -1 Then
                 TPDeviceChar = "L"
-            ElseIf ptz.devicename.IndexOf("QuickCam Orbit/Sphere MP") > -1 Then
+            ElseIf ptz.devicename.IndexOf(spherename2) > -1 Then
                 TPDeviceChar = "L"
-            ElseIf ptz.devicename.IndexOf("Creative Live! Motion") > -1 Then
+            ElseIf ptz.devicename.IndexOf(LiMoname) > -1 Then
                 TPDeviceChar = "C"
-            ElseIf ptz.devicename.IndexOf("TrackerPod") > -1 Then
+            ElseIf ptz.devicename.IndexOf(TraPoName) > -1 Then
                 TPDeviceChar = "T" 'TrackerPod
             End If
             Try
@@ -2209,9 +2209,9 @@ vserverout:
                 ' Waits up to 3 s (10 × 300 ms) for homing to finish, plus 1 s more for type T,
                 ' before moving to the saved position.
                 If ptz.webcamposrestore Then
-                    Dim temp As Integer = 10
-                    While mover.moving And temp > 0
-                        temp -= 1
+                    Dim tries As Integer = 10
+                    While mover.moving And tries > 0
+                        tries -= 1
                         Threading.Thread.Sleep(300)
                     End While
                     If TPDeviceChar = "T" Then
@@ -2339,9 +2339,9 @@ vserverout:
 
                     Dim shouldcapture As Boolean = False
                     If Not motion.AutoTrigger Then
-                        shouldcapture = CBool(motion.MotionTrigger <= motionlevel)
+                        shouldcapture = motion.MotionTrigger <= motionlevel
                     Else
-                        shouldcapture = CBool(currentAutoMotionLevel <= motionlevel)
+                        shouldcapture = currentAutoMotionLevel <= motionlevel
                     End If
 
                     If shouldcapture Then
@@ -2492,11 +2492,10 @@ vserverout:
     ''' </summary>
     Public Function DetectMotion(ByVal doit As Boolean) As Integer
         Static lastmotioncheck As Integer
-        Dim dotheconfigmotdetect As Boolean = doit
-        If dotheconfigmotdetect Or Me.domotioncheck Then
+        If doit Or Me.domotioncheck Then
             ' The control is queried at most every 500 ms. Between queries the last level is
             ' returned.
-            If CBool(lastmotioncheck + 500 < Environment.TickCount) Then
+            If lastmotioncheck + 500 < Environment.TickCount Then
                 Me.motionlevel = vcx.DetectMotion
                 If Me.ftp.motion.AutoTrigger Or Me.localsave.motion.AutoTrigger Or Me.videosave.svautotrigger Then
                     set_AutoMotionLevel(motionlevel + 1)
@@ -2868,7 +2867,7 @@ vserverout:
     Public Sub TimerGrabFrame_doit(ByVal info As String)
         Dim oneframecaptured As Boolean = True
         Static errors As Integer = 0
-        Static errors2 As Integer = 0
+        Static errorbursts As Integer = 0
         Static capturelock As Boolean
         Static inframingprocess As Boolean
         Static capturedimage As Image
@@ -2972,9 +2971,9 @@ dontcheckmotion2:
                             img = Me.picnocaption
                         End If
 
-                        Dim timer As Integer = 10
-                        While Not Me.PictureMemory.ready And timer > 0
-                            timer -= 1
+                        Dim tries As Integer = 10
+                        While Not Me.PictureMemory.ready And tries > 0
+                            tries -= 1
                             If globals.debugactive Then globals.logger.write("TimerGrabFrame_doit Waiting for PictureMemory to get ready")
                             Threading.Thread.Sleep(100)
                         End While
@@ -3024,11 +3023,11 @@ dontcheckmotion2:
                     ' A burst is counted when errors divided by frame rate exceeds 30 and errors
                     ' exceeds 10. At 1 fps that takes more than 30 failed ticks in a row; at 5
                     ' fps, more than 150.
-                    If (errors / Val(Me.cam.framerates) > 30 And errors > 10) Then
+                    If (errors / Me.cam.framerates > 30 And errors > 10) Then
                         WarningServerLog = "Cam " & Me.camName & " many errors while frame capturing..."
                         If globals.debugactive Then globals.logger.write(Me.cam.camdevice & " many errors while frame capturing...")
                         Threading.Thread.Sleep(500)
-                        errors2 += 1
+                        errorbursts += 1
                         errors = 0
                     End If
                 End Try
@@ -3037,7 +3036,7 @@ dontcheckmotion2:
                     Exit Try
                 End If
                 errors = 0
-                errors2 = 0
+                errorbursts = 0
             Else
                 If Not Me.cam.active Then
                     If globals.debugactive Then globals.logger.write(Me.cam.camdevice & " cam.active false, stop timergrabframe")
@@ -3050,7 +3049,7 @@ dontcheckmotion2:
         End Try
         ' After three bursts plus another error, the camera is switched off through cam_property,
         ' so the usual close sequence runs.
-        If errors2 > 2 And errors > 0 Then
+        If errorbursts > 2 And errors > 0 Then
             WarningServerLog = "Deactivating " & camName() & ", too many errors..."
             If globals.debugactive Then globals.logger.write("Deactivating " & camName() & ", too many errors...")
             Dim thiscam As camstruc = cam
@@ -3065,13 +3064,11 @@ dontcheckmotion2:
 
 #Region "ptz"
     Public Function ptzfound(ByRef selected As Integer) As Boolean
-        Dim found As Boolean = mover.getSelected(ptz.tpdevice, selected)
-        Return found
+        Return mover.getSelected(ptz.tpdevice, selected)
     End Function
 
     Public Function getTPDevice(ByVal selected As String) As String
-        Dim devicename As String = mover.getTPDevice(selected)
-        Return devicename
+        Return mover.getTPDevice(selected)
     End Function
 
     Public Sub ptzCloseDevice()
@@ -3126,19 +3123,15 @@ dontcheckmotion2:
     End Sub
 
     Public Function ptzStatus() As String
-        Dim Status As String
-        Status = mover.status
-        Return Status
+        Return mover.status
     End Function
 
     Public Function ptzHpos() As Integer
-        Dim pos As Integer = mover.hpos
-        Return pos
+        Return mover.hpos
     End Function
 
     Public Function ptzVpos() As Integer
-        Dim pos As Integer = mover.vpos
-        Return pos
+        Return mover.vpos
     End Function
 
     Public Sub setAlternativeHoming(ByVal ah As Boolean)
@@ -3149,8 +3142,7 @@ dontcheckmotion2:
 
 
     Public Function ptzqueuecount() As Integer
-        Dim qcount As Integer = mover.ptzqueuecount()
-        Return qcount
+        Return mover.ptzqueuecount()
     End Function
 
 #End Region
@@ -3161,10 +3153,8 @@ dontcheckmotion2:
     ''' the first frame.
     ''' </summary>
     Public Function getCurrentImage() As Image
-        Dim retimage As Image
         Try
-            retimage = picnocaption
-            Return retimage
+            Return picnocaption
         Catch ex As Exception
             If globals.debugactive Then globals.logger.write("getCurrentImage Error: " & ex.Message & vbNewLine & ex.StackTrace)
             Return Nothing
@@ -3241,27 +3231,27 @@ dontcheckmotion2:
     ''' mails at most every 2 hours.
     ''' </summary>
     Private Function init_motion() As motionstruc
-        Dim localsavedefault As motionstruc = Nothing
-        localsavedefault.motionbeep = False
-        localsavedefault.motioncheck = False
-        localsavedefault.motionemail = ""
-        localsavedefault.motionemailonmotion = False
-        localsavedefault.motionnomove = True
-        localsavedefault.motionreplayframerate = 5
-        localsavedefault.MotionTrigger = 40
-        localsavedefault.AutoTrigger = True
-        localsavedefault.musicfile = startpath & "motion.wav"
-        localsavedefault.MotionIgnoreFirst = 10
-        localsavedefault.emailserver = ""
-        localsavedefault.emailpassword = ""
-        localsavedefault.emailuser = ""
-        localsavedefault.motionemailpicture = True
-        localsavedefault.motionemailonnomotion = False
-        localsavedefault.motionemailhours = 2
-        localsavedefault.motionidleuserminutes = 30
-        localsavedefault.motiondetectidleuser = False
+        Dim motiondefault As motionstruc = Nothing
+        motiondefault.motionbeep = False
+        motiondefault.motioncheck = False
+        motiondefault.motionemail = ""
+        motiondefault.motionemailonmotion = False
+        motiondefault.motionnomove = True
+        motiondefault.motionreplayframerate = 5
+        motiondefault.MotionTrigger = 40
+        motiondefault.AutoTrigger = True
+        motiondefault.musicfile = startpath & "motion.wav"
+        motiondefault.MotionIgnoreFirst = 10
+        motiondefault.emailserver = ""
+        motiondefault.emailpassword = ""
+        motiondefault.emailuser = ""
+        motiondefault.motionemailpicture = True
+        motiondefault.motionemailonnomotion = False
+        motiondefault.motionemailhours = 2
+        motiondefault.motionidleuserminutes = 30
+        motiondefault.motiondetectidleuser = False
 
-        Return localsavedefault
+        Return motiondefault
 
     End Function
 
@@ -3301,24 +3291,24 @@ dontcheckmotion2:
         Dim motiontn As Integer = 0
         Dim i As Integer
         Dim amltn As Byte = 0
-        Dim containsmotion As Byte = 0
-        Dim contmosum As Integer = 0
+        Dim peakcount As Byte = 0
+        Dim peaksum As Integer = 0
 
-        Dim amllevel As Byte
+        Dim amlindex As Byte
 
         Dim amldelta As Byte
 
-        amllevel = AutoMotionLevel(1, 0) + 1
-        If amllevel = AutoMotionLevel.GetLength(1) Then
-            amllevel = 1
+        amlindex = AutoMotionLevel(1, 0) + 1
+        If amlindex = AutoMotionLevel.GetLength(1) Then
+            amlindex = 1
         End If
-        AutoMotionLevel(1, 0) = amllevel
+        AutoMotionLevel(1, 0) = amlindex
         For i = 1 To AutoMotionLevel.GetLength(1) - 1
             motiontn += AutoMotionLevel(0, i)
         Next
         ' The sum of the 10 samples is divided by GetLength(1) - 2 = 9. For example, ten samples
         ' of 10 store 100 / 9, about 11.
-        AutoMotionLevel(1, amllevel) = motiontn / (AutoMotionLevel.GetLength(1) - 2)
+        AutoMotionLevel(1, amlindex) = motiontn / (AutoMotionLevel.GetLength(1) - 2)
         motiontn = 0
         'here starts the analysis part
         For i = 1 To AutoMotionLevel.GetLength(1) - 1
@@ -3328,8 +3318,8 @@ dontcheckmotion2:
                 ' CByte(1.0) = 1, so at least 2 peaks are needed. With 4 averages, CByte(0.4) = 0,
                 ' so one peak is enough.
                 If AutoMotionLevel(1, i) > currentAutoMotionLevel * 1.1 Then
-                    containsmotion += 1
-                    contmosum += AutoMotionLevel(1, i)
+                    peakcount += 1
+                    peaksum += AutoMotionLevel(1, i)
                 End If
                 amltn += 1
             End If
@@ -3340,15 +3330,15 @@ dontcheckmotion2:
                 ' 28 and both 60s are peaks. The delta is 60 - 28 = 32, so the level becomes 28 +
                 ' 32 / 10, stored as 31.
                 currentAutoMotionLevel = Math.Max(1, CByte(motiontn / amltn))
-                If containsmotion > CByte(amltn * 0.1) Then
-                    amldelta = CByte(contmosum / containsmotion) - currentAutoMotionLevel
+                If peakcount > CByte(amltn * 0.1) Then
+                    amldelta = CByte(peaksum / peakcount) - currentAutoMotionLevel
                     currentAutoMotionLevel += amldelta / amltn
                 End If
                 If globals.debugactive Then
                     globals.logger.write("Current Auto Motion Level set to " & currentAutoMotionLevel & " with " & amltn * AutoMotionLevel.GetLength(1) - 1 & " values")
 
-                    If containsmotion > CByte(amltn * 0.1) Then
-                        globals.logger.write("peaks: " & (CInt((containsmotion / amltn) * 100)) / 100 & "%, avg peak value=" & contmosum / containsmotion)
+                    If peakcount > CByte(amltn * 0.1) Then
+                        globals.logger.write("peaks: " & (CInt((peakcount / amltn) * 100)) / 100 & "%, avg peak value=" & peaksum / peakcount)
                     End If
                 End If
             End If
@@ -3429,16 +3419,16 @@ dontcheckmotion2:
         SyncLock AutoMotionLevel
             isProcessing = True
         End SyncLock
-        Dim amllevel As Byte
+        Dim amlindex As Byte
 
-        amllevel = AutoMotionLevel(0, 0) + 1
-        If amllevel = AutoMotionLevel.GetLength(1) Then
+        amlindex = AutoMotionLevel(0, 0) + 1
+        If amlindex = AutoMotionLevel.GetLength(1) Then
             calc_AutoMotionLevel()
-            amllevel = 1
+            amlindex = 1
 
         End If
-        AutoMotionLevel(0, amllevel) = new_value
-        AutoMotionLevel(0, 0) = amllevel
+        AutoMotionLevel(0, amlindex) = new_value
+        AutoMotionLevel(0, 0) = amlindex
         isProcessing = False
 
 
@@ -3454,10 +3444,10 @@ dontcheckmotion2:
     ''' </summary>
     Public Function getpicturestring(ByVal caller As String, ByVal w As Integer, ByVal h As Integer, ByVal maylocalsave As Boolean) As Byte()
         Dim picturestring() As Byte = New Byte() {}
-        Dim Timer As Integer = 10
+        Dim tries As Integer = 10
 
-        While Not Me.PictureMemory.ready And Timer > 0
-            Timer -= 1
+        While Not Me.PictureMemory.ready And tries > 0
+            tries -= 1
             If globals.debugactive Then globals.logger.write("getpicturestring Waiting for PictureMemory to get ready")
             Threading.Thread.Sleep(100)
         End While
@@ -3480,9 +3470,9 @@ dontcheckmotion2:
 
     Public Function getpicturestring(ByVal caller As String, ByVal maylocalsave As Boolean) As Byte()
         Dim picturestring() As Byte = New Byte() {}
-        Dim Timer As Integer = 10
-        While Not Me.PictureMemory.ready And Timer > 0
-            Timer -= 1
+        Dim tries As Integer = 10
+        While Not Me.PictureMemory.ready And tries > 0
+            tries -= 1
             If globals.debugactive Then globals.logger.write("getpicturestring 2 Waiting for PictureMemory to get ready")
             Threading.Thread.Sleep(100)
         End While
@@ -3571,16 +3561,15 @@ dontcheckmotion2:
             dnr += 1
             If globals.debugactive Then globals.logger.write("devicelist: found device " & thisdevstr)
         Next
-        devicelist(dnr) = "TPZOnly"
+        devicelist(dnr) = PTZOnlyDeviceName
         dnr += 1
-        devicelist(dnr) = "Web Video"
+        devicelist(dnr) = WebVideoDeviceName
         dnr += 1
-        Dim dret As Integer = dnr
         If globals.debugactive Then globals.logger.write("getDeviceList summary:")
         For i = devicelist.GetLowerBound(0) To devicelist.GetUpperBound(0)
             If globals.debugactive Then globals.logger.write(i.ToString & " " & devicelist(i))
         Next
-        Return dret
+        Return dnr
     End Function
 
 #End Region

@@ -7,7 +7,7 @@ Public Class ftpSaver
     Private ftp As VideoCaptureForm.ftpstruc
     Private motionpic As VideoCaptureForm.motionpicturestruc
     Private dontSaveUntil As Integer = 0
-    Private dm As Boolean
+    Private uploading As Boolean
 
     Public Sub New(ByVal nr As Integer)
         fvcxnr = nr
@@ -60,8 +60,8 @@ Public Class ftpSaver
             TimerGrabFrame.Enabled = False
             Exit Sub
         End If
-        If dm Then Exit Sub
-        dm = True
+        If uploading Then Exit Sub
+        uploading = True
         Try
             If ftp.motion.motioncheck Then
                 motionpic = fvcx(fvcxnr).motionpicftp
@@ -92,7 +92,7 @@ Public Class ftpSaver
         Catch ex As Exception
             If debugactive Then logger.write("ftp save error " & ex.Message)
         End Try
-        dm = False
+        uploading = False
     End Sub
 
     ''' <summary>

@@ -43,7 +43,7 @@ Class ftpworker
     Public Sub upload()
 
         Dim ftpfailed As Boolean = False
-        Dim clsFTP As clsFTP = Nothing
+        Dim ftp As clsFTP = Nothing
         Try
 
             Dim tmpftpfile As String
@@ -52,17 +52,17 @@ Class ftpworker
             ' "current.jpg.tmp" while the old frame stays in place.
             tmpftpfile = ftpfile & ".tmp"
             If havepicture = True Then
-                clsFTP = New clsFTP(ftphost, ftpdir, ftpuser, ftppassword, ftpport)
+                ftp = New clsFTP(ftphost, ftpdir, ftpuser, ftppassword, ftpport)
                 ' A failed directory change only warns, and the upload still runs.
-                If clsFTP.ChangeDirectory(ftpdir) = False Then
+                If ftp.ChangeDirectory(ftpdir) = False Then
                     MsgBox("FTP Change Directory failed", MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "FTP Upload")
                 End If
-                clsFTP.DeleteFile(tmpftpfile)
-                clsFTP.SetBinaryMode(True)
-                clsFTP.UploadBytes(mypicture, tmpftpfile)
-                clsFTP.DeleteFile(ftpfile)
-                clsFTP.RenameFile(tmpftpfile, ftpfile)
-                clsFTP.CloseConnection()
+                ftp.DeleteFile(tmpftpfile)
+                ftp.SetBinaryMode(True)
+                ftp.UploadBytes(mypicture, tmpftpfile)
+                ftp.DeleteFile(ftpfile)
+                ftp.RenameFile(tmpftpfile, ftpfile)
+                ftp.CloseConnection()
                 If debugactive = True Then
                     logger.write("ftp upload internal " & ftpfile)
 
@@ -70,14 +70,14 @@ Class ftpworker
             Else
                 ' Handlers run synchronously, so an exception thrown by the capture control's
                 ' handler is caught below like an FTP error. The handler reports a test itself.
-                RaiseEvent UploadOneFrame(ftphost, ftpuser, ftppassword, ftpdir, ftpfile, CInt(Val(ftpport)), CInt(Val(picturequality)), test)
+                RaiseEvent UploadOneFrame(ftphost, ftpuser, ftppassword, ftpdir, ftpfile, ftpport, picturequality, test)
                 test = False
                 If debugactive = True Then
                     logger.write("ftp upload ocx " & ftpfile)
                 End If
             End If
         Catch ex As Exception
-            If clsFTP IsNot Nothing Then clsFTP.CloseConnection()
+            If ftp IsNot Nothing Then ftp.CloseConnection()
             If debugactive = True Then
                 logger.write("FTP Upload to " & ftphost & " as " & ftpuser & " on port " & ftpport & " failed, Error " & ex.Message)
             End If
@@ -98,5 +98,5 @@ Class ftpworker
 
     End Sub
 
-    Public Shadows Event UploadOneFrame(ByVal ftphost As String, ByVal ftpuser As String, ByVal ftppassword As String, ByVal ftpdir As String, ByVal ftpfile As String, ByVal ftpport As Integer, ByVal picturequality As Integer, ByVal test As Boolean)
+    Public Event UploadOneFrame(ByVal ftphost As String, ByVal ftpuser As String, ByVal ftppassword As String, ByVal ftpdir As String, ByVal ftpfile As String, ByVal ftpport As Integer, ByVal picturequality As Integer, ByVal test As Boolean)
 End Class

@@ -70,7 +70,7 @@ Public Class LocalSaver
         End If
     End Sub
 
-    Dim dm As Boolean
+    Dim saving As Boolean
 
     Public Sub TimerGrabFrame_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerGrabFrame.Elapsed
         If dontSaveUntil > Environment.TickCount Then
@@ -88,13 +88,13 @@ Public Class LocalSaver
             TimerGrabFrame.Enabled = False
             Exit Sub
         End If
-        ' Reentrancy guard for overlapping ticks. Every path after dm = True must reach dm =
+        ' Reentrancy guard for overlapping ticks. Every path after saving = True must reach saving =
         ' False, otherwise all later ticks exit here.
-        If dm Then
+        If saving Then
             If debugactive Then logger.write("Timer LocalSaver TimerGrabFrame still running?")
             Exit Sub
         End If
-        dm = True
+        saving = True
         Try
             If localsave.motion.motioncheck Then
                 If debugactive Then logger.write("local save timer motion check")
@@ -125,7 +125,7 @@ Public Class LocalSaver
                                 logger.write("sent picture by email to " & localsave.motion.motionemail)
                             End If
                         Catch ex As Exception
-                            ' MsgBox blocks this tick until it is dismissed, and dm stays True
+                            ' MsgBox blocks this tick until it is dismissed, and saving stays True
                             ' meanwhile, so later ticks skip. Email on motion is then switched off so
                             ' the dialog does not repeat every tick.
                             MsgBox("Picture Email " & fvcx(fvcxnr).camName() & " failed " & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, "Picture Email")
@@ -139,7 +139,7 @@ Public Class LocalSaver
                 doLocalSave()
             End If
         Finally
-            dm = False
+            saving = False
         End Try
     End Sub
 
