@@ -159,8 +159,8 @@ Partial Public Class frmMain
     Sub server_stop()
         Try
             ws.StopWebServer()
-        Catch ex77 As Exception
-            If debugactive Then logger.write("main stop web server error " & ex77.Message)
+        Catch ex As Exception
+            If debugactive Then logger.write("main stop web server error " & ex.Message)
         End Try
         serverrunning = False
         ' The stop is reported even when StopWebServer threw.
@@ -191,10 +191,10 @@ Partial Public Class frmMain
     ''' This skips a tick while the previous one is still busy and until started is set.
     ''' </summary>
     Private Sub TimerManager_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerManager.Elapsed
-        Static _autoUpdateDone As Boolean = False
+        Static _camsOnline As Boolean = False
         Static _isTimerManagerBusy As Boolean
-        Static _listedUrl As String
-        Static _cameraIndex As Integer
+        Static _caption As String
+        Static _fps As Integer
         Static _frameCount As Integer
         If _isTimerManagerBusy Then
             If debugactive Then
@@ -226,8 +226,8 @@ Partial Public Class frmMain
                     If configured(i).device > "" Then
                         fvcx(i).halt()
                     End If
-                Catch ex77 As Exception
-                    If debugactive Then logger.write("fvcx(" & Trim(i.ToString) & ").halt error " & ex77.Message)
+                Catch ex As Exception
+                    If debugactive Then logger.write("fvcx(" & Trim(i.ToString) & ").halt error " & ex.Message)
                 End Try
             Next i
             '20080831
@@ -252,8 +252,8 @@ Partial Public Class frmMain
             ' "continue" or unlisted because no camera is online.
             If nextlistedupdate < Environment.TickCount Then
                 'Listed update
-                _autoUpdateDone = (OnlineCamCounter(-1, True) > 0)
-                If _autoUpdateDone Then
+                _camsOnline = (OnlineCamCounter(-1, True) > 0)
+                If _camsOnline Then
                     If config.AutoUpdateListed Then
                         UpdateServerLog = "AutoUpdate Listed"
                         Sendlicense("continue")
@@ -294,10 +294,10 @@ Partial Public Class frmMain
         End If
         If Not config.StartHidden Then manage_display()
         Try
-            _listedUrl = "LogiSphere "
+            _caption = "LogiSphere "
             If Me.TabControl.SelectedIndex = 0 Then
                 If caction Then
-                    _listedUrl = _listedUrl + " #" + Trim(Str(configured(currentcamnr).fvcxnr)) + " " + fvcx(configured(currentcamnr).fvcxnr).camName + " "
+                    _caption = _caption + " #" + Trim(Str(configured(currentcamnr).fvcxnr)) + " " + fvcx(configured(currentcamnr).fvcxnr).camName + " "
                 End If
             End If
             If serverrunning Or vsrunning Or caction Then
@@ -307,11 +307,11 @@ Partial Public Class frmMain
                         If Me.TabControl.SelectedIndex = 0 Then
                             If fvcx(configured(currentcamnr).fvcxnr).cam_property.showframerate Then
                                 'BE exact in time for capturing frames
-                                _cameraIndex = CInt(fvcx(configured(currentcamnr).fvcxnr).framescaptured * 1000 / Me.TimerManager.Interval)
-                                _listedUrl = _listedUrl + " Capture: " + Str(_cameraIndex) + "fps"
+                                _fps = CInt(fvcx(configured(currentcamnr).fvcxnr).framescaptured * 1000 / Me.TimerManager.Interval)
+                                _caption = _caption + " Capture: " + Str(_fps) + "fps"
                                 If framesSent > 0 Then
-                                    _cameraIndex = CInt(framesSent * 1000 / Me.TimerManager.Interval)
-                                    _listedUrl = _listedUrl + " Sending: " + Str(_cameraIndex) + "fps"
+                                    _fps = CInt(framesSent * 1000 / Me.TimerManager.Interval)
+                                    _caption = _caption + " Sending: " + Str(_fps) + "fps"
                                 End If
                                 ' The counters are reset only here, so they keep growing while the
                                 ' window is minimized, hidden or on another tab, and the first
@@ -325,10 +325,10 @@ Partial Public Class frmMain
                 '20080524
                 If doHookKeyboard And caction Then
                     If (Me.WindowState <> FormWindowState.Minimized) Then
-                        If Hooks.idleseconds > 0 AndAlso Me.WindowState <> FormWindowState.Minimized Then _listedUrl = _listedUrl + " " + Hooks.idleseconds.ToString + "s idle"
+                        If Hooks.idleseconds > 0 AndAlso Me.WindowState <> FormWindowState.Minimized Then _caption = _caption + " " + Hooks.idleseconds.ToString + "s idle"
                     End If
                 End If
-                Text = _listedUrl
+                Text = _caption
                 _frameCount += 1
                 ' _frameCount counts only ticks where the server, a vserver or a camera is active,
                 ' so both limits are tick counts, not seconds. For example, with a 1000 ms
@@ -359,9 +359,9 @@ Partial Public Class frmMain
                     WarningServerLog = "Server stopped, timeout"
                 End If
             End If
-        Catch ex77 As Exception
+        Catch ex As Exception
             If debugactive Then
-                logger.write("error in TimerManager with camera " + Me.currentcamnr.ToString + ":" + ex77.Message + vbCrLf + ex77.StackTrace)
+                logger.write("error in TimerManager with camera " + Me.currentcamnr.ToString + ":" + ex.Message + vbCrLf + ex.StackTrace)
             End If
         End Try
         '20110319 
@@ -403,15 +403,15 @@ Partial Public Class frmMain
                             ListViewDevices.Items(ListViewDevices.Items.Count - 1).Selected = True
                         End If
                     End If
-                Catch ex77 As Exception
-                    If debugactive Then logger.write("doRebuildListDevices error " & ex77.Message & vbCrLf & ex77.Source)
+                Catch ex As Exception
+                    If debugactive Then logger.write("doRebuildListDevices error " & ex.Message & vbCrLf & ex.Source)
                 End Try
             Next i
             ' The flag is cleared only after the loop finishes, so an error outside the per-device
             ' Try makes the next display pass rebuild again.
             rebuildListViewDevices = False
-        Catch ex78 As Exception
-            If debugactive Then logger.write("Error in RebuildListDevices: " & ex78.Message)
+        Catch ex As Exception
+            If debugactive Then logger.write("Error in RebuildListDevices: " & ex.Message)
         End Try
     End Sub
 
@@ -420,9 +420,9 @@ Partial Public Class frmMain
     ''' </summary>
     Sub manage_display()
         '20080426
-        Static _cameraRunning As Boolean = False
-        If Not _cameraRunning Then
-            _cameraRunning = True
+        Static _isDisplayBusy As Boolean = False
+        If Not _isDisplayBusy Then
+            _isDisplayBusy = True
         Else
             Exit Sub
         End If
@@ -449,7 +449,7 @@ Partial Public Class frmMain
                     Me.LabelCamrunning.BackColor = Color.LightYellow
                 End If
                 ' A camName starting with "TPZOnly" hides the camera-running label.
-                If fvcx(configured(currentcamnr).fvcxnr).camName.StartsWith("TPZOnly") Then
+                If fvcx(configured(currentcamnr).fvcxnr).camName.StartsWith(PTZOnlyDeviceName) Then
                     Me.LabelCamrunning.Visible = False
                 Else
                     Me.LabelCamrunning.Visible = True
@@ -485,9 +485,9 @@ Partial Public Class frmMain
                 Else
                     Me.LabelVserverRunning.Visible = False
                 End If
-            Catch ex77 As Exception
+            Catch ex As Exception
                 If debugactive Then
-                    logger.write("manage_display error " + ex77.Message)
+                    logger.write("manage_display error " + ex.Message)
                 End If
             End Try
         Else
@@ -500,20 +500,20 @@ Partial Public Class frmMain
             '20080426
             If Me.ButtonDevice.Enabled Then Me.ButtonDevice.Enabled = False
         End If
-        _cameraRunning = False
+        _isDisplayBusy = False
     End Sub
 
     Public Shared Sub TimerContinue_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerContinue.Elapsed
-        Static _appStarting As Boolean
-        If _appStarting Then
+        Static _isTimerContinueBusy As Boolean
+        If _isTimerContinueBusy Then
             If debugactive Then
                 logger.write("Timer Main TimerContinue still running?")
                 Exit Sub
             End If
         ElseIf (Environment.TickCount - starttime) / 1000 / 60 / 60 > 0.5 Then
-            _appStarting = True
+            _isTimerContinueBusy = True
             Sendlicense("continue")
-            _appStarting = False
+            _isTimerContinueBusy = False
         End If
     End Sub
 

@@ -11,29 +11,29 @@ Partial Public Class frmMain
         Dim selfcheck_ok As Boolean = True
         Dim initial_selfcheck As Boolean = False
         Dim restart_selfcheck_timer As Boolean = True
-        Dim DifferentImage As Boolean = True
+        Dim camfailed As Boolean = True
         ' One slot per camera index, 0 to 10, kept across timer events. Each slot holds the last
         ' accepted frame, which is the reference for the next comparison, so fvcx must not have
         ' indices above 10.
-        Static _gridImages(10) As System.Drawing.Image
+        Static _referenceImages(10) As System.Drawing.Image
         ' Set True once a camera has passed a check or its first frame was taken. A restart sets
         ' it False, so a second failure in a row deactivates the camera instead of restarting it
         ' again.
-        Static _selectedFlags(10) As Boolean
+        Static _checkPassed(10) As Boolean
         Dim i As Int32
         Dim newimage As System.Drawing.Image = Nothing
-        Static _commandsEnabled As Boolean = False
+        Static _isSelfCheckBusy As Boolean = False
         Dim retstring As String
 
         ' The flag is cleared only at the very end of this handler.
-        If _commandsEnabled Then
+        If _isSelfCheckBusy Then
             'prevent simultanious selfcheck events
             If globals.debugactive Then
                 logger.write("Timer Main TimerSelfCheck still running?")
             End If
             Exit Sub
         End If
-        _commandsEnabled = True
+        _isSelfCheckBusy = True
 
         'perform a selfcheck on the web server
         ' camera check
@@ -42,21 +42,21 @@ Partial Public Class frmMain
         For i = fvcx.GetLowerBound(0) To fvcx.GetUpperBound(0)
             If Not fvcx(i) Is Nothing Then
                 If fvcx(i).cam_property.active Then
-                    ' DifferentImage True means this camera failed the pass: either the grab threw
+                    ' camfailed True means this camera failed the pass: either the grab threw
                     ' or ImageDifferent returned False for the new frame.
-                    DifferentImage = False
+                    camfailed = False
                     ' The first pass for a camera only takes a reference frame and compares
                     ' nothing. If that grab throws, the slot stays Nothing and the next pass tries
                     ' again.
-                    If _gridImages(i) Is Nothing Then
+                    If _referenceImages(i) Is Nothing Then
                         Try
-                            _selectedFlags(i) = True
-                            _gridImages(i) = fvcx(i).getCurrentImage
+                            _checkPassed(i) = True
+                            _referenceImages(i) = fvcx(i).getCurrentImage
                         Catch ex As Exception
                             If debugactive Then logger.write("error on grabbing frame " & ex.Message)
                             UpdateServerLog = fvcx(i).camName & " SelfCheck grabbed image"
-                            _selectedFlags(i) = False
-                            DifferentImage = True
+                            _checkPassed(i) = False
+                            camfailed = True
                         End Try
                     Else
                         Try
@@ -64,30 +64,30 @@ Partial Public Class frmMain
                         Catch ex As Exception
                             If debugactive Then logger.write("error on grabbing frame " & ex.Message)
                             UpdateServerLog = fvcx(i).camName & " SelfCheck error on image"
-                            DifferentImage = True
+                            camfailed = True
                         End Try
-                        If Not DifferentImage Then
+                        If Not camfailed Then
                             Try
-                                DifferentImage = Not ImageDifferent(_gridImages(i), newimage)
+                                camfailed = Not ImageDifferent(_referenceImages(i), newimage)
                             Catch ex As Exception
                                 ' A comparison error counts as a pass, so the new frame becomes
                                 ' the reference.
-                                DifferentImage = False
+                                camfailed = False
                                 If debugactive Then logger.write("Timerselfcheck camrestart error " & ex.Message)
                             End Try
                         End If
-                        If Not DifferentImage Then
-                            _gridImages(i) = newimage
+                        If Not camfailed Then
+                            _referenceImages(i) = newimage
                             If debugactive Then logger.write("SelfTest Cam" & Str(i) & " ok")
                             UpdateServerLog = "SelfCheck Cam" & fvcx(i).camName & " ok"
-                            _selectedFlags(i) = True
+                            _checkPassed(i) = True
                         Else
                             ' camera not working
                             retstring = ""
-                            ' _gridImages(i) is never Nothing here, so a False flag means the
+                            ' _referenceImages(i) is never Nothing here, so a False flag means the
                             ' previous pass already restarted this camera. Mail and deactivate
                             ' instead of restarting again.
-                            If Not _gridImages(i) Is Nothing AndAlso Not _selectedFlags(i) Then
+                            If Not _referenceImages(i) Is Nothing AndAlso Not _checkPassed(i) Then
                                 ' if mailing set then send email
                                 Dim ftpstr As VideoCaptureForm.ftpstruc = fvcx(i).ftp_property
                                 Dim lstr As VideoCaptureForm.localsavestruc = fvcx(i).localsave_property
@@ -113,7 +113,7 @@ Partial Public Class frmMain
                                 fvcx(i).cam_property = struc
                             Else
                                 'restart required
-                                _selectedFlags(i) = False
+                                _checkPassed(i) = False
                                 WarningServerLog = "SelfCheck Cam " & fvcx(i).camName & " failed, restarting"
                                 Dim struc As VideoCaptureForm.camstruc = fvcx(i).cam_property
                                 struc.active = False
@@ -197,7 +197,7 @@ Partial Public Class frmMain
         ' The timer was stopped at the start and is restarted only after both checks, so the next
         ' interval counts from the end of this pass.
         manage_selfcheck(restart_selfcheck_timer)
-        _commandsEnabled = False
+        _isSelfCheckBusy = False
     End Sub
 
     Public Sub start_TimerSelfCheck()
@@ -253,10 +253,10 @@ Partial Public Class frmMain
         'set flag on listed server
         Dim bchanged As Boolean = CheckBoxListed.Checked
         If Not initdone Then Exit Sub
-        ' Setting CheckBoxListed.Checked below raises this event again. _isActive makes those
+        ' Setting CheckBoxListed.Checked below raises this event again. _isListedChanging makes those
         ' nested calls return at once.
-        If _isActive Then Exit Sub
-        _isActive = True
+        If _isListedChanging Then Exit Sub
+        _isListedChanging = True
         'if listed, then changed
         settingschanged = True
 
@@ -290,7 +290,7 @@ Partial Public Class frmMain
         CheckBoxServer.Checked = config_property.UseServer
 
         Cursor = Cursors.Default
-        _isActive = False
+        _isListedChanging = False
     End Sub
 
     Private Sub tbURL_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles tbURL.TextChanged
@@ -351,7 +351,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ButtonRemoveCam_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonRemoveCam.Click
-        Dim camactive As Boolean
+        Dim nocamonline As Boolean
         Me.Cursor = Cursors.WaitCursor
         ButtonRemoveCam.Enabled = False
         Try
@@ -397,11 +397,10 @@ Partial Public Class frmMain
             If debugactive Then logger.write("ButtonRemoveCam Error " & ex.Message & ControlChars.CrLf & ex.StackTrace)
         End Try
         If config.Listed Then
-            camactive = True
             ' Unlist when OnlineCamCounter(-1, True) returns 0. Unchecking the box runs
             ' CheckBoxListed_CheckedChanged, which updates config.
-            camactive = OnlineCamCounter(-1, True) = 0
-            If camactive Then
+            nocamonline = OnlineCamCounter(-1, True) = 0
+            If nocamonline Then
                 WarningServerLog = "no more cams active, unlist"
                 CheckBoxListed.Checked = False
             End If
@@ -625,7 +624,7 @@ Partial Public Class frmMain
             MsgBox("Port for web server must be > 0", MsgBoxStyle.Exclamation, "Web Server Port")
             ' Setting the text raises this event again, which then stores 8080 through the
             ' accepted branch.
-            textport.Text = "8080"
+            textport.Text = defaultport
         End If
     End Sub
 
@@ -641,7 +640,7 @@ Partial Public Class frmMain
             MsgBox("Port for web server must be > 0", MsgBoxStyle.Exclamation, "Web Server Port")
             ' Setting the text raises this event again, which then stores 8080 through the
             ' accepted branch.
-            textportexternal.Text = "8080"
+            textportexternal.Text = defaultport
         End If
     End Sub
 

@@ -283,10 +283,10 @@ Partial Public Class frmMain
         ButtonTestPicture.Enabled = CheckBoxServer.Checked
         If initdone = False Then Exit Sub
 
-        ' _logFileEnabled acts as a busy flag here. Setting CheckBoxServer.Checked below raises
+        ' _isServerBoxChanging acts as a busy flag here. Setting CheckBoxServer.Checked below raises
         ' this handler again, and the flag makes that nested call do nothing.
-        If _logFileEnabled = False Then
-            _logFileEnabled = True
+        If _isServerBoxChanging = False Then
+            _isServerBoxChanging = True
             Me.Cursor = Cursors.WaitCursor
             ' UseServer is set on cfg and assigned back to config_property in one piece. Both
             ' checkboxes are then reloaded from config_property, so they show what it holds after
@@ -299,7 +299,7 @@ Partial Public Class frmMain
             CheckBoxServer.Checked = config_property.UseServer
             settingschanged = True
             Me.Cursor = Cursors.Default
-            _logFileEnabled = False
+            _isServerBoxChanging = False
         End If
 
     End Sub
@@ -309,12 +309,12 @@ Partial Public Class frmMain
 
 #Region "Settings tab"
     Private Sub ButtonSecurity_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSecurity.Click
-        If _audioEnabled = False Then
-            _audioEnabled = True
+        If _isSecurityOpening = False Then
+            _isSecurityOpening = True
             securityform = New frmSecurity
             securityform.Show()
             securityform.BringToFront()
-            _audioEnabled = False
+            _isSecurityOpening = False
         End If
 
     End Sub
@@ -403,9 +403,9 @@ Partial Public Class frmMain
         ' A folder that already ends in a backslash, such as C:\, gets access.log appended
         ' directly.
         If tboxLogFolder.LastIndexOf("\") = tboxLogFolder.Length - 1 Then
-            tboxLogFolder = tboxLogFolder + "access.log"
+            tboxLogFolder = tboxLogFolder + defaultlogfile
         Else
-            tboxLogFolder = tboxLogFolder + "\access.log"
+            tboxLogFolder = tboxLogFolder + "\" + defaultlogfile
         End If
         TextBoxLogFile.Text = tboxLogFolder
         config.LogFile = tboxLogFolder
@@ -450,10 +450,10 @@ Partial Public Class frmMain
 
     Private Sub ButtonDevice_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonDevice.Click
         Dim reopen As Boolean = False
-        ' _trayEnabled serves as a busy flag, so a second click while the device form is being set
+        ' _isDeviceFormOpening serves as a busy flag, so a second click while the device form is being set
         ' up does nothing.
-        If _trayEnabled = False Then
-            _trayEnabled = True
+        If _isDeviceFormOpening = False Then
+            _isDeviceFormOpening = True
             Try
                 Me.Cursor = Cursors.WaitCursor
                 If fvcx(configured(currentcamnr).fvcxnr).Visible Then fvcx(configured(currentcamnr).fvcxnr).Visible = False
@@ -514,7 +514,7 @@ Partial Public Class frmMain
                 If debugactive Then logger.write("ButtonDevice_Click error " + ex.Message)
                 Me.Cursor = Cursors.Default
             End Try
-            _trayEnabled = False
+            _isDeviceFormOpening = False
         End If
 
     End Sub

@@ -5,7 +5,7 @@ Partial Public Class frmMain
 
 #End Region
 
-    Private _isActive As Boolean
+    Private _isListedChanging As Boolean
 
 #Region "moved in from asp.net"
 
@@ -168,7 +168,7 @@ Partial Public Class frmMain
 
             ' PHP support is detected only by the presence of the executable at this fixed path;
             ' no other location is checked.
-            If System.IO.File.Exists("c:\php\php-cgi.exe") Then
+            If System.IO.File.Exists(phpexe) Then
                 webphpsupport = True
             End If
             maxcams = licenser.check_cam_licenses()
@@ -274,7 +274,7 @@ Partial Public Class frmMain
     End Sub
 
     Public Shared Sub read_config()
-        Dim datadir, xmlconfig As String
+        Dim datadir, errortext As String
         Dim newc As Object
         Dim argc() As String
         Dim con As configstruc
@@ -282,7 +282,7 @@ Partial Public Class frmMain
 
         datadir = configdir()
 
-        xmlconfig = ""
+        errortext = ""
         ' With no data directory the method returns here, so the command-line switches below are
         ' not read either.
         If Not IO.Directory.Exists(datadir) Then
@@ -293,7 +293,7 @@ Partial Public Class frmMain
                 If debugactive Then
                     logger.write("Reading config " + datadir + "\config.xml")
                 End If
-                newc = ReadConfig(config, datadir + "\config.xml", xmlconfig)
+                newc = ReadConfig(config, datadir + "\config.xml", errortext)
                 If newc Is Nothing Then
                     ' An empty configstruc leaves every field at its type default: strings are
                     ' Nothing, numbers are 0 and arrays are Nothing.
@@ -301,11 +301,11 @@ Partial Public Class frmMain
                 Else
                     config = newc
                 End If
-                ' A non-empty xmlconfig carries the parse error text; the configuration then falls
+                ' A non-empty errortext carries the parse error text; the configuration then falls
                 ' back to init_config defaults.
-                If xmlconfig > "" Then
+                If errortext > "" Then
                     MsgBox("Error reading" + newline + datadir + _
-                    "\config.xml" + newline + xmlconfig + newline + "continuing with default values", MsgBoxStyle.Critical, "Configuration Error")
+                    "\config.xml" + newline + errortext + newline + "continuing with default values", MsgBoxStyle.Critical, "Configuration Error")
                     init_config()
                 End If
                 ' A stored admin password equal to the default server password is cleared.
@@ -469,15 +469,15 @@ Partial Public Class frmMain
         config.StartHidden = False
         config.AutoStart = False
         ' The string is converted implicitly to Integer.
-        config.Port = "8080"
-        config.ExternalPort = "8080"
-        config.HostName = "localhost"
-        config.WebCamPage = "http://localhost:8080/"
-        config.WebCamPic = "http://localhost:8080/current.jpg"
-        config.LogiSphereURL = "http://localhost:8080"
-        config.WebCamText = "I am a LogiSphere novice"
-        config.WebCamName = "logisphere"
-        config.UseServer = False
+        config.Port = defaultport
+        config.ExternalPort = defaultport
+        config.HostName = defaulthost
+        config.WebCamPage = defaultwebcampage
+        config.WebCamPic = defaultwebcampic
+        config.LogiSphereURL = defaultLogiSphereURL
+        config.WebCamText = defaultwebcamtext
+        config.WebCamName = defaultwebcamname
+        config.UseServer = defaultuseserver
         config.ServerProtected = False
         config.ServerPassword = "01234"
         config.ScreenPassword = config.ServerPassword
@@ -485,18 +485,18 @@ Partial Public Class frmMain
         config.CameraPassword = config.ServerPassword
         config.PTZPassword = config.ServerPassword
         config.AdminPassword = ""
-        config.PublicScreen = False
-        config.DataDir = "wwwroot"
-        config.LogFile = "access.log"
-        config.LogFileActive = False
-        config.AutoDoc = "index.html"
+        config.PublicScreen = defaultpublicscreen
+        config.DataDir = defaultdir
+        config.LogFile = defaultlogfile
+        config.LogFileActive = defaultlogfileactive
+        config.AutoDoc = defaultautodoc
         config.AutoSSI = True
         config.AllowCache = False
         config.GetUpdateInfo = False
         config.GetRegistration = False
         config.AudioFeedback = False
         config.ThreadSleepTime = 30
-        config.ShowOrigin = True
+        config.ShowOrigin = defaultshoworigin
         config.ChatEnabled = False
         config.ChatUser = "Owner"
         config.ChatPos = ""
@@ -512,26 +512,26 @@ Partial Public Class frmMain
 
     End Sub
     ''' <summary>
-    ''' Two passes share fvcx, so TrackerPods are numbered after the PTZ devices in both
+    ''' Two passes share tpnr, so TrackerPods are numbered after the PTZ devices in both
     ''' TPdevicesnames and devnames.
     ''' </summary>
     Public Shared Sub init_tp_devices()
         'find TrackerPod or SphereCams
 
-        Dim fvcx, vcxCount, list, sphcounter, counter As Integer
+        Dim tpnr, liveMotionCount, list, sphcounter, sphere2pos As Integer
         Dim strTemp As String
         Dim devptr As Long
         Dim handle As Integer
         Dim devnames() As String
-        Dim traccmotionnr, trackerpodnr As Integer
+        Dim livemotionpos, sphere3pos As Integer
         Dim ptzCount, trackerPodCount As Integer
 
         If debugactive Then
             logger.write("Search for Tilt/Pan devices")
         End If
-        fvcx = 0
+        tpnr = 0
         devptr = 0
-        vcxCount = 0
+        liveMotionCount = 0
         ptzCount = 0
         ' The path call writes into this 256-character buffer. It is refilled before every call so
         ' a shorter path is not matched against leftovers of a longer one. Stored names keep the
@@ -547,33 +547,33 @@ Partial Public Class frmMain
             Catch
             End Try
             If devptr > 0 Then
-                sphcounter = strTemp.IndexOf("vid_046d&pid_08b5")
-                counter = strTemp.IndexOf("vid_046d&pid_08c2")
-                traccmotionnr = strTemp.IndexOf("vid_041e&pid_4041")
-                trackerpodnr = strTemp.IndexOf("vid_046d&pid_08cc")
+                sphcounter = strTemp.IndexOf(spherestring)
+                sphere2pos = strTemp.IndexOf(spherestring2)
+                livemotionpos = strTemp.IndexOf(livemostring)
+                sphere3pos = strTemp.IndexOf(spherestring3)
 
                 handle = strTemp.IndexOf(Convert.ToChar(0))
                 ' The third pattern gets the Creative label; the other three share the Logitech
-                ' PTZ label. Each family has its own counter, e.g. "Logitech PTZ-1", "Logitech
+                ' PTZ label. Each family has its own sphere2pos, e.g. "Logitech PTZ-1", "Logitech
                 ' PTZ-2".
-                If sphcounter > -1 Or counter > -1 Or traccmotionnr > -1 Or trackerpodnr > -1 Then
-                    devnames(fvcx) = strTemp
-                    If traccmotionnr > -1 Then
-                        vcxCount += 1
-                        TPdevicesnames(fvcx) = "Creative Live! Motion-" & Trim(Str(vcxCount))
+                If sphcounter > -1 Or sphere2pos > -1 Or livemotionpos > -1 Or sphere3pos > -1 Then
+                    devnames(tpnr) = strTemp
+                    If livemotionpos > -1 Then
+                        liveMotionCount += 1
+                        TPdevicesnames(tpnr) = LiMoname & "-" & Trim(Str(liveMotionCount))
                         gotspheredevices = True
                         TPdevicescount += 1
                     Else
                         ptzCount += 1
-                        TPdevicesnames(fvcx) = "Logitech PTZ-" & Trim(Str(ptzCount))
+                        TPdevicesnames(tpnr) = spherename & "-" & Trim(Str(ptzCount))
                         gotspheredevices = True
                         TPdevicescount += 1
                     End If
 
                     If debugactive Then
-                        logger.write("found " + TPdevicesnames(fvcx) + " " + devnames(fvcx))
+                        logger.write("found " + TPdevicesnames(tpnr) + " " + devnames(tpnr))
                     End If
-                    fvcx += 1
+                    tpnr += 1
                 End If
             End If
             strTemp = Space(256)
@@ -593,13 +593,13 @@ Partial Public Class frmMain
             devptr = CInt(CamControl.TPGetPath(sphcounter, strTemp))
             If devptr > 0 Then
                 trackerPodCount += 1
-                TPdevicesnames(fvcx) = "TrackerPod-" + Trim(Str(trackerPodCount))
-                devnames(fvcx) = strTemp
+                TPdevicesnames(tpnr) = TraPoName + "-" + Trim(Str(trackerPodCount))
+                devnames(tpnr) = strTemp
                 gotspheredevices = True
                 TPdevicescount += 1
                 haveTrackerPod = True
-                logger.write("found " + TPdevicesnames(fvcx) + " " + devnames(fvcx))
-                fvcx += 1
+                logger.write("found " + TPdevicesnames(tpnr) + " " + devnames(tpnr))
+                tpnr += 1
 
             End If
             handle = sphcounter

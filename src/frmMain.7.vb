@@ -2,9 +2,9 @@ Partial Public Class frmMain
     ' The open licence and add-camera windows, and the busy flags of three of the main window's handlers.
     Private _licenseInfo As license
     Private _addFvcxForm As frmAddFvcx
-    Private _trayEnabled As Boolean
-    Private _logFileEnabled As Boolean
-    Private _audioEnabled As Boolean
+    Private _isDeviceFormOpening As Boolean
+    Private _isServerBoxChanging As Boolean
+    Private _isSecurityOpening As Boolean
 
     ''' <summary>
     ''' Fills the window from config, creates and starts the configured cameras and starts
