@@ -12,7 +12,7 @@ Partial Class frmChat
             FormMain.CheckboxChatSetChecked(False)
         End If
 
-        abort = True
+        chatdisposed = True
         If config.ChatLog = True Then
             chatlog.close()
         End If

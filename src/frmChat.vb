@@ -1,10 +1,10 @@
 Public Class frmChat
-    Public abort As Boolean = False
+    Public chatdisposed As Boolean = False
 
 
     Public Sub New()
         MyBase.New()
-        ' GetPos overwrites ChatPosSave from here on, so shift restores the position saved before.
+        ' SavePos overwrites ChatPosSave from here on, so shift restores the position saved before.
         config.ChatPos = config.ChatPosSave
 
         'This call is required by the Windows Form Designer.
@@ -65,7 +65,7 @@ Public Class frmChat
     End Sub
 
     ''' <summary>
-    ''' ChatPos holds "top,left,height,width", the same order GetPos saves. With fewer than four
+    ''' ChatPos holds "top,left,height,width", the same order SavePos saves. With fewer than four
     ''' fields, posstr(i) throws. Non-numeric fields read as 0.
     ''' </summary>
     Public Sub shift()
@@ -131,8 +131,9 @@ Public Class frmChat
     End Structure
 
     ''' <summary>
-    ''' found = False here means the local name was found. The Do loop runs once, because found is
-    ''' set back to True after the swap. If the old name is absent, only config.ChatUser changes.
+    ''' done = False here means the local name was found and is still to be swapped. The Do loop
+    ''' runs once, because done is set True after the swap. If the old name is absent, only
+    ''' config.ChatUser changes.
     ''' </summary>
     Private Sub TextBoxUsername_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxUsername.Validated
         Dim newone As New ChatUserEntry
@@ -140,19 +141,19 @@ Public Class frmChat
         newone.user = TextBoxUsername.Text
         newone.tick = System.Environment.TickCount
         If users Is Nothing = False Then
-            Dim found As Boolean = True
+            Dim done As Boolean = True
 
             Do
                 For Each element In users
                     If element.user = config.ChatUser Then
-                        found = False
+                        done = False
                         GoTo searchdone
                     End If
                 Next
 searchdone:
                 ' is my own username in the list?
 
-                If found = False Then
+                If done = False Then
                     Try
                         ' change my own listbox entry
                         SyncLock users.SyncRoot
@@ -168,15 +169,15 @@ searchdone:
                     Catch ex As Exception
                         If debugactive Then logger.write("chat change own username " & ex.Message)
                     End Try
-                    found = True
+                    done = True
                 End If
-            Loop Until found = True
+            Loop Until done = True
             config.ChatUser = newone.user
         End If
 
     End Sub
 
-    Private Sub GetPos(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Move, MyBase.Resize
+    Private Sub SavePos(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Move, MyBase.Resize
         If started Then
             With config
                 ' The order must match what shift reads back. Str puts a leading space before
@@ -268,10 +269,8 @@ searchdone:
         ' is the user in the array?
         Try
             Dim element, newone As New ChatUserEntry
-            Dim tick As Integer
             Dim found As Boolean
-            tick = System.Environment.TickCount
-            newone.tick = tick
+            newone.tick = System.Environment.TickCount
             newone.user = user
             found = False
             SyncLock users.SyncRoot
@@ -388,10 +387,10 @@ searchdone:
         TextBoxChat.Focus()
     End Sub
 
-    Private Shared modtimer As Boolean
+    Private Shared timerbusy As Boolean
     ''' <summary>
     ''' Runs on the chat window's thread (the timer's SynchronizingObject). If the previous pass is
-    ''' still running, modtimer makes this one skip. Each pass drops a user whose last entry is more
+    ''' still running, timerbusy makes this one skip. Each pass drops a user whose last entry is more
     ''' than 10000 ms old, so with the 5000 ms interval an idle user disappears 10 to 15 seconds after
     ''' their last entry.
     ''' </summary>
@@ -399,19 +398,19 @@ searchdone:
         ' interval = 5 seconds
         ' the tick limit (10 seconds ?)
         Dim limit As Integer = System.Environment.TickCount - 10000
-        Dim element, withticker As New ChatUserEntry
-        Dim found As Boolean = True
+        Dim element, idleuser As New ChatUserEntry
+        Dim done As Boolean = True
         ' is this instance modifying ?
-        If modtimer Then
+        If timerbusy Then
             If debugactive Then logger.write("Timer chat TimerUsers still running?")
             Exit Sub
         End If
-        modtimer = True
+        timerbusy = True
         Try
             Do
                 ' Only one idle user is picked per scan, and it is removed after leaving the For
-                ' Each. Removing from an ArrayList while enumerating it throws, so the Do loop
-                ' rescans until nobody is past the limit. A web user's entry changes the list on
+                ' Each, as removing from an ArrayList while enumerating it throws. The Do loop runs
+                ' once, so each pass drops at most one user. A web user's entry changes the list on
                 ' the server's thread, so the scan holds its lock.
                 SyncLock users.SyncRoot
                     For Each element In users
@@ -420,8 +419,8 @@ searchdone:
                         ' are we out of tickes ?
                         If element.user <> config.ChatUser Then
                             If element.tick < limit Then
-                                withticker = element
-                                found = False
+                                idleuser = element
+                                done = False
                                 GoTo finish
                             End If
                         End If
@@ -429,30 +428,30 @@ searchdone:
                 End SyncLock
 finish:
                 ' is there anybody that has passed the time limit ?
-                If found = False Then
+                If done = False Then
                     ' remove the element that is idle for too long
                     Try
                         ' remove from array
                         SyncLock users.SyncRoot
                             ' ArrayList.Remove matches a structure by value, so only the entry
                             ' with this exact user and tick is removed.
-                            users.Remove(withticker)
+                            users.Remove(idleuser)
                         End SyncLock
                         ' remove from view list
-                        If ListBoxUsers.Items.Contains(withticker.user) Then
+                        If ListBoxUsers.Items.Contains(idleuser.user) Then
                             ' re-write the view list to avoid flickering
                             SyncLock ListBoxUsers.Items
                                 ListBoxUsers.BeginUpdate()
-                                ListBoxUsers.Items.Remove(withticker.user)
+                                ListBoxUsers.Items.Remove(idleuser.user)
                                 ListBoxUsers.EndUpdate()
                             End SyncLock
                         End If
                     Catch ex As Exception
                         If debugactive Then logger.write("chat timer " & ex.Message & " " & ex.StackTrace)
                     End Try
-                    found = True
+                    done = True
                 End If
-            Loop Until found = True
+            Loop Until done = True
             If chatlog Is Nothing = False Then
                 ' The writer opens with the first line and is gone once closed.
                 Try
@@ -467,7 +466,7 @@ finish:
             If debugactive Then logger.write("TimerUsers elapsed Error, stopped timer " & ex.Message)
         End Try
         ' This sits after the Try, so the guard is cleared even when an error stops the timer.
-        modtimer = False
+        timerbusy = False
     End Sub
 
     Public Shared Sub Link_Clicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkClickedEventArgs) Handles LabelChat.LinkClicked

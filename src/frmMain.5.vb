@@ -362,9 +362,9 @@ Partial Public Class frmMain
             End If
         Else
             If chat IsNot Nothing Then
-                ' The chat form is closed only when its abort flag is False, and the reference is
+                ' The chat form is closed only when its chatdisposed flag is False, and the reference is
                 ' released either way.
-                If chat.abort = False Then chat.Close()
+                If chat.chatdisposed = False Then chat.Close()
             End If
             config.ChatEnabled = False
             chat = Nothing

@@ -5,14 +5,12 @@ Imports System.Runtime.CompilerServices
 
 Module htmlforms
     Public Function myTimeString() As String
-        Dim strg As String
-        strg = "&" + TimeString
-        Return strg
+        Return "&" + TimeString
     End Function
     Public Sub extract_menu(ByVal content As String, ByRef showregister As String)
-        Dim pos1 = content.IndexOf("HTTP")
+        Dim httppos = content.IndexOf("HTTP")
         Dim pos As Integer = content.IndexOf("rEgIsTeR")
-        If pos > -1 And pos < pos1 Then
+        If pos > -1 And pos < httppos Then
             Dim endpos As Integer = content.IndexOf("?", pos + 1)
             If endpos > -1 Then
                 showregister = content.Substring(pos + 8, endpos - pos - 8)
@@ -27,7 +25,7 @@ Module htmlforms
         If debugactive Then logger.write("server_admin")
         Dim hostinfo = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName())
         Dim ip = hostinfo.AddressList.GetValue(0).ToString
-        Dim strdummy As String = ""
+        Dim adminform As String = ""
         Dim adminpage As New System.Text.StringBuilder
         adminpage.Append("<head><link rel=""stylesheet"" type=""text/css"" href=""/admin.css""></style>" & vbCrLf & "<title>Manage " & Projectinfo & " " & System.Net.WebUtility.HtmlEncode(app.Translator.Translate(showregister)) & "</title></head>")
 
@@ -36,11 +34,11 @@ Module htmlforms
         'Showregister provide functions for special fields
         adminpage.Append("<form method=""post"" action=""/server-admin/rEgIsTeR" & System.Net.WebUtility.HtmlEncode(showregister) & "?" & TimeString & """>" & vbCrLf)
         app.getConfig(camnr)
-        strdummy = htmlform(app.myData, camnr, showregister)
+        adminform = htmlform(app.myData, camnr, showregister)
         If msg > "" Then
             adminpage.Append("<tr><td colspan=3 bgcolor=""FF8888"">" & msg & "</td></tr>")
         End If
-        adminpage.Append(strdummy)
+        adminpage.Append(adminform)
 
         adminpage.Append("</table></div></div></form><p>&nbsp;<br>")
 
@@ -72,7 +70,6 @@ Module htmlforms
         End If
 
         Dim value As String
-        Dim str As String
         Try
             value = item
         Catch ex As Exception
@@ -82,8 +79,7 @@ Module htmlforms
         If title.ToLower.IndexOf("save to disk") > -1 Then
             bgcolor = "#FFFF88"
         End If
-        str = "<tr><td valign=""top"" align=""right"" bgcolor=""" & bgcolor & """>" & title & "</td><td valign=""top"" bgcolor=""" & bgcolor & """>" & value & "</td><td valign=""top"" bgcolor=""" & bgcolor & """>" & helptext & "</td></tr>" & vbCrLf
-        Return str
+        Return "<tr><td valign=""top"" align=""right"" bgcolor=""" & bgcolor & """>" & title & "</td><td valign=""top"" bgcolor=""" & bgcolor & """>" & value & "</td><td valign=""top"" bgcolor=""" & bgcolor & """>" & helptext & "</td></tr>" & vbCrLf
     End Function
 
     Public Function adminrow(ByVal title As String, ByVal item As String, ByVal helptext As String) As String
@@ -155,14 +151,10 @@ Module htmlforms
         Return str
     End Function
     Public Function createInputElementText(ByVal name As String, ByVal value As String) As String
-        Dim str As String
-        str = "<input type=""text"" name=""" & name & """ value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
-        Return str
+        Return "<input type=""text"" name=""" & name & """ value=""" & System.Net.WebUtility.HtmlEncode(value) & """>"
     End Function
     Public Function createInputElementSubmit(ByVal name As String, ByVal value As String) As String
-        Dim str As String
-        str = "<input type=""submit"" value=""" & value & """>"
-        Return str
+        Return "<input type=""submit"" value=""" & value & """>"
     End Function
     Public Function createInputRadios(ByVal name As String, ByVal values() As String, ByVal selected As String) As String
         Dim str As String = ""
@@ -189,23 +181,23 @@ Module htmlforms
         'htmlform_cont of the obj field named register
         'otherwise it gives a menu of the structures
 
-        Dim str As String = ""
+        Dim menu As String = ""
         Dim typ As Type = obj.GetType()
 
         Dim fields() As FieldInfo = typ.GetFields
-        Dim str2 As String
+        Dim fieldtype As String
         Dim fieldname As String
         Dim field As FieldInfo
         Dim pattern As String = "LogiSphere"
-        str = ""
-        Dim ic As String = ""
-        str = str & "<li><a href=""/server-admin/rEgIsTeR?acam=" & Format(camnr, "00") & myTimeString() & """>Home</a></li> " & vbCrLf
+        menu = ""
+        Dim registerform As String = ""
+        menu = menu & "<li><a href=""/server-admin/rEgIsTeR?acam=" & Format(camnr, "00") & myTimeString() & """>Home</a></li> " & vbCrLf
         Try
             For Each field In fields
                 'check if the field is in the pattern
-                str2 = field.FieldType.ToString
-                If str2.IndexOf(pattern) > -1 Then
-                    fieldname = str2.Substring(str2.IndexOf(pattern) + pattern.Length + 1)
+                fieldtype = field.FieldType.ToString
+                If fieldtype.IndexOf(pattern) > -1 Then
+                    fieldname = fieldtype.Substring(fieldtype.IndexOf(pattern) + pattern.Length + 1)
                     If camnr > -1 AndAlso camnr <= maxcams Then
                         If app.myData.cam.camurl > "" Then
                             If fieldname.IndexOf("ptz") > -1 Or fieldname.IndexOf("vserver") > -1 Or fieldname.IndexOf("videosave") > -1 Then
@@ -220,34 +212,34 @@ Module htmlforms
                     End If
 
                     If register = "" And fieldname > "" Then
-                        str += "<li><a href=""/server-admin/rEgIsTeR" & fieldname & "?acam=" & Format(camnr, "00") & myTimeString() & """>" & app.Translator.Translate(fieldname) & "</a></li> " & vbCrLf
+                        menu += "<li><a href=""/server-admin/rEgIsTeR" & fieldname & "?acam=" & Format(camnr, "00") & myTimeString() & """>" & app.Translator.Translate(fieldname) & "</a></li> " & vbCrLf
                     ElseIf fieldname > "" Then
 
                         If fieldname = register Then
-                            str += "<li><span>" & app.Translator.Translate(fieldname) & "</span></li> "
+                            menu += "<li><span>" & app.Translator.Translate(fieldname) & "</span></li> "
                         Else
-                            str += "<li><a href=""/server-admin/rEgIsTeR" & fieldname & "?acam=" & Format(camnr, "00") & myTimeString() & """>" & app.Translator.Translate(fieldname) & "</a></li> " & vbCrLf
+                            menu += "<li><a href=""/server-admin/rEgIsTeR" & fieldname & "?acam=" & Format(camnr, "00") & myTimeString() & """>" & app.Translator.Translate(fieldname) & "</a></li> " & vbCrLf
                         End If
 
                     End If
                 End If
-                If register > "" And str2.IndexOf(pattern & "." & register) > -1 Then
-                    ic = htmlform_cont(field.GetValue(obj), camnr, register, True)
+                If register > "" And fieldtype.IndexOf(pattern & "." & register) > -1 Then
+                    registerform = htmlform_cont(field.GetValue(obj), camnr, register, True)
                 End If
-                str2 = Nothing
+                fieldtype = Nothing
             Next
 
         Catch ex As Exception
             If debugactive Then logger.write("error in htmlform " & ex.Message & " " & ex.StackTrace)
         End Try
 
-        If str > "" Then
-            str = "<ul id=""Navigation"">" & str & "</ul>"
+        If menu > "" Then
+            menu = "<ul id=""Navigation"">" & menu & "</ul>"
         End If
 
-        Dim s As String = "<div id=""content_container"">" & str & _
+        Dim s As String = "<div id=""content_container"">" & menu & _
         "<div id=""content"">" & _
-        "<table>" & ic
+        "<table>" & registerform
         If register = "" Then
             s = s & CamSelection(camnr)
         End If
@@ -259,7 +251,6 @@ Module htmlforms
         'it calls htmlform_cont for every field of that type
 
         Dim content As String = ""
-        Dim myrow As String = ""
         Dim special As String
         Dim headline As String = ""
         Dim str2 As String = ""
@@ -275,26 +266,24 @@ Module htmlforms
         Dim field As FieldInfo
         Dim helptext As String
 
-        Dim strmotion As String
 
         Try
             For Each field In fields
                 'First check the field name , and if it 
                 'a structure another htmlform is called
 
-                If field.Name.ToString = "motion" Then
+                If field.Name = "motion" Then
                     headline = ""
-                    strmotion = htmlform_cont(field.GetValue(obj), camnr, register & "+motion", False)
-                    content = content & strmotion
+                    content = content & htmlform_cont(field.GetValue(obj), camnr, register & "+motion", False)
 
                 Else
-                    headline = app.Translator.Translate(register & "+" & field.Name.ToString)
+                    headline = app.Translator.Translate(register & "+" & field.Name)
                 End If
 
 
                 If headline.Length > 3 Then
-                    Dim strstr As String = field.FieldType.ToString
-                    helptext = get_helptext(register, field.Name.ToString)
+                    Dim fieldtype As String = field.FieldType.ToString
+                    helptext = get_helptext(register, field.Name)
                     Try
                         special = ""
                         special = app.formspecial(obj, camnr, field.Name, Convert.ToString(field.GetValue(obj)), register, helptext)
@@ -302,26 +291,23 @@ Module htmlforms
                         If debugactive Then logger.write("htmlform exception" & ex.Message)
                     End Try
                     If special = "" Then
-                        If strstr.IndexOf("Int32") > -1 Or strstr.IndexOf("Double") > -1 Or strstr.IndexOf("String") > -1 Then
+                        If fieldtype.IndexOf("Int32") > -1 Or fieldtype.IndexOf("Double") > -1 Or fieldtype.IndexOf("String") > -1 Then
                             'Only normal input field
-                            myrow = adminrow(headline, createInputElement(field.Name.ToString, Convert.ToString(field.GetValue(obj)), field.FieldType.ToString), helptext)
-                            content = content & myrow
+                            content = content & adminrow(headline, createInputElement(field.Name, Convert.ToString(field.GetValue(obj)), field.FieldType.ToString), helptext)
 
 
-                        ElseIf strstr.IndexOf("Bool") > -1 Then
+                        ElseIf fieldtype.IndexOf("Bool") > -1 Then
                             'normal radiobutton
-                            myrow = adminrow(headline, createInputElement(field.Name.ToString, Convert.ToString(field.GetValue(obj)), "checkbox"), helptext)
-                            content = content & myrow
+                            content = content & adminrow(headline, createInputElement(field.Name, Convert.ToString(field.GetValue(obj)), "checkbox"), helptext)
 
                         End If
 
                     ElseIf special.IndexOf("<!--") < 0 Then
-                        myrow = adminrow(headline, special, helptext)
-                        content = content & myrow
+                        content = content & adminrow(headline, special, helptext)
                     Else
                         content = content & special
                     End If
-                    strstr = Nothing
+                    fieldtype = Nothing
                 End If
             Next
 
@@ -344,9 +330,7 @@ Module htmlforms
             If debugactive Then logger.write("Error in htmlform_cont 2 " & ex.Message)
         End Try
 
-        Dim str3 As String
-        str3 = str2 & content
-        Return str3
+        Return str2 & content
     End Function
     Public Function setvalueform(ByVal camnr As Integer, ByVal obj As Object, ByVal field As String, ByVal value As String, ByVal register As String, ByRef msg As String) As String
         'this procedure calls setvalueform_cont if the field is not a structure.

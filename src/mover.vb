@@ -561,7 +561,7 @@ Public Class mover
 
     ''' <summary>
     ''' Parses "pos-a,b[,c]" entries taken from doMoveQueue. Example "pos-120,80": vsteps becomes 4,
-    ''' hsteps 8 and zsteps 0, so vvalue is "120", hvalue is "80" and no zoom part is read.
+    ''' hsteps 8 and zsteps 0, so hvalue is "120", vvalue is "80" and no zoom part is read.
     ''' </summary>
     Public Sub DoMove()
         ' Queue these commands
@@ -571,7 +571,7 @@ Public Class mover
         Dim movez As Integer = 0
         Dim moveponr As Integer = 0
         Dim hsteps, vsteps, zsteps As Integer
-        Dim hvalue, vvalue, zvalue As Integer
+        Dim vvalue, hvalue, zvalue As Integer
 
         ' One DoMove thread drives the head at a time; a later one finds what is left queued.
         Monitor.Enter(doMoveLock)
@@ -599,8 +599,8 @@ Public Class mover
                 hsteps = mm.move.IndexOf(",", vsteps) + 1
                 zsteps = mm.move.IndexOf(",", hsteps + 1) + 1
                 Try
-                    vvalue = mm.move.Substring(vsteps, hsteps - vsteps - 1)
-                    hvalue = mm.move.Substring(hsteps, If(zsteps > 1, zsteps - hsteps - 1, mm.move.Length - hsteps))
+                    hvalue = mm.move.Substring(vsteps, hsteps - vsteps - 1)
+                    vvalue = mm.move.Substring(hsteps, If(zsteps > 1, zsteps - hsteps - 1, mm.move.Length - hsteps))
                     If zsteps > 1 Then
                         zvalue = mm.move.Substring(zsteps, mm.move.Length - zsteps)
                     End If
@@ -614,8 +614,8 @@ Public Class mover
                 End Try
 
                 ' Scale the position values into steps within vmin..vmax and hmin..hmax
-                vsteps = CInt(hvalue / HeightValue * (vmax - vmin))
-                hsteps = CInt(vvalue / WidthValue * (hmax - hmin))
+                vsteps = CInt(vvalue / HeightValue * (vmax - vmin))
+                hsteps = CInt(hvalue / WidthValue * (hmax - hmin))
 
                 ' Clamp so device commands never target beyond the range set on open or by
                 ' setboundaries. A target of exactly 0,0 is sent as a home request instead of a
@@ -703,46 +703,46 @@ Public Class mover
         ' hc: horizontal command position
         ' vc: vertical command position
 
-        Dim ivstepstried As Integer
+        Dim iremaining As Integer
         Dim istepsize As Integer
         Dim itimeout As Integer = 5000
 
         If vc > vcpos Then
             ' FM to upper vertical position
-            ivstepstried = vc - vcpos
+            iremaining = vc - vcpos
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("up", istepsize)
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                 Loop
             Next
 
         ElseIf vc < vcpos Then
             ' TM to lower vertical position
-            ivstepstried = vcpos - vc
+            iremaining = vcpos - vc
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("down", istepsize)
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                 Loop
             Next
         End If
         If hc > hcpos Then
             ' FM to upper horizontal position
-            ivstepstried = hc - hcpos
+            iremaining = hc - hcpos
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("right", istepsize)
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                 Loop
             Next
         ElseIf hc < hcpos Then
             ' TM to lower horizontal position
-            ivstepstried = hcpos - hc
+            iremaining = hcpos - hc
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("left", istepsize)
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                 Loop
             Next
         End If
@@ -754,19 +754,19 @@ Public Class mover
         ' Execute the move
         ' hc: horizontal position
         ' vc: vertical position
-        Dim ivstepstried As Integer
+        Dim iremaining As Integer
         Dim istepsize As Integer
         Dim itimeout As Integer = 5000
 
         If vc > vcpos Then
-            ivstepstried = vc - vcpos
+            iremaining = vc - vcpos
             ' now try some stepsizes for verticle, seek to the min, only first
             ' up actions are tried again, the down action
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("up", istepsize)
                     ' wait until the motor is no longer busy
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                     While CamControl.LSBusy(hDevice) > 0
                         Thread.Sleep(100)
                     End While
@@ -774,13 +774,13 @@ Public Class mover
             Next
 
         ElseIf vc < vcpos Then
-            ivstepstried = vcpos - vc
+            iremaining = vcpos - vc
             ' try some stepsizes for verticle
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("down", istepsize)
                     ' wait until the motor is no longer busy
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                     While CamControl.LSBusy(hDevice) > 0
                         Thread.Sleep(100)
                     End While
@@ -788,26 +788,26 @@ Public Class mover
             Next
         End If
         If hc > hcpos Then
-            ivstepstried = hc - hcpos
+            iremaining = hc - hcpos
             ' try some stepsizes for horizontal
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("right", istepsize)
                     ' wait until the motor is no longer busy
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                     While CamControl.LSBusy(hDevice) > 0
                         Thread.Sleep(100)
                     End While
                 Loop
             Next
         ElseIf hc < hcpos Then
-            ivstepstried = hcpos - hc
+            iremaining = hcpos - hc
             ' try some stepsizes for horizontal
             For istepsize = 200 To minstep Step -minstep
-                Do While ivstepstried - istepsize >= 0
+                Do While iremaining - istepsize >= 0
                     MyMoveSphere("left", istepsize)
                     ' wait until the motor is no longer busy, or the mover is aborted
-                    ivstepstried = ivstepstried - istepsize
+                    iremaining = iremaining - istepsize
                     ' This wait, unlike the three above, also ends when moverabort is set.
                     While CamControl.LSBusy(hDevice) > 0 AndAlso Not moverabort
                         Thread.Sleep(100)
@@ -821,11 +821,11 @@ Public Class mover
     ''' "busy  3".
     ''' </summary>
     Public Function status() As String
-        Dim nrinstance As Integer
+        Dim queued As Integer
         ' The movers status. Called during the auto update of the display
-        nrinstance = movequeue.Count() + doMyMoveQueue.Count
-        If nrinstance > 0 Then
-            status = "busy " & Str(nrinstance)
+        queued = movequeue.Count() + doMyMoveQueue.Count
+        If queued > 0 Then
+            status = "busy " & Str(queued)
         ElseIf ismoving Then
             status = "busy 0"
         Else
@@ -937,11 +937,10 @@ Public Class mover
     ''' </summary>
     Public Sub MoveLeft(ByVal step_size As Integer)
         Dim vc As Integer = hDevice
-        Dim tcamtype As String = tDevice
         Dim timeout As Integer = 5000
         Dim res, res1 As Integer
 
-        Select Case tcamtype
+        Select Case tDevice
 
             Case "C" 'camvista
 
@@ -974,11 +973,10 @@ Public Class mover
     End Sub
     Public Sub MoveRight(ByVal step_size As Integer)
         Dim vc As Integer = hDevice
-        Dim tcamtype As String = tDevice
         Dim timeout As Integer = 5000
         Dim res, res1 As Integer
 
-        Select Case tcamtype
+        Select Case tDevice
             Case "C" 'camvista
                 res = CamControl.LMReadPan(vc)
                 res = res + step_size
@@ -1005,11 +1003,10 @@ Public Class mover
 
     Public Sub MoveUp(ByVal step_size As Integer)
         Dim vc As Integer = hDevice
-        Dim tcamtype As String = tDevice
         Dim timeout As Integer = 5000
         Dim res, res1 As Integer
 
-        Select Case tcamtype
+        Select Case tDevice
             Case "C" 'camvista
                 res = CamControl.LMReadTilt(vc)
                 res = res + step_size
@@ -1037,11 +1034,10 @@ Public Class mover
 
     Public Sub MoveDown(ByVal step_size As Integer)
         Dim vc As Integer = hDevice
-        Dim tcamtype As String = tDevice
         Dim timeout As Integer = 5000
         Dim res, res1 As Integer
 
-        Select Case tcamtype
+        Select Case tDevice
             Case "C" 'camvista
                 res = CamControl.LMReadTilt(vc)
                 res = res - step_size
@@ -1069,10 +1065,9 @@ Public Class mover
     Public Sub MoveHome()
         'HOME index
         Dim vc As Integer = hDevice
-        Dim tcamtype As String = tDevice
         Dim res As Integer = 0
         Dim timeout As Integer = 5000
-        Select Case tcamtype
+        Select Case tDevice
             Case "C" 'camvista
                 ' check the current position and move to desired location
                 res = CamControl.LMMoveHome(vc)
@@ -1152,10 +1147,7 @@ Public Class mover
     ' Camvista functions
     Public Function OrbitBusy(ByVal camnr As Integer) As Boolean
         'return true if the LC is busy
-        Dim camera As Integer
-
-        camera = hDevice
-        OrbitBusy = CamControl.LSBusy(camera) > 0
+        OrbitBusy = CamControl.LSBusy(hDevice) > 0
 
     End Function
     Public Function ptzqueuecount() As Integer

@@ -72,10 +72,9 @@ Public Class MoveQueueClass
     Public Shadows Function Dequeue() As mover.movestruc
         Dim retval As mover.movestruc
         SyncLock SyncRoot
-            Dim returnValue As Object = MyBase.Dequeue()
             ' Unboxes the item. Anything other than a movestruc in the queue throws
             ' InvalidCastException.
-            retval = CType(returnValue, mover.movestruc)
+            retval = CType(MyBase.Dequeue(), mover.movestruc)
         End SyncLock
         If debugactive Then
             logger.write("Dequeued " & retval.move & " " & Str(retval.stepsize))
@@ -125,8 +124,7 @@ Public Class DoMoveQueueClass
     Public Shadows Function Dequeue() As mover.movestruc
         Dim retval As mover.movestruc
         SyncLock SyncRoot
-            Dim returnValue As Object = MyBase.Dequeue()
-            retval = CType(returnValue, mover.movestruc)
+            retval = CType(MyBase.Dequeue(), mover.movestruc)
         End SyncLock
         If debugactive Then
             logger.write("DoMoveQueue Dequeued " & retval.move)
