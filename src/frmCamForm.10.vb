@@ -20,14 +20,14 @@ Partial Public Class frmCamForm
     Private Sub CheckBoxPreviewAudio_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxPreviewAudio.CheckedChanged
         If Not initdone Then Exit Sub
         ' This guards against re-entry while the preview audio setting is being applied.
-        If StateFlagAe Then Exit Sub
-        StateFlagAe = True
+        If previewaudiobusy Then Exit Sub
+        previewaudiobusy = True
         Dim camtemp As VideoCaptureForm.camstruc
         camtemp = fvcx(CamIndex).cam_property()
         camtemp.previewaudio = CheckBoxPreviewAudio.Checked
         fvcx(CamIndex).cam_property() = camtemp
         fvcx(CamIndex).vcx.PreviewAudio = camtemp.previewaudio
-        StateFlagAe = False
+        previewaudiobusy = False
     End Sub
 
     Private Sub CheckBoxEnableHighRes_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxEnableHighres.CheckedChanged
@@ -42,7 +42,7 @@ Partial Public Class frmCamForm
         fvcx(CamIndex).vcx.ShowTunerDlg()
     End Sub
 
-    Private Sub PictureBoxDeliver_Click(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBoxAim.MouseDown, PictureBoxDeliver.MouseDown
+    Private Sub PictureBoxes_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles PictureBoxAim.MouseDown, PictureBoxDeliver.MouseDown
         If Not fvcx(CamIndex).ptz_property.active Then Exit Sub
         Dim devicename As String
         Dim ptzstatus As String
@@ -157,10 +157,10 @@ Partial Public Class frmCamForm
         If Not initdone Then Exit Sub
         ' With no selection or an empty name, the comparison below fails, because VB treats
         ' Nothing as an empty string. The sphere checkbox is then disabled and cleared.
-        Dim spherename As String = CStr(Me.ComboBoxSphere.SelectedItem)
-        If spherename > "" Then
+        Dim devicename As String = CStr(Me.ComboBoxSphere.SelectedItem)
+        If devicename > "" Then
             ' TrackerPod devices get driver zoom forced off and hidden.
-            If spherename.IndexOf("TrackerPod") > -1 Then
+            If devicename.IndexOf(TraPoName) > -1 Then
                 CheckBoxDriverZoom.Checked = False
                 CheckBoxDriverZoom.Visible = False
                 CheckBoxDriverZoom.Enabled = False
@@ -170,7 +170,7 @@ Partial Public Class frmCamForm
             End If
             Dim ptztemp As VideoCaptureForm.PtzSettings
             ptztemp = fvcx(CamIndex).ptz_property()
-            ptztemp.devicename = spherename
+            ptztemp.devicename = devicename
             fvcx(CamIndex).ptz_property() = ptztemp
             CheckBoxSphere.Enabled = True
         Else
@@ -190,11 +190,11 @@ Partial Public Class frmCamForm
             If fvcx(CamIndex).vcx.Connected() Then
                 prev = fvcx(CamIndex).getCurrentImage
             End If
-            Dim frmCaptionX As frmCaption = New frmCaption(prev, CamIndex)
+            Dim captionform As frmCaption = New frmCaption(prev, CamIndex)
             Dim TempCaptionInfo As VideoCaptureForm.CaptionStruc = fvcx(CamIndex).CaptionInfo_property()
             TempCaptionInfo.Preview = True
             fvcx(CamIndex).CaptionInfo_property() = TempCaptionInfo
-            frmCaptionX.Show()
+            captionform.Show()
         Else
             Beep()
         End If
@@ -241,16 +241,16 @@ Partial Public Class frmCamForm
     Private Sub ButtonLocalSaveEmailSend_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonLocalSaveEmailSend.Click
         Dim locsave As VideoCaptureForm.localsavestruc
         locsave = fvcx(CamIndex).localsave_property()
-        Dim frmPicturemail As frmPicturemail = New frmPicturemail(CamIndex, "Local Save")
-        frmPicturemail.Show()
-        frmPicturemail.BringToFront()
+        Dim frmEmail As frmPicturemail = New frmPicturemail(CamIndex, "Local Save")
+        frmEmail.Show()
+        frmEmail.BringToFront()
         ' Messages keep pumping while this waits for the mail window to hide, so other handlers on
         ' this form can run during the wait.
-        Do While frmPicturemail.Visible
+        Do While frmEmail.Visible
             System.Windows.Forms.Application.DoEvents()
             Thread.Sleep(100)
         Loop
-        frmPicturemail.Close()
+        frmEmail.Close()
     End Sub
 
     Public Sub init_sizes()
@@ -328,7 +328,7 @@ Partial Public Class frmCamForm
             If fvcx(i) IsNot Nothing Then
                 ' Names must be unique across cams. Cancelling keeps the focus in the box until
                 ' the name is changed.
-                If fvcx(i).cam_property.name = TextBoxName.Text And Not CBool(i = CamIndex) Then
+                If fvcx(i).cam_property.name = TextBoxName.Text And Not i = CamIndex Then
                     MsgBox(TextBoxName.Text & " is used for another cam already", MsgBoxStyle.Exclamation, "Illegal Camera Name")
                     e.Cancel = True
                     Exit Sub
@@ -369,11 +369,11 @@ Partial Public Class frmCamForm
 
         ' System.Timers.Timer raises Elapsed on pool threads, so a slow tick can overlap the next
         ' one. This flag makes the overlapping tick return at once.
-        If StateFlagU Then
+        If timermanagebusy Then
             If debugactive Then logger.write("Timer CamForm TimerManage still running?")
             Exit Sub
         End If
-        StateFlagU = True
+        timermanagebusy = True
         Try
             Try
                 ' initdone is cleared while set_read_values rewrites the controls, so the change
@@ -401,14 +401,14 @@ Partial Public Class frmCamForm
             End Try
 
             ' TPZOnly devices have no video, so only the PTZ display is refreshed for them.
-            If Not fvcx(CamIndex).cam_property().camdevice.StartsWith("TPZOnly") And fvcx(CamIndex).statechanged Then
+            If Not fvcx(CamIndex).cam_property().camdevice.StartsWith(PTZOnlyDeviceName) And fvcx(CamIndex).statechanged Then
                 displaycamrunning()
                 displayvserverrunning()
                 displayptzrunning()
                 fvcx(CamIndex).statechanged = False
             End If
 
-            If fvcx(CamIndex).cam_property().camdevice.StartsWith("TPZOnly") Then
+            If fvcx(CamIndex).cam_property().camdevice.StartsWith(PTZOnlyDeviceName) Then
                 displayptzrunning()
             Else
                 ' This runs only while SelectedTabText is still empty from before the tab read
@@ -448,14 +448,14 @@ Partial Public Class frmCamForm
                             LabelHoriztSetText(Str(fvcx(CamIndex).ptzHpos))
                             LabelVerttSetText(Str(fvcx(CamIndex).ptzVpos))
                             PictureBoxAim.SuspendLayout()
-                            Dim my_Graphict As System.Drawing.Graphics
+                            Dim aimgraphics As System.Drawing.Graphics
                             ' Drawing goes straight onto the box surface, so the next repaint
                             ' clears it. The graphics object is disposed after each tick.
-                            my_Graphict = PictureBoxAim.CreateGraphics
-                            utils.DrawPTZRect(CamIndex, my_Graphict, PictureBoxAim.Width, PictureBoxAim.Height, 6)
+                            aimgraphics = PictureBoxAim.CreateGraphics
+                            utils.DrawPTZRect(CamIndex, aimgraphics, PictureBoxAim.Width, PictureBoxAim.Height, 6)
                             PictureBoxAim.ResumeLayout()
-                            my_Graphict.Dispose()
-                            my_Graphict = Nothing
+                            aimgraphics.Dispose()
+                            aimgraphics = Nothing
                         Else
                             LabelHoriztSetText("N/A")
                             LabelVerttSetText("N/A")
@@ -477,8 +477,8 @@ Partial Public Class frmCamForm
 
                     If fvcx(CamIndex).videosave_property.active Then
                         ' Toggling on each tick makes the recording label blink.
-                        StateFlagT = Not StateFlagT
-                        LabelRecordingSetVisible(StateFlagT)
+                        recordingblink = Not recordingblink
+                        LabelRecordingSetVisible(recordingblink)
                         SetRecordingButton(True)
                     Else
                         SetRecordingButton(False)
@@ -491,7 +491,7 @@ Partial Public Class frmCamForm
             If debugactive Then logger.write("Error in CamForm TimerManage_Elapsed: " & ex.Message)
         End Try
 
-        StateFlagU = False
+        timermanagebusy = False
 
     End Sub
 
@@ -528,15 +528,15 @@ Partial Public Class frmCamForm
     Public Sub TimerCamFormFrame_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles TimerCamFormFrame.Elapsed
 
         ' This is the same overlap guard as in TimerManage, kept separately for the frame timer.
-        If StateFlagV Then
+        If timerframebusy Then
             If debugactive Then logger.write("Timer CamForm TimerCamFormFrame still running? Interval now " & TimerCamFormFrame.Interval.ToString() & "ms")
             Exit Sub
         End If
-        StateFlagV = True
+        timerframebusy = True
 
         If fvcx(CamIndex).vserver_property.videocheckconditions Then videocheckconditions()
 
-        If Not fvcx(CamIndex).cam_property().camdevice.StartsWith("TPZOnly") Then
+        If Not fvcx(CamIndex).cam_property().camdevice.StartsWith(PTZOnlyDeviceName) Then
 
             ' A frame is shown only while the cam runs and the picture memory reports ready.
             If fvcx(CamIndex).cam_property().camrunning AndAlso fvcx(CamIndex).PictureMemory.ready Then
@@ -558,7 +558,7 @@ Partial Public Class frmCamForm
                 End Select
             End If
         End If
-        StateFlagV = False
+        timerframebusy = False
     End Sub
 
     ''' <summary>
@@ -596,7 +596,7 @@ Partial Public Class frmCamForm
                 End If
                 ' The server checkbox needs an audio device, an audio channel, a profile and
                 ' noaudio off. And evaluates every part.
-                activeValue = CBool(vserver_temp.vaudiodevice > -1 And vserver_temp.vaudiochannel > -1 And vserver_temp.vprofile <> "" And Not noaudio)
+                activeValue = vserver_temp.vaudiodevice > -1 And vserver_temp.vaudiochannel > -1 And vserver_temp.vprofile <> "" And Not noaudio
                 If activeValue Then
                     If vserver_temp.vsbroadcast Then
                         If vserver_temp.vsbroadcasturl IsNot Nothing AndAlso vserver_temp.vsbroadcasturl.ToLower.StartsWith("http://") AndAlso vserver_temp.vsbroadcasturl.Length > 8 AndAlso vserver_temp.vsusername > "" AndAlso vserver_temp.vspassword > "" Then

@@ -21,21 +21,21 @@ Partial Public Class frmCamForm
     End Sub
 
     Private Sub TextBoxVideoCaptureRate_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoCaptureRate.Validated
-        ' StateFlagAf blocks a nested run while the frame rate is being written back.
-        If Not StateFlagAf Then
-            StateFlagAf = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        ' captureratebusy blocks a nested run while the frame rate is being written back.
+        If Not captureratebusy Then
+            captureratebusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
             Try
-                lp.svframerate = myCint(TextBoxVideoCaptureRate.Text, 2)
-                fvcx(CamIndex).videosave_property = lp
+                videosavetemp.svframerate = myCint(TextBoxVideoCaptureRate.Text, 2)
+                fvcx(CamIndex).videosave_property = videosavetemp
 
                 ' The stored value is written back into the box, so the box shows what the
                 ' settings now hold. Any exception is ignored and leaves the box unchanged.
-                TextBoxVideoCaptureRate.Text = lp.svframerate
+                TextBoxVideoCaptureRate.Text = videosavetemp.svframerate
             Catch ex As Exception
 
             End Try
-            StateFlagAf = False
+            captureratebusy = False
         End If
     End Sub
     ''' <summary>
@@ -43,12 +43,12 @@ Partial Public Class frmCamForm
     ''' </summary>
     Private Sub TextBoxVideoSaveDir_textchanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoSaveDir.TextChanged
         If Not initdone Then Exit Sub
-        If Not StateFlagAg Then
-            StateFlagAg = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svdirectory = TextBoxVideoSaveDir.Text
-            fvcx(CamIndex).videosave_property = lp
-            StateFlagAg = False
+        If Not videosavedirbusy Then
+            videosavedirbusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svdirectory = TextBoxVideoSaveDir.Text
+            fvcx(CamIndex).videosave_property = videosavetemp
+            videosavedirbusy = False
         End If
     End Sub
     Private Sub ButtonVideoSaveDir_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonVideoSaveDir.Click
@@ -60,89 +60,89 @@ Partial Public Class frmCamForm
 
     End Sub
     Private Sub TextBoxVideoFilename_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoFilename.TextChanged
-        If Not StateFlagAi Then
-            StateFlagAi = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svfilename = TextBoxVideoFilename.Text
-            fvcx(CamIndex).videosave_property = lp
-            StateFlagAi = False
+        If Not videofilenamebusy Then
+            videofilenamebusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svfilename = TextBoxVideoFilename.Text
+            fvcx(CamIndex).videosave_property = videosavetemp
+            videofilenamebusy = False
         End If
     End Sub
 
     Private Sub CheckBoxTimeFile_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxTimeFile.CheckedChanged
         ' There is no initdone check here, so this value is stored even while the form is loading.
         TextBoxVideoFilename.Enabled = Not CheckBoxTimeFile.Checked
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svfilenametimebased = CheckBoxTimeFile.Checked
-        fvcx(CamIndex).videosave_property = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svfilenametimebased = CheckBoxTimeFile.Checked
+        fvcx(CamIndex).videosave_property = videosavetemp
     End Sub
 
     Private Sub CheckBoxTimeLimit_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxTimeLimit.CheckedChanged
-        If Not StateFlagAj Then
-            StateFlagAj = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svtimelimitactive = CheckBoxTimeLimit.Checked
-            fvcx(CamIndex).videosave_property = lp
-            StateFlagAj = False
+        If Not timelimitbusy Then
+            timelimitbusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svtimelimitactive = CheckBoxTimeLimit.Checked
+            fvcx(CamIndex).videosave_property = videosavetemp
+            timelimitbusy = False
         End If
     End Sub
 
     Private Sub CheckBoxSizeLimit_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxSizeLimit.CheckedChanged
-        If Not StateFlagAk Then
-            StateFlagAk = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svsizelimitactive = CheckBoxSizeLimit.Checked
-            fvcx(CamIndex).videosave_property = lp
-            StateFlagAk = False
+        If Not sizelimitbusy Then
+            sizelimitbusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svsizelimitactive = CheckBoxSizeLimit.Checked
+            fvcx(CamIndex).videosave_property = videosavetemp
+            sizelimitbusy = False
         End If
     End Sub
     Private Sub TextBoxVideoSeconds_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoSeconds.Validated
-        If Not StateFlagAl Then
-            StateFlagAl = True
+        If Not videosecondsbusy Then
+            videosecondsbusy = True
             ' An empty box leaves the previous time limit in place.
             If TextBoxVideoSeconds.Text > "" Then
-                Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-                lp.svtimelimit = myCint(TextBoxVideoSeconds.Text, 60)
-                fvcx(CamIndex).videosave_property = lp
+                Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+                videosavetemp.svtimelimit = myCint(TextBoxVideoSeconds.Text, 60)
+                fvcx(CamIndex).videosave_property = videosavetemp
             End If
-            StateFlagAl = False
+            videosecondsbusy = False
         End If
 
     End Sub
     Private Sub TextBoxVideoSizeLimit_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoSizeLimit.Leave
-        If Not StateFlagAm Then
-            StateFlagAm = True
+        If Not videosizelimitbusy Then
+            videosizelimitbusy = True
             ' This runs on Leave, not Validated. An empty box keeps the previous size limit.
             If TextBoxVideoSizeLimit.Text > "" Then
-                Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-                lp.svsizelimit = myCint(TextBoxVideoSizeLimit.Text, 5)
-                fvcx(CamIndex).videosave_property = lp
+                Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+                videosavetemp.svsizelimit = myCint(TextBoxVideoSizeLimit.Text, 5)
+                fvcx(CamIndex).videosave_property = videosavetemp
             End If
-            StateFlagAm = False
+            videosizelimitbusy = False
         End If
     End Sub
 
     Private Sub TextBoxVideoKeepRecording_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxVideoKeepRecording.Validated
-        If Not StateFlagAn Then
-            StateFlagAn = True
+        If Not keeprecordingbusy Then
+            keeprecordingbusy = True
             ' An empty box leaves the keep-recording value unchanged.
             If TextBoxVideoKeepRecording.Text > "" Then
-                Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-                lp.svkeeprecording = myCint(TextBoxVideoKeepRecording.Text, 0)
-                fvcx(CamIndex).videosave_property = lp
+                Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+                videosavetemp.svkeeprecording = myCint(TextBoxVideoKeepRecording.Text, 0)
+                fvcx(CamIndex).videosave_property = videosavetemp
             End If
-            StateFlagAn = False
+            keeprecordingbusy = False
         End If
     End Sub
 
     Private Sub CheckBoxVideoSaveCaption_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxVideoSaveCaption.CheckedChanged
         If initdone = False Then Exit Sub
-        If Not StateFlagAo Then
-            StateFlagAo = True
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svstorecaption = CheckBoxVideoSaveCaption.Checked
-            fvcx(CamIndex).videosave_property = lp
-            StateFlagAo = False
+        If Not videocaptionbusy Then
+            videocaptionbusy = True
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svstorecaption = CheckBoxVideoSaveCaption.Checked
+            fvcx(CamIndex).videosave_property = videosavetemp
+            videocaptionbusy = False
         End If
     End Sub
 
@@ -162,9 +162,9 @@ Partial Public Class frmCamForm
                 CheckBoxCaptureAudio.Enabled = True
             End If
             If initdone = False Then Exit Sub
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svrecordtype = "RealTime"
-            fvcx(CamIndex).videosave_property = lp
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svrecordtype = "RealTime"
+            fvcx(CamIndex).videosave_property = videosavetemp
 
 
         End If
@@ -183,9 +183,9 @@ Partial Public Class frmCamForm
             ' type before the record type below is stored.
             RadioButtonAVI.Checked = True
             If initdone = False Then Exit Sub
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svrecordtype = "SingleFrameWeb"
-            fvcx(CamIndex).videosave_property = lp
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svrecordtype = "SingleFrameWeb"
+            fvcx(CamIndex).videosave_property = videosavetemp
 
 
         End If
@@ -203,9 +203,9 @@ Partial Public Class frmCamForm
             RadioButtonAVI.Checked = True
 
             If initdone = False Then Exit Sub
-            Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-            lp.svrecordtype = "SingleFrameMotion"
-            fvcx(CamIndex).videosave_property = lp
+            Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+            videosavetemp.svrecordtype = "SingleFrameMotion"
+            fvcx(CamIndex).videosave_property = videosavetemp
 
         End If
     End Sub
@@ -216,7 +216,7 @@ Partial Public Class frmCamForm
     Private Sub RadioButtonAVI_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles RadioButtonAVI.CheckedChanged, RadioButtonWMV.CheckedChanged
         LabelWMV.Visible = RadioButtonWMV.Checked
         GroupBoxAvi.Visible = RadioButtonAVI.Checked
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
         ' Codecs are loaded only the first time they are needed: when AVI is shown, the "Video
         ' Save" tab is selected and the codec list is still empty.
         If GroupBoxAvi.Visible And TabControl.SelectedTab.Text = "Video Save" Then
@@ -225,50 +225,50 @@ Partial Public Class frmCamForm
             End If
         End If
         If RadioButtonAVI.Checked Then
-            lp.svfiletype = "AVI"
+            videosavetemp.svfiletype = "AVI"
             ' ToLower is applied before Replace, so the whole name comes back in lower case and
             ' every match is replaced. For example, "Cam1.WMV" becomes "cam1.avi".
             If TextBoxVideoFilename.Text.ToLower.IndexOf(".wmv") > -1 Then TextBoxVideoFilename.Text = TextBoxVideoFilename.Text.ToLower.Replace(".wmv", ".avi")
         Else
-            lp.svfiletype = "WMV"
+            videosavetemp.svfiletype = "WMV"
             If TextBoxVideoFilename.Text.ToLower.IndexOf(".avi") > -1 Then TextBoxVideoFilename.Text = TextBoxVideoFilename.Text.ToLower.Replace(".avi", ".wmv")
         End If
         ' Until initdone is set, the file type is not stored, but the file name box above may
         ' already have been rewritten.
         If Not initdone Then Exit Sub
-        fvcx(CamIndex).videosave_property = lp
+        fvcx(CamIndex).videosave_property = videosavetemp
 
 
     End Sub
 
     Private Sub CheckBoxCaptureAudio_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxCaptureAudio.CheckedChanged
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svrecordaudio = CheckBoxCaptureAudio.Checked
-        fvcx(CamIndex).videosave_property = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svrecordaudio = CheckBoxCaptureAudio.Checked
+        fvcx(CamIndex).videosave_property = videosavetemp
     End Sub
 
     Private Sub ComboBoxAudioCodec_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBoxAudioCodec.SelectedIndexChanged
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svaudiocodec = ComboBoxAudioCodec.SelectedItem
-        fvcx(CamIndex).videosave = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svaudiocodec = ComboBoxAudioCodec.SelectedItem
+        fvcx(CamIndex).videosave = videosavetemp
         fvcx(CamIndex).vcx.AudioCodecIndex = ComboBoxAudioCodec.SelectedIndex
 
     End Sub
 
     Private Sub ComboBoxVideoCodec_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBoxVideoCodec.SelectedIndexChanged
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svvideocodec = ComboBoxVideoCodec.SelectedItem
-        fvcx(CamIndex).videosave = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svvideocodec = ComboBoxVideoCodec.SelectedItem
+        fvcx(CamIndex).videosave = videosavetemp
         fvcx(CamIndex).vcx.VideoCodecIndex = ComboBoxVideoCodec.SelectedIndex
     End Sub
 
 
     Private Sub LabelQualityValue_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles LabelQualityValue.Validated
 
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svcodecquality = myCint(LabelQualityValue.Text, 40)
-        fvcx(CamIndex).videosave = lp
-        fvcx(CamIndex).vcx.VideoCodecQuality = lp.svcodecquality
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svcodecquality = myCint(LabelQualityValue.Text, 40)
+        fvcx(CamIndex).videosave = videosavetemp
+        fvcx(CamIndex).vcx.VideoCodecQuality = videosavetemp.svcodecquality
 
     End Sub
 
@@ -292,26 +292,26 @@ Partial Public Class frmCamForm
     Private Sub ButtonRecording_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonRecording.Click
         If Not initdone Then Exit Sub
         Me.Cursor = Cursors.WaitCursor
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        If lp.active Then
-            lp.active = False
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        If videosavetemp.active Then
+            videosavetemp.active = False
         Else
             ' The overwrite prompt appears only for a fixed file name that already exists. Cancel
-            ' leaves lp.active False, so recording does not start.
-            If Not lp.svfilenametimebased And System.IO.File.Exists(TextBoxVideoSaveDir.Text & "\" & TextBoxVideoFilename.Text) Then
+            ' leaves videosavetemp.active False, so recording does not start.
+            If Not videosavetemp.svfilenametimebased And System.IO.File.Exists(TextBoxVideoSaveDir.Text & "\" & TextBoxVideoFilename.Text) Then
                 If MsgBox("Do you want to overwrite " & TextBoxVideoFilename.Text & "?", MsgBoxStyle.OkCancel Or MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.Question, "Video Save") = MsgBoxResult.Ok Then
-                    lp.active = True
+                    videosavetemp.active = True
                 End If
             Else
-                lp.active = True
+                videosavetemp.active = True
             End If
         End If
-        fvcx(CamIndex).videosave_property = lp
+        fvcx(CamIndex).videosave_property = videosavetemp
 
         ' The value is read back after writing, so the button shows svactive as the property now
         ' reports it, not just the state that was requested.
-        lp = fvcx(CamIndex).videosave_property
-        SetRecordingButton(lp.svactive)
+        videosavetemp = fvcx(CamIndex).videosave_property
+        SetRecordingButton(videosavetemp.svactive)
         Me.Cursor = Cursors.Default
 
     End Sub
@@ -322,18 +322,18 @@ Partial Public Class frmCamForm
         If Not initdone Then Exit Sub
         ' An empty box keeps the stored motion trigger.
         If TextBoxVideoSaveMotionTrigger.Text = "" Then Exit Sub
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svmotiontrigger = myCint(TextBoxVideoSaveMotionTrigger.Text, 50)
-        fvcx(CamIndex).videosave_property = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svmotiontrigger = myCint(TextBoxVideoSaveMotionTrigger.Text, 50)
+        fvcx(CamIndex).videosave_property = videosavetemp
     End Sub
     Private Sub CheckBoxVideoSaveAutoTrigger_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxVideoSaveAutoTrigger.CheckedChanged
         ' The enabled state is set before the initdone check, so it matches the checkbox already
         ' at load.
         TextBoxVideoSaveMotionTrigger.Enabled = Not CheckBoxVideoSaveAutoTrigger.Checked
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
-        lp.svautotrigger = CheckBoxVideoSaveAutoTrigger.Checked
-        fvcx(CamIndex).videosave_property = lp
+        Dim videosavetemp As VideoCaptureForm.videosavestruc = fvcx(CamIndex).videosave_property
+        videosavetemp.svautotrigger = CheckBoxVideoSaveAutoTrigger.Checked
+        fvcx(CamIndex).videosave_property = videosavetemp
     End Sub
 #End Region
 
@@ -342,21 +342,21 @@ Partial Public Class frmCamForm
 
     Private Sub TextBoxLocalSaveReplay_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxLocalSaveReplay.Validated
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motionreplaycount = myCint(TextBoxLocalSaveReplay.Text, 50)
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motionreplaycount = myCint(TextBoxLocalSaveReplay.Text, defaultmotionreplay)
+        fvcx(CamIndex).localsave_property = localsavetemp
         fvcx(CamIndex).settingschanged = True
     End Sub
 
     Private Sub TextBoxLocalSaveInterval_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxLocalSaveInterval.Validated
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.saveinterval = myCint(TextBoxLocalSaveInterval.Text, 60)
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.saveinterval = myCint(TextBoxLocalSaveInterval.Text, 60)
+        fvcx(CamIndex).localsave_property = localsavetemp
         fvcx(CamIndex).settingschanged = True
     End Sub
     Private Sub ButtonSaveDir_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSaveDir.Click
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
         Dim foldername As String
         foldername = GetPath()
 
@@ -364,8 +364,8 @@ Partial Public Class frmCamForm
         ' and the settings are still marked as changed.
         If foldername > "" Then TextBoxLocalSaveDir.Text = foldername
         fvcx(CamIndex).settingschanged = True
-        lp.LocalSaveDir = TextBoxLocalSaveDir.Text
-        fvcx(CamIndex).localsave_property = lp
+        localsavetemp.LocalSaveDir = TextBoxLocalSaveDir.Text
+        fvcx(CamIndex).localsave_property = localsavetemp
 
     End Sub
     Private Sub CheckBoxLocalSave_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSave.CheckedChanged
@@ -376,21 +376,21 @@ Partial Public Class frmCamForm
             CheckBoxLocalSave.BackColor = Color.LightYellow
         End If
         If Not initdone Then Exit Sub
-        If Not StateFlagAp Then
-            StateFlagAp = True
+        If Not localsavebusy Then
+            localsavebusy = True
 
-            ' Unchecking here raises CheckedChanged again. StateFlagAp makes that nested run do
+            ' Unchecking here raises CheckedChanged again. localsavebusy makes that nested run do
             ' nothing, and this run then stores False.
             If CheckBoxLocalSave.Checked Then
                 If Not checkLocalSaveFilename() Then
                     CheckBoxLocalSave.Checked = False
                 End If
             End If
-            Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-            lp.active = CheckBoxLocalSave.Checked
+            Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+            localsavetemp.active = CheckBoxLocalSave.Checked
 
-            fvcx(CamIndex).localsave_property = lp
-            StateFlagAp = False
+            fvcx(CamIndex).localsave_property = localsavetemp
+            localsavebusy = False
         End If
     End Sub
     ''' <summary>
@@ -408,28 +408,28 @@ Partial Public Class frmCamForm
     ' control.validating seem to loose focus when repainting due to a new alertmessage
     Private Sub LocalSaveReplayFrameRate_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles LocalSaveReplayFramerate.Validated
         ' As a Static, this flag keeps its value between calls and guards only this handler.
-        Static StateFlagAq As Boolean = False
-        If Not StateFlagAq Then
-            StateFlagAq = True
+        Static replayratebusy As Boolean = False
+        If Not replayratebusy Then
+            replayratebusy = True
             ' The settings are marked as changed even when the frame rate is rejected.
             fvcx(CamIndex).settingschanged = True
-            Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-            If Framerate_Validating(sender, "Replay Frame Rate") Then
-                lp.motion.motionreplayframerate = myCint(LocalSaveReplayFramerate.Text, 3)
-                fvcx(CamIndex).localsave_property = lp
+            Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+            If FramerateIsValid(sender, "Replay Frame Rate") Then
+                localsavetemp.motion.motionreplayframerate = myCint(LocalSaveReplayFramerate.Text, 3)
+                fvcx(CamIndex).localsave_property = localsavetemp
             Else
                 ' A rejected frame rate is replaced by the stored value, so the box and the
                 ' settings stay in step.
                 LocalSaveReplayFramerate.Text = fvcx(CamIndex).localsave_property.motion.motionreplayframerate
             End If
-            StateFlagAq = False
+            replayratebusy = False
         End If
     End Sub
 
-    Private Sub LocalSaveCheckBoxSaveOnWeb_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveSaveOnWeb.CheckedChanged
+    Private Sub CheckBoxLocalSaveSaveOnWeb_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveSaveOnWeb.CheckedChanged
         If Not initdone Then Exit Sub
-        If Not StateFlagAt Then
-            StateFlagAt = True
+        If Not saveonwebbusy Then
+            saveonwebbusy = True
             ' The file name is checked whether the box is being checked or unchecked, so the
             ' message can also appear on unchecking. Only a checked box is then cleared.
             If Not checkLocalSaveFilename() Then
@@ -437,18 +437,18 @@ Partial Public Class frmCamForm
                     CheckBoxLocalSaveSaveOnWeb.Checked = False
                 End If
             End If
-            Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-            lp.saveonwebaccess = CheckBoxLocalSaveSaveOnWeb.Checked
-            fvcx(CamIndex).localsave_property = lp
-            StateFlagAt = False
+            Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+            localsavetemp.saveonwebaccess = CheckBoxLocalSaveSaveOnWeb.Checked
+            fvcx(CamIndex).localsave_property = localsavetemp
+            saveonwebbusy = False
         End If
     End Sub
 
     Private Sub CheckBoxLocalSaveCaption_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveCaption.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.SaveCaption = CheckBoxLocalSaveCaption.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.SaveCaption = CheckBoxLocalSaveCaption.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
     ''' <summary>
@@ -471,18 +471,18 @@ Partial Public Class frmCamForm
         End If
     End Sub
     Private Sub CheckBoxLocalSaveTimeFile_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveTimeFile.CheckedChanged
-        If Not StateFlagAu Then
-            StateFlagAu = True
+        If Not localsavetimefilebusy Then
+            localsavetimefilebusy = True
             ' An invalid file name moves the focus to the name box, but the time-based setting is
             ' still stored.
             If Not checkLocalSaveFilename() Then
                 TextBoxLocalSaveFile.Focus()
             End If
-            Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-            lp.LocalSaveTimeFile = CheckBoxLocalSaveTimeFile.Checked
-            fvcx(CamIndex).localsave_property = lp
+            Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+            localsavetemp.LocalSaveTimeFile = CheckBoxLocalSaveTimeFile.Checked
+            fvcx(CamIndex).localsave_property = localsavetemp
             TextBoxLocalSaveFile.Enabled = Not CheckBoxLocalSaveTimeFile.Checked
-            StateFlagAu = False
+            localsavetimefilebusy = False
         End If
     End Sub
 
@@ -495,26 +495,26 @@ Partial Public Class frmCamForm
             MsgBox("Directory " & TextBoxLocalSaveDir.Text & " not found, please correct", vbCritical, "Local Save Directory")
             e.Cancel = True
         Else
-            Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-            lp.LocalSaveDir = TextBoxLocalSaveDir.Text
-            fvcx(CamIndex).localsave_property = lp
+            Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+            localsavetemp.LocalSaveDir = TextBoxLocalSaveDir.Text
+            fvcx(CamIndex).localsave_property = localsavetemp
         End If
     End Sub
 
     Private Sub TextBoxLocalSaveFile_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxLocalSaveFile.TextChanged
         If Not initdone Then Exit Sub
 
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.localsavefile = TextBoxLocalSaveFile.Text
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.localsavefile = TextBoxLocalSaveFile.Text
+        fvcx(CamIndex).localsave_property = localsavetemp
 
     End Sub
 
     Private Sub CheckBoxLocalSaveMotionDetection_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveMotionDetection.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motioncheck = CheckBoxLocalSaveMotionDetection.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motioncheck = CheckBoxLocalSaveMotionDetection.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
 #Region "local save trigger, replay and startmotion detection"
@@ -523,9 +523,9 @@ Partial Public Class frmCamForm
         If Not initdone Then Exit Sub
         ' An empty box keeps the stored motion trigger.
         If TextBoxLocalSaveMotionTrigger.Text = "" Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.MotionTrigger = myCint(TextBoxLocalSaveMotionTrigger.Text, 20)
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.MotionTrigger = myCint(TextBoxLocalSaveMotionTrigger.Text, 20)
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
     Private Sub CheckBoxLocalSaveAutoTrigger_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveAutoTrigger.CheckedChanged
@@ -533,9 +533,9 @@ Partial Public Class frmCamForm
         ' too.
         TextBoxLocalSaveMotionTrigger.Enabled = Not CheckBoxLocalSaveAutoTrigger.Checked
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.AutoTrigger = CheckBoxLocalSaveAutoTrigger.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.AutoTrigger = CheckBoxLocalSaveAutoTrigger.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
 #End Region
@@ -546,17 +546,17 @@ Partial Public Class frmCamForm
         If Not initdone Then Exit Sub
         ' An empty box keeps the stored ignore-first count.
         If TextBoxLocalSaveMotionIgnoreFirst.Text = "" Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.MotionIgnoreFirst = myCint(TextBoxLocalSaveMotionIgnoreFirst.Text, 0)
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.MotionIgnoreFirst = myCint(TextBoxLocalSaveMotionIgnoreFirst.Text, 0)
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 #End Region
 #Region "No move"
     Private Sub CheckBoxLocalSaveSupressMotionDetection_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveSupressMotionDetection.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motionnomove = CheckBoxLocalSaveSupressMotionDetection.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motionnomove = CheckBoxLocalSaveSupressMotionDetection.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 #End Region
 
@@ -564,45 +564,45 @@ Partial Public Class frmCamForm
 
     Private Sub CheckBoxLocalSaveUserIdle_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveUserIdle.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motiondetectidleuser = CheckBoxLocalSaveUserIdle.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motiondetectidleuser = CheckBoxLocalSaveUserIdle.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
 
     Private Sub TextBoxLocalSaveUserIdleTime_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextBoxLocalSaveUserIdleTime.Validated
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motionidleuserminutes = myCint(TextBoxLocalSaveUserIdleTime.Text, 5)
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motionidleuserminutes = myCint(TextBoxLocalSaveUserIdleTime.Text, 5)
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
 #End Region
 #Region "sound settings"
     Private Sub CheckBoxLocalSavemotionbeep_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxLocalSaveMotionBeep.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.motionbeep = CheckBoxLocalSaveMotionBeep.Checked
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.motionbeep = CheckBoxLocalSaveMotionBeep.Checked
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
     Private Sub LocalSavemusicfile_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles LocalSavemusicfile.TextChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
-        lp.motion.musicfile = LocalSavemusicfile.Text
-        fvcx(CamIndex).localsave_property = lp
+        Dim localsavetemp As VideoCaptureForm.localsavestruc = fvcx(CamIndex).localsave_property
+        localsavetemp.motion.musicfile = LocalSavemusicfile.Text
+        fvcx(CamIndex).localsave_property = localsavetemp
     End Sub
 
     Private Sub ButtonLocalSaveBrowseMusic_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonLocalSaveBrowseMusic.Click
-        Dim useravi As New System.Windows.Forms.OpenFileDialog
-        useravi.Filter = "Wave files|*.wav"
-        useravi.Title = "Select Wave File"
+        Dim wavedialog As New System.Windows.Forms.OpenFileDialog
+        wavedialog.Filter = "Wave files|*.wav"
+        wavedialog.Title = "Select Wave File"
         ' The dialog result is not checked. On Cancel, FileName stays empty and the test below
         ' leaves the music file unchanged.
-        useravi.ShowDialog()
-        If debugactive Then logger.write("chose LocalSave audio: " & useravi.ToString)
-        If useravi.FileName > "" Then
-            LocalSavemusicfile.Text = useravi.FileName
+        wavedialog.ShowDialog()
+        If debugactive Then logger.write("chose LocalSave audio: " & wavedialog.ToString)
+        If wavedialog.FileName > "" Then
+            LocalSavemusicfile.Text = wavedialog.FileName
         End If
     End Sub
 
@@ -616,11 +616,11 @@ Partial Public Class frmCamForm
 #End Region
     Private Sub CheckBoxFTP_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxFTP.CheckedChanged
         If Not initdone Then Exit Sub
-        Dim lp As VideoCaptureForm.ftpstruc = fvcx(CamIndex).ftp_property
-        ' StateFlagAv stops the nested CheckedChanged raised by the Checked = False lines below,
-        ' so only this outer run writes lp.
-        If Not StateFlagAv Then
-            StateFlagAv = True
+        Dim ftptemp As VideoCaptureForm.ftpstruc = fvcx(CamIndex).ftp_property
+        ' ftpbusy stops the nested CheckedChanged raised by the Checked = False lines below,
+        ' so only this outer run writes ftptemp.
+        If Not ftpbusy Then
+            ftpbusy = True
             If CheckBoxFTP.Checked = True Then
                 ' The same 5-character minimum as for local save applies, unless the time-based
                 ' file name is on.
@@ -658,14 +658,14 @@ Partial Public Class frmCamForm
             ' failed login or an exception.
             If CheckBoxFTP.Checked = True Then
                 CheckBoxFTP.BackColor = Color.LightGreen
-                lp.active = True
+                ftptemp.active = True
             Else
                 CheckBoxFTP.BackColor = Color.LightYellow
-                lp.active = False
+                ftptemp.active = False
             End If
-            fvcx(CamIndex).ftp_property = lp
+            fvcx(CamIndex).ftp_property = ftptemp
             fvcx(CamIndex).settingschanged = True
-            StateFlagAv = False
+            ftpbusy = False
         End If
 
     End Sub

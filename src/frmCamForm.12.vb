@@ -26,43 +26,43 @@ Partial Public Class frmCamForm
     ''' closes it, and starts a real test upload only if neither step failed.
     ''' </summary>
     Private Sub ButtonFTPTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonFTPTest.Click
-        Dim all_ok As String
+        Dim missingfields As String
         Dim ErrorFound As Boolean
-        Dim test1 As String
-        all_ok = ""
+        Dim testfile As String
+        missingfields = ""
         ErrorFound = False
         ' The test upload uses the typed file name. When the name is empty but time-based naming
         ' is on, "test.jpg" is used instead, so the upload still has a target.
-        test1 = TextBoxFTPfile.Text
+        testfile = TextBoxFTPfile.Text
 
         If ftphost.Text = "" Then
-            all_ok = "FTP Host must be a valid ftp server..." & vbCrLf
+            missingfields = "FTP Host must be a valid ftp server..." & vbCrLf
         End If
         If ftpport.Text = "" Then
-            all_ok = all_ok & "FTP Port must be a numeric, default is 21" & vbCrLf
+            missingfields = missingfields & "FTP Port must be a numeric, default is 21" & vbCrLf
         End If
         If ftpuser.Text = "" Then
-            all_ok = all_ok & "FTP User required" & vbCrLf
+            missingfields = missingfields & "FTP User required" & vbCrLf
         End If
         If ftppassword.Text = "" Then
-            all_ok = all_ok & "FTP password required" & vbCrLf
+            missingfields = missingfields & "FTP password required" & vbCrLf
         End If
 
         If TextBoxFTPfile.Text = "" Then
             If CheckBoxFTPTimeFile.Checked = False Then
-                all_ok = all_ok & "FTP filename required" & vbCrLf
+                missingfields = missingfields & "FTP filename required" & vbCrLf
             Else
-                test1 = "test.jpg"
+                testfile = "test.jpg"
             End If
         End If
         If TextBoxFTPSaveInterval.Text = "" Then
-            all_ok = all_ok & "FTP Upload interval required" & vbCrLf
+            missingfields = missingfields & "FTP Upload interval required" & vbCrLf
         End If
 
-        ' all_ok gains one line per failed check, so any non-empty text means at least one field
+        ' missingfields gains one line per failed check, so any non-empty text means at least one field
         ' is missing.
-        If all_ok > "" Then
-            MsgBox(all_ok, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, GroupBoxFTP.Text & "FTP Test failed")
+        If missingfields > "" Then
+            MsgBox(missingfields, MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, GroupBoxFTP.Text & "FTP Test failed")
             Return
         End If
 
@@ -95,11 +95,11 @@ Partial Public Class frmCamForm
             ' The upload runs on its own below-normal thread so the settings form stays responsive
             ' during a slow transfer. The time of day in the thread name tells repeated test
             ' threads apart.
-            Dim testftp As ftpworker = New ftpworker(ftphost.Text, ftpuser.Text, ftppassword.Text, TextBoxFtpdir.Text, test1, CInt(ftpport.Text), CInt(picturequality.Text), CamIndex, True)
-            Dim ftp As System.Threading.Thread = New System.Threading.Thread(AddressOf testftp.upload)
-            ftp.Priority = ThreadPriority.BelowNormal
-            ftp.Name = "ftpworker " & TimeString
-            ftp.Start()
+            Dim testftp As ftpworker = New ftpworker(ftphost.Text, ftpuser.Text, ftppassword.Text, TextBoxFtpdir.Text, testfile, CInt(ftpport.Text), CInt(picturequality.Text), CamIndex, True)
+            Dim uploadthread As System.Threading.Thread = New System.Threading.Thread(AddressOf testftp.upload)
+            uploadthread.Priority = ThreadPriority.BelowNormal
+            uploadthread.Name = "ftpworker " & TimeString
+            uploadthread.Start()
         End If
     End Sub
 
@@ -110,28 +110,28 @@ Partial Public Class frmCamForm
     Private Sub ftphost_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ftphost.TextChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftphost = ftphost.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftphost = ftphost.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub ftpuser_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ftpuser.TextChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftpuser = ftpuser.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftpuser = ftpuser.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub ftppassword_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ftppassword.TextChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftppassword = ftppassword.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftppassword = ftppassword.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     ''' <summary>
@@ -141,28 +141,28 @@ Partial Public Class frmCamForm
     Private Sub ftpport_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ftpport.Validated
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftpport = myCint(ftpport.Text, 21)
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftpport = myCint(ftpport.Text, 21)
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFtpdir_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFtpdir.TextChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftpdir = TextBoxFtpdir.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftpdir = TextBoxFtpdir.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFTPfile_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFTPfile.TextChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.ftpfile = TextBoxFTPfile.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.ftpfile = TextBoxFTPfile.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     ''' <summary>
@@ -209,46 +209,46 @@ Partial Public Class frmCamForm
         ' values are being loaded.
         TextBoxFTPfile.Enabled = Not CheckBoxFTPTimeFile.Checked
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.FTPTimeFile = CheckBoxFTPTimeFile.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.FTPTimeFile = CheckBoxFTPTimeFile.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFTPSaveInterval_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFTPSaveInterval.Validated
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.saveinterval = myCint(TextBoxFTPSaveInterval.Text, 60)
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.saveinterval = myCint(TextBoxFTPSaveInterval.Text, 60)
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPSaveCaption_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPSaveCaption.CheckedChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.SaveCaption = CheckBoxFTPSaveCaption.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.SaveCaption = CheckBoxFTPSaveCaption.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPMotionDetection_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPMotionDetection.CheckedChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.motioncheck = CheckBoxFTPMotionDetection.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.motioncheck = CheckBoxFTPMotionDetection.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFTPMOtionTrigger_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFTPMOtionTrigger.Validated
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.MotionTrigger = myCint(TextBoxFTPMOtionTrigger.Text, 20)
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.MotionTrigger = myCint(TextBoxFTPMOtionTrigger.Text, 20)
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPAutoTrigger_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPAutoTrigger.CheckedChanged
@@ -257,66 +257,66 @@ Partial Public Class frmCamForm
         ' initdone check for the same reason as the time-file box.
         TextBoxFTPMOtionTrigger.Enabled = Not CheckBoxFTPAutoTrigger.Checked
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.AutoTrigger = CheckBoxFTPAutoTrigger.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.AutoTrigger = CheckBoxFTPAutoTrigger.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFTPMotionIgnoreFirst_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFTPMotionIgnoreFirst.Validated
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.MotionIgnoreFirst = myCint(TextBoxFTPMotionIgnoreFirst.Text, 0)
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.MotionIgnoreFirst = myCint(TextBoxFTPMotionIgnoreFirst.Text, 0)
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPSupressMotionDetection_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPSupressMotionDetection.CheckedChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.motionnomove = CheckBoxFTPSupressMotionDetection.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.motionnomove = CheckBoxFTPSupressMotionDetection.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPUserIdle_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPUserIdle.CheckedChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.motiondetectidleuser = CheckBoxFTPUserIdle.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.motiondetectidleuser = CheckBoxFTPUserIdle.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub TextBoxFTPUserIdleTime_validated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBoxFTPUserIdleTime.Validated
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
         ' The idle time is read as minutes, and myCint is given 5.
-        x.motion.motionidleuserminutes = myCint(TextBoxFTPUserIdleTime.Text, 5)
-        fvcx(CamIndex).ftp_property = x
+        ftptemp.motion.motionidleuserminutes = myCint(TextBoxFTPUserIdleTime.Text, 5)
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub CheckBoxFTPmotionSound_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBoxFTPmotionSound.CheckedChanged
 
         If Not initdone Then Return
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.motionbeep = CheckBoxFTPmotionSound.Checked
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.motionbeep = CheckBoxFTPmotionSound.Checked
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub FTPmusicfile_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FTPmusicfile.TextChanged
 
         If Not initdone Then Return
 
-        Dim x As VideoCaptureForm.ftpstruc
-        x = fvcx(CamIndex).ftp_property
-        x.motion.musicfile = FTPmusicfile.Text
-        fvcx(CamIndex).ftp_property = x
+        Dim ftptemp As VideoCaptureForm.ftpstruc
+        ftptemp = fvcx(CamIndex).ftp_property
+        ftptemp.motion.musicfile = FTPmusicfile.Text
+        fvcx(CamIndex).ftp_property = ftptemp
     End Sub
 
     Private Sub ButtonFTPBrowseMusic_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonFTPBrowseMusic.Click
@@ -368,17 +368,17 @@ Partial Public Class frmCamForm
     ''' in the offending box. Text myCint cannot read is given 20.
     ''' </summary>
     Public Sub MotionTrigger_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles TextBoxFTPMOtionTrigger.Validating, TextBoxLocalSaveMotionTrigger.Validating, TextBoxVideoSaveMotionTrigger.Validating
-        Dim x As Integer
+        Dim trigger As Integer
         If sender Is TextBoxFTPMOtionTrigger Then
-            x = myCint(TextBoxFTPMOtionTrigger.Text, 20)
+            trigger = myCint(TextBoxFTPMOtionTrigger.Text, 20)
         ElseIf sender Is TextBoxLocalSaveMotionTrigger Then
-            x = myCint(TextBoxLocalSaveMotionTrigger.Text, 20)
+            trigger = myCint(TextBoxLocalSaveMotionTrigger.Text, 20)
         ElseIf sender Is TextBoxVideoSaveMotionTrigger Then
-            x = myCint(TextBoxVideoSaveMotionTrigger.Text, 20)
+            trigger = myCint(TextBoxVideoSaveMotionTrigger.Text, 20)
         End If
 
-        If x < 1 Or x > 100 Then
-            MsgBox("Motion Trigger has to be between 1 and 100", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "Illegal value " & x.ToString)
+        If trigger < 1 Or trigger > 100 Then
+            MsgBox("Motion Trigger has to be between 1 and 100", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical, "Illegal value " & trigger.ToString)
             e.Cancel = True
         End If
     End Sub
@@ -403,25 +403,25 @@ Partial Public Class frmCamForm
     ''' calls return at once, for example one raised when CheckBoxCam.Checked is set at the end.
     ''' </summary>
     Public Sub OnCamOnOff()
-        Static StateFlagAw As Boolean
-        If StateFlagAw Then Return
-        StateFlagAw = True
-        Dim x2 As VideoCaptureForm.vserverstruc
-        x2 = fvcx(CamIndex).vserver_property
+        Static camonoffbusy As Boolean
+        If camonoffbusy Then Return
+        camonoffbusy = True
+        Dim vservertemp As VideoCaptureForm.vserverstruc
+        vservertemp = fvcx(CamIndex).vserver_property
 
         If debugactive Then logger.write("checkboxcam changed " & CheckBoxCam.Checked.ToString)
 
         ' A failure reading or writing cam_property is swallowed, and the steps below still run on
         ' whatever state is stored.
         Try
-            Dim x As VideoCaptureForm.camstruc = fvcx(CamIndex).cam_property
-            x.active = CheckBoxCam.Checked
-            If x.active Then
+            Dim camtemp As VideoCaptureForm.camstruc = fvcx(CamIndex).cam_property
+            camtemp.active = CheckBoxCam.Checked
+            If camtemp.active Then
                 UpdateServerLog = fvcx(CamIndex).camName & " Start"
             Else
                 UpdateServerLog = fvcx(CamIndex).camName & " Stop"
             End If
-            fvcx(CamIndex).cam_property = x
+            fvcx(CamIndex).cam_property = camtemp
         Catch ex As Exception
 
         End Try
@@ -438,23 +438,23 @@ Partial Public Class frmCamForm
             fvcx(CamIndex).vcx.SendToBack()
         End If
 
-        ' x2 was copied at the start and is written back only here. Setting videocheckconditions
+        ' vservertemp was copied at the start and is written back only here. Setting videocheckconditions
         ' together with settingschanged marks the camera's conditions for another check.
         fvcx(CamIndex).settingschanged = True
-        x2.videocheckconditions = True
-        fvcx(CamIndex).vserver_property = x2
+        vservertemp.videocheckconditions = True
+        fvcx(CamIndex).vserver_property = vservertemp
         ' The checkbox is resynced to the stored state, which differs from the click if the write
         ' above failed.
         CheckBoxCam.Checked = fvcx(CamIndex).cam_property.active
         CheckBoxCam.Enabled = True
-        StateFlagAw = False
+        camonoffbusy = False
     End Sub
 
 #End Region
 
 
 #Region "Vserver options"
-    Dim VideoSourceOptionsForm As frmVSOptions
+    Dim VserverOptionsForm As frmVSOptions
 
     ''' <summary>
     ''' Opens the video server options non-modally and waits, pumping messages every 50 ms, until
@@ -465,22 +465,22 @@ Partial Public Class frmCamForm
     Private Sub ButtonConfigureVServer_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonConfigureVServer.Click
         Me.Cursor = Cursors.WaitCursor
         If debugactive Then logger.write("opening Video Server Options")
-        If VideoSourceOptionsForm Is Nothing Then
-            VideoSourceOptionsForm = New frmVSOptions(CamIndex)
-            VideoSourceOptionsForm.Show()
+        If VserverOptionsForm Is Nothing Then
+            VserverOptionsForm = New frmVSOptions(CamIndex)
+            VserverOptionsForm.Show()
         End If
         Me.Cursor = Cursors.Default
-        VideoSourceOptionsForm.Activate()
+        VserverOptionsForm.Activate()
         Try
-            While VideoSourceOptionsForm.isClosed = False
+            While VserverOptionsForm.isClosed = False
                 Application.DoEvents()
                 System.Threading.Thread.Sleep(50)
             End While
-            VideoSourceOptionsForm.Close()
+            VserverOptionsForm.Close()
         Catch ex As Exception
             If debugactive Then logger.write("Video Server Options closed")
         End Try
-        VideoSourceOptionsForm = Nothing
+        VserverOptionsForm = Nothing
     End Sub
 
 #End Region
@@ -504,8 +504,8 @@ Partial Public Class frmCamForm
     End Structure
 
     Public Delegate Sub GetTabControlSelectedTabTextCallback()
-    Public Delegate Sub GroupBoxLiveControlsAddCallback(ByVal Contro As System.Windows.Forms.Control)
-    Public Delegate Sub GroupBoxLivePTZControlsAddCallback(ByVal Contro As System.Windows.Forms.Control)
+    Public Delegate Sub GroupBoxLiveControlsAddCallback(ByVal control As System.Windows.Forms.Control)
+    Public Delegate Sub GroupBoxLivePTZControlsAddCallback(ByVal control As System.Windows.Forms.Control)
     Public Delegate Sub GroupBoxVideoSetEnabledCallback(ByVal enabled As Boolean)
     Public Delegate Sub GroupBoxVserverSetEnabledCallback(ByVal enabled As Boolean)
     Public Delegate Sub HScrollBarZoomSetValueCallback(ByVal Value As Integer)

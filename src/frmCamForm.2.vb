@@ -75,14 +75,14 @@ Partial Public Class frmCamForm
         TimerCamFormFrame = New System.Timers.Timer()
         TimerManage = New System.Timers.Timer()
         CamIndex = fvcxnrin
-        If devicestring.IndexOf("Web Video") > -1 Then
+        If devicestring.IndexOf(WebVideoDeviceName) > -1 Then
             GroupBoxDriverOptions.Visible = False
             GroupBoxVserver.Visible = False
             VideoSave.Visible = False
             ButtonURL.Visible = True
             CheckBoxPreviewAudio.Visible = False
             CheckBoxEnableHighres.Visible = False
-        ElseIf devicestring.IndexOf("TPZOnly") > -1 Then
+        ElseIf devicestring.IndexOf(PTZOnlyDeviceName) > -1 Then
             GroupBoxLivePTZ.Visible = False
             ' Removes the last three tab pages and then the first. Count is read again on each
             ' call, and removing from the end first keeps index 0 on the same page. This needs at
@@ -109,7 +109,7 @@ Partial Public Class frmCamForm
         ' none of Creative, Logitech or TPZOnly, has no "Orbit", and no TrackerPod is present.
         If Not globals.fvcx(CamIndex).cam_property.camdevice.StartsWith("Creative") Then
             If Not globals.fvcx(CamIndex).cam_property.camdevice.StartsWith("Logitech") Then
-                If Not globals.fvcx(CamIndex).cam_property.camdevice.StartsWith("TPZOnly") Then
+                If Not globals.fvcx(CamIndex).cam_property.camdevice.StartsWith(PTZOnlyDeviceName) Then
                     If globals.fvcx(CamIndex).cam_property.camdevice.IndexOf("Orbit") <= -1 AndAlso Not haveTrackerPod Then
                         CheckBoxSphere.Visible = False
                         ComboBoxSphere.Visible = False
@@ -139,7 +139,7 @@ Partial Public Class frmCamForm
             ProgressBarZoom.Step = 1
         End If
         arrangeOptionButtons()
-        ComboBoxVoutputsize.Items.Add("320x240")
+        ComboBoxVoutputsize.Items.Add(defaultoutputsize)
         ToolTip1.SetToolTip(ComboBoxSphere, "available devices - select the correct one ;-)")
         GroupBoxDelivered.Controls.Add(PictureBoxDeliver)
         GroupBoxLivePTZ.Controls.Add(PictureBoxDeliverPTZ)
@@ -173,7 +173,7 @@ Partial Public Class frmCamForm
                     ' the scan goes on.
                     If globals.TPdevicesnames(i) Is Nothing Then
                         i = globals.TPdeviceslist.GetUpperBound(0)
-                    ElseIf globals.TPdevicesnames(i).IndexOf(prefix) = 0 Or globals.fvcx(CamIndex).cam_property.camdevice.StartsWith("TPZOnly") Or globals.TPdevicesnames(i).StartsWith("TrackerP") Then
+                    ElseIf globals.TPdevicesnames(i).IndexOf(prefix) = 0 Or globals.fvcx(CamIndex).cam_property.camdevice.StartsWith(PTZOnlyDeviceName) Or globals.TPdevicesnames(i).StartsWith("TrackerP") Then
                         count = count + 1
                         deviceName = globals.TPdevicesnames(i)
                         If debugactive Then logger.write("tp device #" & Trim(Str(count)) & " " & globals.TPdeviceslist(i))
@@ -210,54 +210,54 @@ Partial Public Class frmCamForm
     End Sub
 
     Public Sub OptionsVideoSave()
-        Dim VideoSave As VideoCaptureForm.videosavestruc
+        Dim videosavetemp As VideoCaptureForm.videosavestruc
         Try
-            VideoSave = globals.fvcx(CamIndex).videosave_property
-            TextBoxVideoSaveDir.Text = VideoSave.svdirectory
-            TextBoxVideoFilename.Text = VideoSave.svfilename
-            CheckBoxTimeLimit.Checked = VideoSave.svtimelimitactive
-            CheckBoxSizeLimit.Checked = VideoSave.svsizelimitactive
+            videosavetemp = globals.fvcx(CamIndex).videosave_property
+            TextBoxVideoSaveDir.Text = videosavetemp.svdirectory
+            TextBoxVideoFilename.Text = videosavetemp.svfilename
+            CheckBoxTimeLimit.Checked = videosavetemp.svtimelimitactive
+            CheckBoxSizeLimit.Checked = videosavetemp.svsizelimitactive
             ' Str puts a leading space before non-negative numbers, e.g. Str(30) gives " 30".
             ' Later fields trim it.
-            TextBoxVideoSeconds.Text = Str(VideoSave.svtimelimit)
-            TextBoxVideoSizeLimit.Text = Str(VideoSave.svsizelimit)
-            If VideoSave.svfiletype = "AVI" Then
+            TextBoxVideoSeconds.Text = Str(videosavetemp.svtimelimit)
+            TextBoxVideoSizeLimit.Text = Str(videosavetemp.svsizelimit)
+            If videosavetemp.svfiletype = "AVI" Then
                 RadioButtonAVI.Checked = True
                 ' The codec list is filled only once, and only when AVI is loaded.
                 If ComboBoxVideoCodec.Items.Count < 1 Then
                     Call InitCodecs(CamIndex)
                 End If
-            ElseIf VideoSave.svfiletype = "WMV" Then
+            ElseIf videosavetemp.svfiletype = "WMV" Then
                 RadioButtonWMV.Checked = True
             End If
-            TextBoxVideoCaptureRate.Text = Str(VideoSave.svframerate)
-            If VideoSave.svrecordtype = "RealTime" Then
+            TextBoxVideoCaptureRate.Text = Str(videosavetemp.svframerate)
+            If videosavetemp.svrecordtype = "RealTime" Then
                 ' Captions are available only in the single-frame modes.
                 CheckBoxVideoSaveCaption.Enabled = False
                 RadioButtonRealtime.Checked = True
-            ElseIf VideoSave.svrecordtype = "SingleFrameWeb" Then
+            ElseIf videosavetemp.svrecordtype = "SingleFrameWeb" Then
                 RadioButtonSingleWeb.Checked = True
                 CheckBoxVideoSaveCaption.Enabled = True
-            ElseIf VideoSave.svrecordtype = "SingleFrameMotion" Then
+            ElseIf videosavetemp.svrecordtype = "SingleFrameMotion" Then
                 RadioButtonSingleMotion.Checked = True
                 CheckBoxVideoSaveCaption.Enabled = True
-                TextBoxVideoSaveMotionTrigger.Text = Str(VideoSave.svmotiontrigger)
+                TextBoxVideoSaveMotionTrigger.Text = Str(videosavetemp.svmotiontrigger)
             End If
-            CheckBoxVideoSaveAutoTrigger.Checked = VideoSave.svautotrigger
-            CheckBoxVideoSaveCaption.Checked = VideoSave.svstorecaption
+            CheckBoxVideoSaveAutoTrigger.Checked = videosavetemp.svautotrigger
+            CheckBoxVideoSaveCaption.Checked = videosavetemp.svstorecaption
             Dim pos As Integer
             ' IndexOf returns -1 for a codec not in the list, which clears the selection.
-            pos = ComboBoxAudioCodec.Items.IndexOf(VideoSave.svaudiocodec)
+            pos = ComboBoxAudioCodec.Items.IndexOf(videosavetemp.svaudiocodec)
             ComboBoxAudioCodec.SelectedIndex = pos
-            pos = ComboBoxVideoCodec.Items.IndexOf(VideoSave.svvideocodec)
+            pos = ComboBoxVideoCodec.Items.IndexOf(videosavetemp.svvideocodec)
             ComboBoxVideoCodec.SelectedIndex = pos
-            CheckBoxCaptureAudio.Checked = VideoSave.svrecordaudio
+            CheckBoxCaptureAudio.Checked = videosavetemp.svrecordaudio
             ' A value outside the scroll bar's range throws, and the remaining fields are left as
             ' they were.
-            HScrollBarVideoQuality.Value = VideoSave.svcodecquality
-            LabelQualityValue.Text = Trim(Str(VideoSave.svcodecquality))
-            TextBoxVideoKeepRecording.Text = Trim(Str(VideoSave.svkeeprecording))
-            CheckBoxTimeFile.Checked = VideoSave.svfilenametimebased
+            HScrollBarVideoQuality.Value = videosavetemp.svcodecquality
+            LabelQualityValue.Text = Trim(Str(videosavetemp.svcodecquality))
+            TextBoxVideoKeepRecording.Text = Trim(Str(videosavetemp.svkeeprecording))
+            CheckBoxTimeFile.Checked = videosavetemp.svfilenametimebased
             TextBoxVideoFilename.Enabled = Not (CheckBoxTimeFile.Checked)
             LabelVideoSaveFileName.Enabled = Not (CheckBoxTimeFile.Checked)
         Catch e As Exception

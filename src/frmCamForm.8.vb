@@ -86,8 +86,8 @@ Partial Public Class frmCamForm
         ' The accepted range runs from one frame per 300 seconds (0.00333…) up to 30 fps. An
         ' out-of-range stored value is replaced by whatever the frame-rate box currently holds,
         ' and that value is saved.
-        If Val(fvcx(CamIndex).cam_property.framerates) > 30 Or Val(fvcx(CamIndex).cam_property.framerates) < 0.00333333333333333 Then
-            MsgBox("Illegal Frame Ratethe frame rate has to be between " & Trim(Str(0.00333333333333333D)) & " and " & Trim(Str(30)), MsgBoxStyle.Exclamation, "Frame Rate")
+        If fvcx(CamIndex).cam_property.framerates > frameratemax Or fvcx(CamIndex).cam_property.framerates < frameratemin Then
+            MsgBox("Illegal Frame Ratethe frame rate has to be between " & Trim(Str(frameratemin)) & " and " & Trim(Str(frameratemax)), MsgBoxStyle.Exclamation, "Frame Rate")
             camProps.framerates = Val(FrameRate.Text)
             fvcx(CamIndex).cam_property = camProps
         End If
@@ -95,8 +95,8 @@ Partial Public Class frmCamForm
         ' The timer interval is 1000 divided by frames per second, rounded by CInt. For example,
         ' 25 fps gives 40 ms, 30 fps gives 33 ms, and the lower bound of 1/300 fps gives 300000
         ' ms.
-        fvcx(CamIndex).TimerGrabFrame.Interval = CInt(1000 / Val(fvcx(CamIndex).cam_property.framerates))
-        TimerCamFormFrame.Interval = CInt(1000 / Val(fvcx(CamIndex).cam_property.framerates))
+        fvcx(CamIndex).TimerGrabFrame.Interval = CInt(1000 / fvcx(CamIndex).cam_property.framerates)
+        TimerCamFormFrame.Interval = CInt(1000 / fvcx(CamIndex).cam_property.framerates)
 
         TextBoxMinZoom.Text = Trim(Str(fvcx(CamIndex).cam_property.minzoom))
         TextBoxMaxZoom.Text = Trim(Str(fvcx(CamIndex).cam_property.maxzoom))
@@ -126,10 +126,10 @@ Partial Public Class frmCamForm
                     found = fvcx(CamIndex).ptzfound(deviceNumber)
                     ' Alternative homing is offered only for device names containing this text.
                     ' TrackerPod devices hide driver zoom and force it off.
-                    If deviceName.IndexOf("Logitech PTZ") > -1 Then
+                    If deviceName.IndexOf(spherename) > -1 Then
                         CheckBoxUseAlternativeHoming.Visible = True
                     End If
-                    If deviceName.IndexOf("TrackerPod") > -1 Then
+                    If deviceName.IndexOf(TraPoName) > -1 Then
                         CheckBoxDriverZoom.Checked = False
                         CheckBoxDriverZoom.Visible = False
                     End If
@@ -168,7 +168,7 @@ Partial Public Class frmCamForm
             CheckBoxFTPTimeFile.Checked = .FTPTimeFile
             TextBoxFtpdir.Text = .ftpdir
             TextBoxFTPfile.Text = .ftpfile
-            ftpport.Text = Trim(CStr(.ftpport))
+            ftpport.Text = CStr(.ftpport)
             TextBoxFTPMotionIgnoreFirst.Text = CStr(.motion.MotionIgnoreFirst)
             TextBoxFTPSaveInterval.Text = CStr(.saveinterval)
             ftphost.Text = .ftphost
@@ -185,7 +185,7 @@ Partial Public Class frmCamForm
                 ' A trigger of zero or less is replaced by the number already in the text box, and
                 ' that number is stored. The CInt conversion throws if the box is not an integer.
                 If .MotionTrigger > 0 Then
-                    TextBoxFTPMOtionTrigger.Text = Trim(CStr(.MotionTrigger))
+                    TextBoxFTPMOtionTrigger.Text = CStr(.MotionTrigger)
                 Else
                     ftpProps = fvcx(CamIndex).ftp_property
                     ftpProps.motion.MotionTrigger = CInt(TextBoxFTPMOtionTrigger.Text)
@@ -194,7 +194,7 @@ Partial Public Class frmCamForm
                 CheckBoxFTPAutoTrigger.Checked = .AutoTrigger
                 TextBoxFTPUserIdleTime.Text = Trim(Str(.motionidleuserminutes))
                 CheckBoxFTPUserIdle.Checked = .motiondetectidleuser
-                TextBoxFTPMotionIgnoreFirst.Text = Trim(CStr(.MotionIgnoreFirst))
+                TextBoxFTPMotionIgnoreFirst.Text = CStr(.MotionIgnoreFirst)
                 CheckBoxFTPSupressMotionDetection.Checked = .motionnomove
                 CheckBoxFTPmotionSound.Checked = .motionbeep
             End With
@@ -274,10 +274,10 @@ Partial Public Class frmCamForm
                 CheckBoxLocalSave.BackColor = Color.LightYellow
             End If
             With .motion
-                TextBoxLocalSaveMotionIgnoreFirst.Text = Trim(CStr(.MotionIgnoreFirst))
-                TextBoxLocalSaveReplay.Text = Trim(CStr(.motionreplaycount))
+                TextBoxLocalSaveMotionIgnoreFirst.Text = CStr(.MotionIgnoreFirst)
+                TextBoxLocalSaveReplay.Text = CStr(.motionreplaycount)
                 If .MotionTrigger > 0 Then
-                    TextBoxLocalSaveMotionTrigger.Text = Trim(CStr(.MotionTrigger))
+                    TextBoxLocalSaveMotionTrigger.Text = CStr(.MotionTrigger)
                 Else
                     localSaveProps = fvcx(CamIndex).localsave_property
                     ' As with FTP, a trigger of zero or less takes the text box value, which must
@@ -286,7 +286,7 @@ Partial Public Class frmCamForm
                     fvcx(CamIndex).localsave_property = localSaveProps
                 End If
                 CheckBoxLocalSaveAutoTrigger.Checked = .AutoTrigger
-                LocalSaveReplayFramerate.Text = Trim(CStr(.motionreplayframerate))
+                LocalSaveReplayFramerate.Text = CStr(.motionreplayframerate)
                 CheckBoxLocalSaveSupressMotionDetection.Checked = .motionnomove
                 CheckBoxLocalSaveUserIdle.Checked = .motiondetectidleuser
                 TextBoxLocalSaveUserIdleTime.Text = Trim(Str(.motionidleuserminutes))

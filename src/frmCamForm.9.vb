@@ -217,8 +217,6 @@ Partial Public Class frmCamForm
     '******************************
     '*Let the form not close in case windows wants to logoff
     Protected Overrides Sub WndProc(ByRef m As Message)
-        Const WM_QUERYENDSESSION As Integer = &H11
-
         If m.Msg = WM_QUERYENDSESSION Then
             If debugactive Then logger.write("CamForm queryendsession: this is a logoff, shutdown, or reboot")
             ' Setting abort also makes TextBoxFTPSaveInterval_Validating skip its check, so no
@@ -290,11 +288,11 @@ Partial Public Class frmCamForm
         ptz.webcamposrestore = CheckBoxRestoreOnStartup.Checked
         fvcx(CamIndex).ptz_property = ptz
     End Sub
-    Private Sub ButtonSaveCamPos_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSaveCamPos.Click
+    Private Sub ButtonSaveCamPos_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSaveCamPos.Click
         If Not initdone Then Exit Sub
-        If StateFlagZ Then Exit Sub
-        StateFlagZ = True
-        ' StateFlagZ ignores clicks that arrive while a save is in progress. The current pan, tilt
+        If savecamposbusy Then Exit Sub
+        savecamposbusy = True
+        ' savecamposbusy ignores clicks that arrive while a save is in progress. The current pan, tilt
         ' and zoom are stored as the restore position.
         Dim ptz As VideoCaptureForm.PtzSettings = fvcx(CamIndex).ptz_property
         ptz.webcamposx = fvcx(CamIndex).ptzHpos()
@@ -302,7 +300,7 @@ Partial Public Class frmCamForm
         ptz.webcamposz = fvcx(CamIndex).zoomer.zoom
         ptz.webcampossave = False
         fvcx(CamIndex).ptz_property = ptz
-        StateFlagZ = False
+        savecamposbusy = False
     End Sub
 
     Private Sub comboboxVideoSize_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles comboboxVideoSize.SelectedIndexChanged
@@ -344,9 +342,7 @@ Partial Public Class frmCamForm
     End Sub
 
     Private Sub framerate_leaving(ByVal sender As Object, ByVal e As System.EventArgs) Handles FrameRate.Leave, TextBoxVideoCaptureRate.Leave, LocalSaveReplayFramerate.Leave
-        Static StateFlagAa As Boolean = False
-
-        If Framerate_Validating(sender, "Frame Rate") Then
+        If FramerateIsValid(sender, "Frame Rate") Then
             ' The capture and replay rates are stored by their own Validated handlers.
             If sender IsNot FrameRate Then Exit Sub
             Dim cam As VideoCaptureForm.camstruc
@@ -359,11 +355,11 @@ Partial Public Class frmCamForm
                 ' The interval is in milliseconds. For example, 10 fps gives 100 ms and 0.004 fps
                 ' gives 250000 ms. When the cam is active, the timer is stopped and restarted so
                 ' the new interval takes effect.
-                TimerCamFormFrame.Interval = CInt(1000 / Val(cam.framerates))
+                TimerCamFormFrame.Interval = CInt(1000 / cam.framerates)
                 TimerCamFormFrame.Start()
                 Me.Cursor = Cursors.Default
             Else
-                TimerCamFormFrame.Interval = CInt(1000 / Val(cam.framerates))
+                TimerCamFormFrame.Interval = CInt(1000 / cam.framerates)
             End If
         ElseIf sender Is FrameRate Then
             ' An invalid entry is replaced with the stored rate of the box that was left.
@@ -374,14 +370,14 @@ Partial Public Class frmCamForm
             LocalSaveReplayFramerate.Text = fvcx(CamIndex).localsave_property.motion.motionreplayframerate
         End If
     End Sub
-    Private Function Framerate_Validating(ByVal sender As Object, ByVal title As String) As Boolean
-        Dim comboVal As Decimal
+    Private Function FramerateIsValid(ByVal sender As Object, ByVal title As String) As Boolean
+        Dim rate As Decimal
         If sender Is FrameRate Then
-            comboVal = Val(FrameRate.Text)
+            rate = Val(FrameRate.Text)
         ElseIf sender Is TextBoxVideoCaptureRate Then
-            comboVal = Val(TextBoxVideoCaptureRate.Text)
+            rate = Val(TextBoxVideoCaptureRate.Text)
         ElseIf sender Is LocalSaveReplayFramerate Then
-            comboVal = Val(LocalSaveReplayFramerate.Text)
+            rate = Val(LocalSaveReplayFramerate.Text)
         End If
 
         Dim maxr As Decimal
@@ -390,20 +386,20 @@ Partial Public Class frmCamForm
                 'Now that record is on a different timer ..it can stream at the rate it has available
                 maxr = 1
             Else
-                maxr = 30
+                maxr = frameratemax
             End If
         Else
-            maxr = 30
+            maxr = frameratemax
         End If
 
         ' The lower bound is 1/300, one frame every 300 seconds. The message rounds it to 0.003.
-        ' If the sender is none of the three boxes, comboVal stays 0 and the check fails.
-        If Val(comboVal) > maxr Or Val(comboVal) < 0.00333333333333333# Then
+        ' If the sender is none of the three boxes, rate stays 0 and the check fails.
+        If Val(rate) > maxr Or Val(rate) < 0.00333333333333333# Then
             MsgBox("Illegal Frame Ratethe frame rate has to be between " & Trim(Str(0.003)) & " and " & Trim(Str(maxr)), _
                     MsgBoxStyle.Exclamation, title)
-            Framerate_Validating = False
+            FramerateIsValid = False
         Else
-            Framerate_Validating = True
+            FramerateIsValid = True
         End If
     End Function
 
@@ -417,8 +413,7 @@ Partial Public Class frmCamForm
         If serverrunning Then
             System.Diagnostics.Process.Start(config_property.LogiSphereURL)
         Else
-            Dim msg As String = "This will start a browser to look at your pages" & vbCrLf & "once the webserver is on."
-            MsgBox(msg, MsgBoxStyle.Information, "Start Browser")
+            MsgBox("This will start a browser to look at your pages" & vbCrLf & "once the webserver is on.", MsgBoxStyle.Information, "Start Browser")
         End If
     End Sub
 
@@ -437,10 +432,10 @@ Partial Public Class frmCamForm
         CheckBoxDriverZoom.Enabled = CheckBoxSphere.Checked
         ' The cursor, colour and enabled changes above run on every call, including nested ones
         ' and calls during setup.
-        If StateFlagAb Then Exit Sub 'already busy
+        If spherebusy Then Exit Sub 'already busy
         If fvcx(CamIndex).ptz_property.active = CheckBoxSphere.Checked Then Exit Sub 'no change
         If initdone And Not autogui Then
-            StateFlagAb = True
+            spherebusy = True
             If debugactive Then logger.write("checkboxsphere changed " & CheckBoxSphere.Checked.ToString)
             Dim ptz As VideoCaptureForm.PtzSettings = fvcx(CamIndex).ptz_property
             ptz.active = CheckBoxSphere.Checked
@@ -449,10 +444,10 @@ Partial Public Class frmCamForm
             Thread.Sleep(400)
         End If
         ' The box is set back to whatever ptz_property.active reads after the assignment. This
-        ' re-enters the handler, and StateFlagAb stops that nested call from writing the setting
+        ' re-enters the handler, and spherebusy stops that nested call from writing the setting
         ' again.
         CheckBoxSphere.Checked = fvcx(CamIndex).ptz_property.active
-        StateFlagAb = False
+        spherebusy = False
     End Sub
 
     Private Sub ButtonZoomIn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonZoomIn.Click
@@ -516,13 +511,13 @@ Partial Public Class frmCamForm
         End If
         If Not initdone Or autogui Then Exit Sub
         If fvcx(CamIndex).cam_property.active = CheckBoxCam.Checked Then Exit Sub
-        ' StateFlagAc keeps a nested CheckedChanged from raising CamOnOff a second time.
-        If StateFlagAc Then Exit Sub 'already busy
-        StateFlagAc = True
+        ' cambusy keeps a nested CheckedChanged from raising CamOnOff a second time.
+        If cambusy Then Exit Sub 'already busy
+        cambusy = True
         ' The box stays disabled when this handler ends. It is not re-enabled here.
         CheckBoxCam.Enabled = False
         RaiseEvent CamOnOff()
-        StateFlagAc = False
+        cambusy = False
     End Sub
 
     Private Sub CheckBoxVserver_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxVserver.CheckedChanged
@@ -533,17 +528,17 @@ Partial Public Class frmCamForm
             VserverOptionsSetEnabled(Not CheckBoxVserver.Checked)
             Exit Sub
         End If
-        If StateFlagAd Then Exit Sub 'already busy
-        StateFlagAd = True
+        If vserverbusy Then Exit Sub 'already busy
+        vserverbusy = True
         ' The video server is not switched while video save is active. The box then keeps the
         ' state the user gave it.
         If Not fvcx(CamIndex).videosave_property.active Then 'Not while doing Video save
             Dim newval As Boolean = CheckBoxVserver.Checked
             Me.Cursor = Cursors.WaitCursor
-            Dim ptz As VideoCaptureForm.vserverstruc = fvcx(CamIndex).vserver_property
-            ptz.active = CheckBoxVserver.Checked
-            ptz.videocheckconditions = True
-            fvcx(CamIndex).vserver_property = ptz
+            Dim vservertemp As VideoCaptureForm.vserverstruc = fvcx(CamIndex).vserver_property
+            vservertemp.active = CheckBoxVserver.Checked
+            vservertemp.videocheckconditions = True
+            fvcx(CamIndex).vserver_property = vservertemp
 
             If debugactive Then logger.write("checkboxvserver changed" & CheckBoxVserver.Checked.ToString)
             Me.Cursor = Cursors.Default
@@ -551,7 +546,7 @@ Partial Public Class frmCamForm
         Else
             MsgBox("You can't start the Video Server while Video Save is active", MsgBoxStyle.Information, "Video Server can't start")
         End If
-        StateFlagAd = False
+        vserverbusy = False
     End Sub
 
     Sub CheckBoxVserver_enabledChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CheckBoxVserver.EnabledChanged

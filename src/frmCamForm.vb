@@ -1,3 +1,24 @@
+Imports System.Drawing.Imaging
+Imports System.Management
+Imports System.Resources
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports VIDEOCAPXLib
+Imports System.ServiceProcess
+Imports System.Web
+Imports System.Threading.Thread
+Imports System.Net.Mime
+Imports System.Net.Sockets
+Imports System.Net.Mail
+Imports System.ComponentModel
+Imports System.Xml.XPath
+Imports System.Web.HttpUtility
+Imports System.Resources.ResXResourceReader
+Imports System.Resources.ResXResourceWriter
+Imports System.Security.Principal
+Imports System.Security.Permissions
+Imports Microsoft.VisualBasic
+Imports System.Runtime.InteropServices.Marshal
+
 Partial Public Class frmCamForm
     Inherits System.Windows.Forms.Form
     ''' <summary>

@@ -23,17 +23,16 @@ Public Class frmVSOptions
     ''' handlers fired by these assignments return early and store nothing back.
     ''' </summary>
     Public Sub init()
-        Dim i, z As Integer
+        Dim i As Integer
         Dim vserver_property As VideoCaptureForm.vserverstruc = fvcx(fvcxnr).vserver_property
 
         Me.TextBoxVserverPort.Text = vserver_property.vport
         Me.TextBoxMaxClients.Text = vserver_property.vclients
 
         Me.ComboBoxVprofile.Items.Clear()
-        z = vserver_property.vwmtversion
         ' The profile list below is read from vcx right after this, so the version is set first.
         ' The version change handler keeps the same order.
-        fvcx(fvcxnr).vcx.WMTVersion = z
+        fvcx(fvcxnr).vcx.WMTVersion = vserver_property.vwmtversion
         ' Str puts a leading space before positive numbers, so Trim is needed for FindString to
         ' match: Str(7) gives " 7", which becomes "7". A stored version not in the list gives -1,
         ' which leaves nothing selected.
@@ -116,8 +115,7 @@ Public Class frmVSOptions
         If Me.ComboBoxAudioC.InvokeRequired Then
 
             Dim d As New init_audioCCallback(AddressOf init_audioC)
-            Dim Ergebnis As Object() = {init}
-            Me.Invoke(d, Ergebnis)
+            Me.Invoke(d, New Object() {init})
 
         Else
             Try
