@@ -163,7 +163,7 @@ Public Class VideoCaptureForm
     End Property
 
     ''' <summary>
-    ''' 31 entries, indexes 0 to 30, filled by setcolorformats.
+    ''' Filled by setcolorformats.
     ''' </summary>
     Private colorformats(30) As String
 
@@ -443,8 +443,6 @@ Public Class VideoCaptureForm
         Else
             size = New Size(width, height)
         End If
-        ' Str puts a leading space before positive numbers, so Trim is needed to build
-        ' "resolution=640x480".
         returnvalue = Me.switch("resolution=" & Trim(Str(size.Width)) & "x" & Trim(Str(size.Height))) = ""
         Return returnvalue
     End Function
@@ -1398,7 +1396,6 @@ vserverout:
             camvideosizes(0) = "160x120"
             camvideosizes(1) = "320x240"
             camvideosizes(2) = "640x480"
-            ' Assigning an array shares it, so both names point to the same three entries.
             camoutputsizes = camvideosizes
         Catch ex As Exception
             If globals.debugactive Then globals.logger.write("refresh video sizes error " & ex.Message & " " & ex.StackTrace)
@@ -1406,10 +1403,9 @@ vserverout:
     End Sub
 
     ''' <summary>
-    ''' Val stops at the first non-digit. "640x480x30, YUY2" gives width 640, and the text after the
-    ''' first x gives height 480. sizestr is only compared with cam.inputvideosize and is not
-    ''' stored; callers set that field. A change on an active camera does a short reconnect and
-    ''' marks the settings for saving.
+    ''' "640x480x30, YUY2" gives width 640, and the text after the first x gives height 480. sizestr
+    ''' is only compared with cam.inputvideosize and is not stored; callers set that field. A change
+    ''' on an active camera does a short reconnect and marks the settings for saving.
     ''' </summary>
     Public Sub SetInputVideoSize(ByVal sizestr As String)
         Dim sizehasChanged As Boolean = False
@@ -1830,7 +1826,6 @@ vserverout:
 
         'videoserver
         vserver.active = False
-        ' Str(8090) is " 8090", and Trim gives "8090".
         vserver.vport = Trim(Str(8090))
         vserver.vserverrunning = False
         vserver.vsondemand = False
@@ -3082,7 +3077,6 @@ dontcheckmotion2:
 
     Public Sub ptzEnqueue(ByVal action As String, ByVal value As Integer)
         SyncLock mover.movequeue
-            ' Every enqueue takes the lock on movequeue.
             mover.movequeue.Enqueue(action, value)
         End SyncLock
     End Sub

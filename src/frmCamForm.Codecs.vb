@@ -32,8 +32,7 @@ Partial Public Class frmCamForm
         Dim configerror As String
 
         codecdir = configdir() 'calculate the directory name
-        ' The file name does not include camnr, so once the file is saved, every camera gets the
-        ' same list. If configdir() returns "C:\cfg", the file is "C:\cfg\codecs.xml".
+        ' The file name does not include camnr, so once the file is saved, every camera gets the same list.
         xmlcodecs = codecdir & "\codecs.xml"
         configerror = ""
 
@@ -49,7 +48,6 @@ Partial Public Class frmCamForm
         If System.IO.Directory.Exists(codecdir) = True AndAlso System.IO.File.Exists(xmlcodecs) = True Then
             'read the array of codecs from xml
             If debugactive = True Then logger.write("Reading codecs from file " & xmlcodecs)
-            ' The result must be a Codecs object, or CType throws.
             codecList = CType(ReadConfig(codecList, xmlcodecs, configerror), Codecs)
             ' This is set even if the read failed, so the configerror check below is what catches
             ' a broken file.
@@ -63,7 +61,6 @@ Partial Public Class frmCamForm
 
             If debugactive = True Then logger.write("Creating Codec information")
 
-            ' If the count is zero, the array has length 0 and the loop below does not run.
             ReDim codecList.AudioCodecs(fvcx(camnr).vcx.GetAudioCodecCount - 1)
             For i = 0 To fvcx(camnr).vcx.GetAudioCodecCount - 1
                 line = fvcx(camnr).vcx.GetAudioCodecName(i)
@@ -112,7 +109,6 @@ Partial Public Class frmCamForm
 
     'Form overrides dispose to clean up the component list.
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
-        ' Managed components are released only on an explicit Dispose, not from the finalizer.
         If disposing Then
             If Not (components Is Nothing) Then
                 components.Dispose()

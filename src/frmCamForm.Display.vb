@@ -3,9 +3,6 @@ Option Explicit On
 Partial Public Class frmCamForm
 	Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Each setter needs a delegate with a matching signature to pass to Invoke.
-    ''' </summary>
     Private Delegate Sub CheckBoxSphereSetEnabledCallback(ByVal enabled As Boolean)
 
     ''' <summary>
@@ -23,11 +20,7 @@ Partial Public Class frmCamForm
         Dim ftp As clsFTP
         Dim localSaveProps As VideoCaptureForm.localsavestruc
 
-        ' Str puts a leading space before non-negative numbers and always uses a period as the
-        ' decimal point. Trim removes the space.
         TextBoxMaxmjpeg.Text = Trim(Str(fvcx(CamIndex).cam_property.maxmjpeg))
-        ' A string compared with "" this way is true only when it is non-empty, and Nothing counts
-        ' as empty.
         If fvcx(CamIndex).cam_property.name > "" Then
             TextBoxName.Text = fvcx(CamIndex).cam_property.name
         Else
@@ -46,8 +39,6 @@ Partial Public Class frmCamForm
         changed = False
         If camProps.inputvideosize > "" Then
             If comboboxVideoSize.SelectedItem IsNot camProps.inputvideosize Then
-                ' FindString matches the first item that starts with the text, ignoring case. When
-                ' nothing matches it returns -1, which clears the selection.
                 comboboxVideoSize.SelectedIndex = comboboxVideoSize.FindString(camProps.inputvideosize)
             End If
         Else

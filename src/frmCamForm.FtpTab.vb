@@ -392,15 +392,14 @@ Partial Public Class frmCamForm
 
         If Char.IsControl(e.KeyChar) Then Return
         If Char.IsDigit(e.KeyChar) Then Return
-        ' CChar takes only the first character of FormMain.dot.
         If e.KeyChar = CChar(FormMain.dot) Then Return
         Beep()
         e.Handled = True
     End Sub
 
     ''' <summary>
-    ''' The Static flag belongs to this form instance and persists between calls. It makes nested
-    ''' calls return at once, for example one raised when CheckBoxCam.Checked is set at the end.
+    ''' The Static flag makes nested calls return at once, for example one raised when
+    ''' CheckBoxCam.Checked is set at the end.
     ''' </summary>
     Public Sub OnCamOnOff()
         Static camonoffbusy As Boolean

@@ -74,9 +74,7 @@ Partial Public Class frmCamForm
         End If
 
         If fvcx(CamIndex).ptzStatus() = "idle" Then
-            ' A move is queued only while the PTZ is idle. Clicks during a move only beep and are
-            ' dropped. Str pads positive numbers with a space, which Trim removes, so 12 and -5
-            ' become "pos-12,-5".
+            ' A move is queued only while the PTZ is idle. Clicks during a move only beep and are dropped.
             fvcx(CamIndex).ptzEnqueue("pos-" & Trim(Str(xmove)) & "," & Trim(Str(ymove)), 0)
         Else
             Try
@@ -155,8 +153,8 @@ Partial Public Class frmCamForm
 
     Private Sub ComboBoxSphere_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ComboBoxSphere.SelectedIndexChanged
         If Not initdone Then Exit Sub
-        ' With no selection or an empty name, the comparison below fails, because VB treats
-        ' Nothing as an empty string. The sphere checkbox is then disabled and cleared.
+        ' With no selection or an empty name, the comparison below fails. The sphere checkbox is
+        ' then disabled and cleared.
         Dim devicename As String = CStr(Me.ComboBoxSphere.SelectedItem)
         If devicename > "" Then
             ' TrackerPod devices get driver zoom forced off and hidden.
@@ -594,8 +592,7 @@ Partial Public Class frmCamForm
                 If Not Me.GroupBoxVserver.Enabled Then
                     Me.GroupBoxVserverSetEnabled(True)
                 End If
-                ' The server checkbox needs an audio device, an audio channel, a profile and
-                ' noaudio off. And evaluates every part.
+                ' The server checkbox needs an audio device, an audio channel, a profile and noaudio off.
                 activeValue = vserver_temp.vaudiodevice > -1 And vserver_temp.vaudiochannel > -1 And vserver_temp.vprofile <> "" And Not noaudio
                 If activeValue Then
                     If vserver_temp.vsbroadcast Then

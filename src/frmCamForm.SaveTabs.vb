@@ -55,7 +55,6 @@ Partial Public Class frmCamForm
         Dim foldername As String
         foldername = GetPath()
 
-        ' A VB string comparison treats Nothing as "", so only a non-empty path replaces the text.
         If foldername > "" Then TextBoxVideoSaveDir.Text = foldername
 
     End Sub
@@ -407,7 +406,6 @@ Partial Public Class frmCamForm
 
     ' control.validating seem to loose focus when repainting due to a new alertmessage
     Private Sub LocalSaveReplayFrameRate_validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles LocalSaveReplayFramerate.Validated
-        ' As a Static, this flag keeps its value between calls and guards only this handler.
         Static replayratebusy As Boolean = False
         If Not replayratebusy Then
             replayratebusy = True
@@ -637,8 +635,6 @@ Partial Public Class frmCamForm
                 ftp.RemotePassword = ftppassword.Text
                 ftp.RemoteUser = ftpuser.Text
                 ftp.RemotePath = TextBoxFtpdir.Text
-                ' The port is assigned from the text box, and Option Strict Off lets the text be
-                ' converted implicitly.
                 ftp.RemotePort = ftpport.Text
                 Try
                     If ftp.Login = False Then

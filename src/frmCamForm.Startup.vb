@@ -2,8 +2,8 @@ Partial Public Class frmCamForm
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Shared across all instances, so once any form has been built for an existing camera slot
-    ''' this stays True, and every later form skips read_config and set_read_values.
+    ''' Shared across all instances. New sets it True before it is tested, so the read_config and
+    ''' set_read_values call in New never runs.
     ''' </summary>
     Private Shared set_existing As Boolean = False
 
@@ -50,8 +50,7 @@ Partial Public Class frmCamForm
         End If
         Dim i As Integer
         Try
-            ' Gives the video control back to the camera form, which the constructor hid. Adding
-            ' it there takes it out of its current parent.
+            ' Gives the video control back to the camera form, which the constructor hid.
             globals.fvcx(CamIndex).vcx.Dock = DockStyle.Fill
             globals.fvcx(CamIndex).Controls.Add(globals.fvcx(CamIndex).vcx)
             For i = globals.configured.GetLowerBound(0) To globals.configured.GetUpperBound(0)
@@ -119,8 +118,7 @@ Partial Public Class frmCamForm
                         DevicePage.Controls.Remove(GroupBoxSphereTest)
                         GroupBoxPosition.Visible = False
                         GroupBoxSphereTest.Visible = False
-                        ' Centres the zoom group, e.g. widths 400 and 200 give Left = 100. CInt
-                        ' rounds a .5 result to the nearest even value.
+                        ' Centres the zoom group, e.g. widths 400 and 200 give Left = 100.
                         GroupBoxZoom.Left = CInt((GroupBoxptz.Width - GroupBoxZoom.Width) / 2)
                     End If
                 End If
@@ -217,8 +215,6 @@ Partial Public Class frmCamForm
             TextBoxVideoFilename.Text = videosavetemp.svfilename
             CheckBoxTimeLimit.Checked = videosavetemp.svtimelimitactive
             CheckBoxSizeLimit.Checked = videosavetemp.svsizelimitactive
-            ' Str puts a leading space before non-negative numbers, e.g. Str(30) gives " 30".
-            ' Later fields trim it.
             TextBoxVideoSeconds.Text = Str(videosavetemp.svtimelimit)
             TextBoxVideoSizeLimit.Text = Str(videosavetemp.svsizelimit)
             If videosavetemp.svfiletype = "AVI" Then

@@ -21,10 +21,6 @@ Imports System.Runtime.InteropServices.Marshal
 
 Partial Public Class frmCamForm
     Inherits System.Windows.Forms.Form
-    ''' <summary>
-    ''' This is a public field that callers can write at any time. It is an Integer, so it is 0
-    ''' until assigned.
-    ''' </summary>
     Public CamIndex As Integer
 
 #Region " Windows Form Designer generated code "
@@ -40,23 +36,9 @@ Partial Public Class frmCamForm
     ''' </summary>
     Friend WithEvents TimerManage As System.Timers.Timer
 
-    ''' <summary>
-    ''' A class-level Dim is Private. This flag starts False on every new instance.
-    ''' </summary>
     Dim initdone As Boolean
-    ''' <summary>
-    ''' This is also Private and starts False for each new form.
-    ''' </summary>
     Dim autogui As Boolean
-    ''' <summary>
-    ''' This is Private and starts as Nothing until something assigns it.
-    ''' </summary>
     Dim devicestring As String
-    ''' <summary>
-    ''' Every WithEvents field here can be wired with Handles clauses. Assigning a new object to one
-    ''' of these fields detaches the handlers from the old control and attaches them to the new one.
-    ''' Assigning Nothing leaves the handlers unattached.
-    ''' </summary>
     Friend WithEvents GroupBoxLivePTZ As System.Windows.Forms.GroupBox
     Friend WithEvents LabelWMV As System.Windows.Forms.Label
     Friend WithEvents LabelRecording As System.Windows.Forms.Label
@@ -88,18 +70,11 @@ Partial Public Class frmCamForm
     Friend WithEvents LabelMultiInput As System.Windows.Forms.Label
     Friend WithEvents CheckBoxFollowMotion As System.Windows.Forms.CheckBox
 
-    ''' <summary>
-    ''' This is Private and starts as Nothing.
-    ''' </summary>
     Dim SelectedTabText As String
 
     'Required by the Windows Form Designer
     Private components As System.ComponentModel.IContainer
 
-    ''' <summary>
-    ''' This field has the same name as its type. Inside this class, the plain name TabControl means
-    ''' this field, so the type itself has to be written fully qualified, as it is here.
-    ''' </summary>
     Friend WithEvents TabControl As System.Windows.Forms.TabControl
     Friend WithEvents ButtonSaveDevices As System.Windows.Forms.Button
     Friend WithEvents GroupBoxCaptureDevice As System.Windows.Forms.GroupBox
@@ -111,11 +86,6 @@ Partial Public Class frmCamForm
     Friend WithEvents ButtonCaption As System.Windows.Forms.Button
     Friend WithEvents Label34 As System.Windows.Forms.Label
     Friend WithEvents TextBoxMaxmjpeg As System.Windows.Forms.TextBox
-    ''' <summary>
-    ''' A user can only drag or click a scroll bar up to Maximum - LargeChange + 1. For example,
-    ''' with Maximum 100 and LargeChange 10 the highest reachable Value is 91, so any mapping from
-    ''' Value to quality has to allow for that.
-    ''' </summary>
     Friend WithEvents HScrollBarQuality As System.Windows.Forms.HScrollBar
     Friend WithEvents GroupBoxDriverOptions As System.Windows.Forms.GroupBox
     Friend WithEvents ButtonSource As System.Windows.Forms.Button
@@ -125,10 +95,6 @@ Partial Public Class frmCamForm
     Friend WithEvents picturequality As System.Windows.Forms.Label
     Friend WithEvents comboboxVideoSize As System.Windows.Forms.ComboBox
     Friend WithEvents Label12 As System.Windows.Forms.Label
-    ''' <summary>
-    ''' This is a TextBox, so its value is a string. Any frame rate read from it has to be parsed,
-    ''' and empty or non-numeric text has to be handled by the reader.
-    ''' </summary>
     Friend WithEvents FrameRate As System.Windows.Forms.TextBox
     Friend WithEvents Label8 As System.Windows.Forms.Label
     Friend WithEvents LabelTVTuner As System.Windows.Forms.Label
@@ -199,10 +165,6 @@ Partial Public Class frmCamForm
     Friend WithEvents ftpuser As System.Windows.Forms.TextBox
     Friend WithEvents Label21 As System.Windows.Forms.Label
     Friend WithEvents Label22 As System.Windows.Forms.Label
-    ''' <summary>
-    ''' The port is also free text in a TextBox. A number only exists once the text is parsed, and
-    ''' the text can be empty or out of the 0 to 65535 port range.
-    ''' </summary>
     Friend WithEvents ftpport As System.Windows.Forms.TextBox
     Friend WithEvents Label6 As System.Windows.Forms.Label
     Friend WithEvents GroupBoxFTPMotionDetection As System.Windows.Forms.GroupBox
@@ -223,10 +185,6 @@ Partial Public Class frmCamForm
     Friend WithEvents CheckBoxTimeFile As System.Windows.Forms.CheckBox
     Friend WithEvents Labelkeep2 As System.Windows.Forms.Label
     Friend WithEvents Labelkeep1 As System.Windows.Forms.Label
-    ''' <summary>
-    ''' Radio buttons that share one parent container are mutually exclusive by default. Which of
-    ''' these three exclude each other depends on the container each is added to.
-    ''' </summary>
     Friend WithEvents RadioButtonSingleMotion As System.Windows.Forms.RadioButton
     Friend WithEvents RadioButtonSingleWeb As System.Windows.Forms.RadioButton
     Friend WithEvents RadioButtonRealtime As System.Windows.Forms.RadioButton
@@ -247,16 +205,8 @@ Partial Public Class frmCamForm
     Friend WithEvents ComboBoxVideoCodec As System.Windows.Forms.ComboBox
     Friend WithEvents ComboBoxAudioCodec As System.Windows.Forms.ComboBox
     Friend WithEvents CheckBoxCaptureAudio As System.Windows.Forms.CheckBox
-    ''' <summary>
-    ''' The same rule applies here: AVI and WMV only exclude each other when they share a parent
-    ''' container.
-    ''' </summary>
     Friend WithEvents RadioButtonAVI As System.Windows.Forms.RadioButton
     Friend WithEvents RadioButtonWMV As System.Windows.Forms.RadioButton
-    ''' <summary>
-    ''' The same reachable-range rule applies here: the top user Value is Maximum - LargeChange + 1,
-    ''' not Maximum.
-    ''' </summary>
     Friend WithEvents HScrollBarVideoQuality As System.Windows.Forms.HScrollBar
     Friend WithEvents CheckBoxVideoSaveCaption As System.Windows.Forms.CheckBox
     Friend WithEvents ButtonVideoSaveDir As System.Windows.Forms.Button

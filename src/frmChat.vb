@@ -140,7 +140,7 @@ Public Class frmChat
         Dim element As New ChatUserEntry
         newone.user = TextBoxUsername.Text
         newone.tick = System.Environment.TickCount
-        If users Is Nothing = False Then
+        If users IsNot Nothing Then
             Dim done As Boolean = True
 
             Do
@@ -180,13 +180,12 @@ searchdone:
     Private Sub SavePos(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Move, MyBase.Resize
         If started Then
             With config
-                ' The order must match what shift reads back. Str puts a leading space before
-                ' non-negative numbers, hence Trim.
+                ' The order must match what shift reads back.
                 .ChatPosSave = Trim(Str(Me.Top)) & "," & _
                     Trim(Str(Me.Left)) & "," & _
                     Trim(Str(Me.Height)) & "," & _
                     Trim(Str(Me.Width))
-                If LabelChat Is Nothing = False Then
+                If LabelChat IsNot Nothing Then
                     LabelChat.Update()
                 End If
             End With
@@ -239,8 +238,7 @@ searchdone:
 
     Delegate Sub ListBoxUsersAddCallback(ByVal user As String)
     ''' <summary>
-    ''' Calls from other threads are marshalled to the UI thread. If Invoke fails, the name is not
-    ''' added.
+    ''' If Invoke fails, the name is not added.
     ''' </summary>
     Public Shared Sub listboxusersAdd(ByVal user As String)
         If ListBoxUsers.InvokeRequired Then
@@ -374,8 +372,6 @@ searchdone:
         If e.KeyChar = ChrW(13) Then
             OnChatEntry(config.ChatUser, TextBoxChat.Text)
             TextBoxChat.Text = ""
-            ' Marks Enter as handled, so no other KeyPress handling is applied to it after the
-            ' send.
             e.Handled = True
         End If
     End Sub
@@ -433,8 +429,6 @@ finish:
                     Try
                         ' remove from array
                         SyncLock users.SyncRoot
-                            ' ArrayList.Remove matches a structure by value, so only the entry
-                            ' with this exact user and tick is removed.
                             users.Remove(idleuser)
                         End SyncLock
                         ' remove from view list
@@ -452,7 +446,7 @@ finish:
                     done = True
                 End If
             Loop Until done = True
-            If chatlog Is Nothing = False Then
+            If chatlog IsNot Nothing Then
                 ' The writer opens with the first line and is gone once closed.
                 Try
                     chatlog.flush()

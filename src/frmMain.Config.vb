@@ -295,8 +295,6 @@ Partial Public Class frmMain
                 End If
                 newc = ReadConfig(config, datadir + "\config.xml", errortext)
                 If newc Is Nothing Then
-                    ' An empty configstruc leaves every field at its type default: strings are
-                    ' Nothing, numbers are 0 and arrays are Nothing.
                     config = con
                 Else
                     config = newc
@@ -384,7 +382,7 @@ Partial Public Class frmMain
 
         ' Each configured device string claims the next camera slot once, when it contains a
         ' detected device name. fvcxnr equals the slot index.
-        If config.WebCamDevices Is Nothing = False Then
+        If config.WebCamDevices IsNot Nothing Then
             If startup Then
                 i = 0
                 For b = config.WebCamDevices.GetLowerBound(0) To config.WebCamDevices.GetUpperBound(0)
@@ -404,7 +402,7 @@ Partial Public Class frmMain
             End If
         End If
 
-        If config.Commands Is Nothing = False Then
+        If config.Commands IsNot Nothing Then
             ' Each command needs five comma-separated fields: name, address, command, parameter,
             ' show. Fewer fields raise an index error that is caught and logged, and the fields
             ' already assigned stay set. A comma inside a field shifts the later fields. Slot j in
@@ -428,7 +426,7 @@ Partial Public Class frmMain
             Next j
         End If
 
-        If config.Proxies Is Nothing = False Then
+        If config.Proxies IsNot Nothing Then
             ' Proxy entries need three fields: name, address, URL. Short entries are handled the
             ' same way as commands.
             ReDim ct(3)
@@ -450,8 +448,7 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Resets every camera slot to no device, with fvcxnr equal to its index. Strings are
-    ''' immutable, so changing ServerPassword later does not change the copied passwords.
+    ''' Resets every camera slot to no device, with fvcxnr equal to its index.
     ''' </summary>
     Public Shared Sub init_config()
         Dim b As Integer
@@ -468,7 +465,6 @@ Partial Public Class frmMain
         config.StartMinimized = False
         config.StartHidden = False
         config.AutoStart = False
-        ' The string is converted implicitly to Integer.
         config.Port = defaultport
         config.ExternalPort = defaultport
         config.HostName = defaulthost
@@ -605,7 +601,6 @@ Partial Public Class frmMain
             handle = sphcounter
             sphcounter = -1
         Loop
-        ' TPdeviceslist refers to the same array as devnames.
         TPdeviceslist = devnames
     End Sub
     Public Shared Sub init_capture_devices()

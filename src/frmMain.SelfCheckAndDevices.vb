@@ -106,9 +106,7 @@ Partial Public Class frmMain
                                 End If
                                 WarningServerLog = "SelfCheck Cam " & fvcx(i).camName & " still not ok, deactivating"
                                 Dim struc As VideoCaptureForm.camstruc = fvcx(i).cam_property
-                                ' Only active is cleared and the whole struc is written back. The
-                                ' camera stays in fvcx, and later passes skip it until it is
-                                ' reactivated.
+                                ' The camera stays in fvcx, and later passes skip it until it is reactivated.
                                 struc.active = False
                                 fvcx(i).cam_property = struc
                             Else
@@ -557,7 +555,6 @@ Partial Public Class frmMain
 
                 fvcx(configured(deviceindex).fvcxnr).FormBorderStyle = Windows.Forms.FormBorderStyle.SizableToolWindow
                 fvcx(configured(deviceindex).fvcxnr).vcx.Dock = Windows.Forms.DockStyle.Fill
-                ' Adding vcx moves it into this form, since a control has only one parent.
                 fvcx(configured(deviceindex).fvcxnr).Controls.Add(fvcx(configured(deviceindex).fvcxnr).vcx)
                 'set the name
                 fvcx(configured(deviceindex).fvcxnr).Text = devicename
@@ -671,7 +668,6 @@ Partial Public Class frmMain
         If debugactive Then
             logger.write("save server messages: " & filesave.FileName)
         End If
-        ' FileName stays empty when the dialog is cancelled, so nothing is written.
         If filesave.FileName > "" Then
             ServerLog.SaveFile(filesave.FileName, RichTextBoxStreamType.PlainText)
         End If

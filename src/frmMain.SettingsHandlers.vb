@@ -17,9 +17,7 @@ Partial Public Class frmMain
 
             Try
                 Dim di As System.IO.DirectoryInfo
-                ' An empty or malformed path makes the DirectoryInfo constructor throw, which
-                ' lands in one of the Catch blocks. Setting e.Cancel keeps focus in the box until
-                ' it holds an existing folder.
+                ' Setting e.Cancel keeps focus in the box until it holds an existing folder.
                 di = New System.IO.DirectoryInfo(tested)
                 If di.Exists = False Then
                     MsgBox("Directory " + tested + " does not exist", MsgBoxStyle.Exclamation, "Data Directory")
@@ -118,8 +116,7 @@ Partial Public Class frmMain
         End If
 
         ' The loop is a duplicate-name check. Trim(Str(index + 1)) rebuilds the 1-based number
-        ' shown in CommandNumber, because Str puts a leading space before a positive number
-        ' (Str(3) gives " 3"). A name may match its own slot when editing. With "new", no number
+        ' shown in CommandNumber. A name may match its own slot when editing. With "new", no number
         ' matches, so any equal name counts as a duplicate.
         For index = LBound(CurrentCommands) To UBound(CurrentCommands)
             If TextBoxCommandName.Text = CurrentCommands(index).name And Trim(Str(index + 1)) <> CommandNumber.Text Then
@@ -227,8 +224,7 @@ Partial Public Class frmMain
 
         Try
             actindex = CommandList.SelectedIndex
-            ' Each later entry moves down one slot, and the slot it came from is blanked. With
-            ' four slots and slot 1 deleted, slots 2 and 3 move to 1 and 2, and slot 3 ends empty.
+            ' Each later entry moves down one slot, and the slot it came from is blanked.
             ' The array length never changes.
             For index = actindex To UBound(CurrentCommands) - 1
                 Try
@@ -483,9 +479,7 @@ Partial Public Class frmMain
                             Dim workingarea As Rectangle = Screen.PrimaryScreen.WorkingArea
                             ' The camera form goes to the right of the main window if it fits
                             ' within the primary screen's working area. Otherwise it goes to the
-                            ' left if there is room, and if neither fits it keeps its own
-                            ' position. For example, Left 100 and Width 600 give 700; a 400-wide
-                            ' form ends at 1100, which fits in 1280, so it is placed at Left 700.
+                            ' left if there is room, and if neither fits it keeps its own position.
                             If (Me.Left + Me.Width) + videoform(configured(currentcamnr).fvcxnr).Width < workingarea.Width Then
                                 'plenty of room to right
                                 videoform(configured(currentcamnr).fvcxnr).Top = Me.Top
@@ -560,8 +554,6 @@ Partial Public Class frmMain
 #Region "Proxy Data"
     Private Sub TextBoxProxyURL_validating(ByVal sender As Object, ByVal e As CancelEventArgs) Handles TextBoxProxyURL.Validating
         Try
-            ' The Uri constructor throws on empty, relative or malformed text, and e.Cancel keeps
-            ' focus in the box.
             Dim dummy As New Uri(TextBoxProxyURL.Text)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Proxy URL")

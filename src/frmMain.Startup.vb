@@ -57,15 +57,9 @@ Partial Public Class frmMain
     Public demolimit As Integer = 1800
     Public stepsize As Integer = 5
 
-    ''' <summary>
-    ''' Read once during construction; later changes to fvcx do not update this count.
-    ''' </summary>
     Public fvcxavailable As Integer = fvcx.Length 'number of possible cameras
     Public fvcxused As Integer = 0 ' counts running cameras
     Public currentcamnr As Integer = -1
-    ''' <summary>
-    ''' Holds indexes 0 to 10, eleven forms.
-    ''' </summary>
     Dim videoform(10) As frmCamForm
 
     Sub New()
@@ -117,9 +111,7 @@ Partial Public Class frmMain
 
                         If debugactive Then logger.write("Waiting for " & fvcx(configured(v).fvcxnr).camName & " to get ready")
                         Activity = "Waiting..."
-                        ' Waits at most 301 rounds of 100 ms, about 30 seconds per camera;
-                        ' DoEvents keeps the message loop running so form and control events are
-                        ' still processed while the constructor blocks.
+                        ' Waits at most 301 rounds of 100 ms, about 30 seconds per camera.
                         While count <= max And Not fvcx(configured(v).fvcxnr).cam_property.camrunning
                             count = count + 1
                             Application.DoEvents()
@@ -132,8 +124,6 @@ Partial Public Class frmMain
                         Else
                             Activity = "failed to start"
                             If debugactive Then logger.write(fvcx(configured(v).fvcxnr).camName & " failed to start")
-                            ' The property value is read, changed and assigned back as a whole, so
-                            ' the change goes through the cam_property setter.
                             Dim cpStruc As VideoCaptureForm.camstruc
                             cpStruc = fvcx(configured(v).fvcxnr).cam_property
                             cpStruc.active = False
@@ -190,8 +180,6 @@ Partial Public Class frmMain
                 Try
                     stop_application()
                     abort = True
-                    ' DoEvents between steps lets pending messages be handled before the next
-                    ' resource is released.
                     Application.DoEvents()
                     manage_server(False)
                     Application.DoEvents()

@@ -28,52 +28,22 @@ Imports Microsoft.Win32
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Declare binds to the ANSI entry point named in Alias, so String arguments are marshalled as
-    ''' ANSI text. Window handles are pointer-sized, hence IntPtr.
-    ''' </summary>
     Public Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As IntPtr, ByVal hWnd2 As IntPtr, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
-    ''' <summary>
-    ''' This also binds to the ANSI export. The first argument is the buffer that receives the
-    ''' copied text, so that String must already be long enough to hold the result; a ByVal String
-    ''' of a Declare is copied back to the caller. The second argument is passed as a raw,
-    ''' pointer-sized address.
-    ''' </summary>
     Public Declare Function strcpy Lib "kernel32" Alias "lstrcpyA" (ByVal lpString1 As String, ByVal lpString2 As IntPtr) As IntPtr
 
-    ''' <summary>
-    ''' These are Win32 window style bits and are meant to be Or'ed together. For example, WS_CHILD
-    ''' Or WS_VISIBLE = &amp;H50000000 gives a window created as a visible child.
-    ''' </summary>
     Private Const WS_CHILD As Integer = &H40000000
     Private Const WS_VISIBLE As Integer = &H10000000
-    ''' <summary>
-    ''' These are SetWindowPos flag bits. Or'ing all three gives &amp;H7, which leaves position,
-    ''' size and z-order unchanged.
-    ''' </summary>
     Private Const SWP_NOMOVE As Short = &H2
     Private Const SWP_NOSIZE As Short = &H1
     Private Const SWP_NOZORDER As Short = &H4
-    ''' <summary>
-    ''' This is the Win32 insert-after value for the bottom of the z-order. It is a handle argument,
-    ''' not a flag, so it is not Or'ed with the SWP_ bits.
-    ''' </summary>
     Private Const HWND_BOTTOM As Short = 1
 
     Public Event MoveSphere As MoveSphereEventHandler
-    ''' <summary>
-    ''' Shared events belong to the class rather than to one window. Handlers are attached through
-    ''' frmMain itself and stay attached for the life of the process unless removed with
-    ''' RemoveHandler.
-    ''' </summary>
     Public Shared Event ThreadEntry As ThreadEntryEventHandler
     Public Shared Event StopApplication As StopApplicationEventHandler
     Public Event UploadOneFrame As UploadOneFrameEventHandler
 
     Dim ws As AsynchronousSocketListener
-    ''' <summary>
-    ''' Shared, so every frmMain instance refers to the same capture form.
-    ''' </summary>
     Private Shared _vcxForm As VideoCaptureForm
     Dim player As playwav
     Dim WavePlayer As Thread
@@ -105,25 +75,10 @@ Partial Public Class frmMain
         "reused, rented, loaned, or otherwise disclosed." & vbCrLf & vbCrLf & vbCrLf & _
         "this popup apears on program start" & vbCrLf & _
         "until you save the Options."
-    ''' <summary>
-    ''' The D suffix makes this a Decimal literal, so the fractional digit is stored exactly rather
-    ''' than as a binary floating-point approximation.
-    ''' </summary>
     Private Const numstringD As Decimal = 123456780.9D
-    ''' <summary>
-    ''' Shared and starting True. A change made once is seen by every later read in the process,
-    ''' whichever instance makes it.
-    ''' </summary>
     Private Shared StartupAutoStart As Boolean = True
-    ''' <summary>
-    ''' A Shared counter that starts at 0 and is kept for the whole process rather than per window.
-    ''' </summary>
     Private Shared nextlistedupdate As Integer = 0
 
-    ''' <summary>
-    ''' WithEvents lets methods bind through Handles clauses. Assigning a different control to the
-    ''' field unhooks those handlers from the old object and hooks them to the new one.
-    ''' </summary>
     Friend WithEvents CountryLookupControl1 As LogiSphere.ctrlCountryLookup
     Friend WithEvents Proxy As System.Windows.Forms.TabPage
     Friend WithEvents Button1 As System.Windows.Forms.Button
@@ -167,9 +122,7 @@ Partial Public Class frmMain
     Friend WithEvents Commands As System.Windows.Forms.TabPage
 
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread unless SynchronizingObject is
-    ''' set, so any handler that touches controls on this form has to marshal through Invoke or
-    ''' BeginInvoke.
+    ''' The designer sets SynchronizingObject = Me for both timers, so Elapsed runs on the UI thread.
     ''' </summary>
     Friend WithEvents TimerManager As System.Timers.Timer
     Friend WithEvents TimerSelfCheck As System.Timers.Timer

@@ -33,9 +33,7 @@ Public Class frmVSOptions
         ' The profile list below is read from vcx right after this, so the version is set first.
         ' The version change handler keeps the same order.
         fvcx(fvcxnr).vcx.WMTVersion = vserver_property.vwmtversion
-        ' Str puts a leading space before positive numbers, so Trim is needed for FindString to
-        ' match: Str(7) gives " 7", which becomes "7". A stored version not in the list gives -1,
-        ' which leaves nothing selected.
+        ' A stored version not in the list gives -1, which leaves nothing selected.
         Me.ComboBoxWMT.SelectedIndex = Me.ComboBoxWMT.FindString(Trim(Str(vserver_property.vwmtversion)))
 
         Try
@@ -111,7 +109,6 @@ Public Class frmVSOptions
     Sub init_audioC(ByVal init As Boolean)
         Dim iindex As Integer
         If noaudio Then Exit Sub
-        ' Marshals the call onto the thread that owns the control before touching its items.
         If Me.ComboBoxAudioC.InvokeRequired Then
 
             Dim d As New init_audioCCallback(AddressOf init_audioC)

@@ -75,18 +75,12 @@ Public Const cheight As Integer = 180
 Public Const cwidth As Integer = 240
 Public Const maxcommands As Integer = 10
 Public Const maxproxies As Integer = 10
-''' <summary>
-''' Declared with upper bound max - 1, giving exactly 10 entries, indices 0 to 9.
-''' </summary>
 Public CurrentCommands(maxcommands - 1) As frmMain.CommandEntry
 Public CurrentProxies(maxproxies - 1) As frmMain.ProxyEntry
 ''' <summary>
 ''' Ends with a backslash so file names can be appended directly.
 ''' </summary>
 Public startpath As String = Application.StartupPath & "\"
-''' <summary>
-''' Upper bound MaxDevices * 2 gives 21 entries, indices 0 to 20.
-''' </summary>
 Public TPdevicesnames(MaxDevices * 2) As String
 Public Const kcd1min As Integer = 1
 Public Const kcd1max As Integer = 15
@@ -148,10 +142,6 @@ Public Mainminimized As Boolean = False
 Public settingschanged As Boolean = False
 Public MainReconfigured As Boolean = False
 Public MainWriteConfig As Boolean = False
-''' <summary>
-''' VB arrays take the upper bound, so this holds maxdevices + 1 entries, indices 0 to 10; fvcx,
-''' audiodevices and audiochannels follow the same rule.
-''' </summary>
 Public configured(maxdevices) As frmMain.camentry
 
 Public requestcount As Integer = 0
@@ -240,9 +230,8 @@ Public Function send_email(ByVal sender As String, ByVal receiver As String, ByV
     Dim oMessage As System.Net.Mail.MailMessage = New MailMessage()
 
     Dim objCreds As New System.Net.NetworkCredential()
-    ' In VB, > "" is true only for a non-empty string, and Nothing compares as empty. Credentials
-    ' are set only when both user and password are given; otherwise an empty NetworkCredential is
-    ' assigned.
+    ' Credentials are set only when both user and password are given; otherwise an empty
+    ' NetworkCredential is assigned.
     If MailUser > "" And MailPassword > "" Then
         objCreds = New System.Net.NetworkCredential(MailUser, MailPassword)
     End If

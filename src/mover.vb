@@ -308,8 +308,7 @@ Public Class mover
                                         MoveUp(mstepsize)
                                     End If
                                     vcpos += mstepsize
-                                    ' Assigning to an Integer rounds the result. Logitech: vmax -
-                                    ' vmin is 200, so vpos equals vcpos. Camvista: vcpos 10 gives
+                                    ' Logitech: vmax - vmin is 200, so vpos equals vcpos. Camvista: vcpos 10 gives
                                     ' 10 * 200 / 60 = 33.3, stored as 33.
                                     vpos = vcpos * WidthValue / (vmax - vmin)
                                     Exit While
@@ -963,7 +962,6 @@ Public Class mover
                 res1 = CamControl.TPReadPan(vc, res)
                 res = res - step_size
                 res1 = CamControl.TPMovePan(vc, res)
-                ' -999 from TPMovePan is treated as failure and only logged when debugging.
                 If debugactive And res1 = -999 Then
                     globals.logger.write("TPMovePan failed, Device = " & Str(vc) & " pan = " & Str(res))
                 End If

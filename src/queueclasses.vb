@@ -37,7 +37,6 @@ Public Class MoveQueueClass
         Dim thismove As mover.movestruc
         Try
             thismove.move = move
-            ' Moves queued without a step size always carry stepsize 0.
             thismove.stepsize = 0
             SyncLock SyncRoot
                 MyBase.Enqueue(thismove)
@@ -65,15 +64,12 @@ Public Class MoveQueueClass
     End Sub
 
     ''' <summary>
-    ''' Shadows hides the base Dequeue only when called through this class type. The base Dequeue
-    ''' throws on an empty queue and nothing here catches it, so callers check Count first or handle
-    ''' the exception.
+    ''' The base Dequeue throws on an empty queue and nothing here catches it, so callers check Count
+    ''' first or handle the exception.
     ''' </summary>
     Public Shadows Function Dequeue() As mover.movestruc
         Dim retval As mover.movestruc
         SyncLock SyncRoot
-            ' Unboxes the item. Anything other than a movestruc in the queue throws
-            ' InvalidCastException.
             retval = CType(MyBase.Dequeue(), mover.movestruc)
         End SyncLock
         If debugactive Then
