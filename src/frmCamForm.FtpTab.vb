@@ -13,15 +13,11 @@ Imports System.Net.Sockets
 Partial Public Class frmCamForm
     Inherits System.Windows.Forms.Form
 
-#Region " Windows Form Designer generated code "
-
-#End Region
-
     Private WebVideoUrlDialog As frmWebVideoURL
 
 #Region "ftp"
     ''' <summary>
-    ''' Checks every required field first and reports all gaps in one box, so no connection is tried
+    ''' Checks every required field first and reports all missing fields in one box, so no connection is tried
     ''' with incomplete settings. Then it logs in and changes directory on a clsFTP connection,
     ''' closes it, and starts a real test upload only if neither step failed.
     ''' </summary>

@@ -163,7 +163,7 @@ Partial Public Class frmMain
                 response = request.GetResponse()
                 Dim sr As StreamReader = New StreamReader(response.GetResponseStream(), System.Text.Encoding.ASCII)
                 ' The body is read and discarded; only getting a complete response matters.
-                Dim ss As String = sr.ReadToEnd
+                sr.ReadToEnd()
                 sr.Close()
             Catch ex As WebException
                 If debugactive Then logger.write("selftest error 2 " & ex.Message & " " & ex.StackTrace)
@@ -660,7 +660,7 @@ Partial Public Class frmMain
         write_config()
     End Sub
 
-    Private Sub ButtonSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSaveMessages.Click
+    Private Sub ButtonSaveMessages_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonSaveMessages.Click
         Dim filesave As New SaveFileDialog
         filesave.Filter = "Text files|*.txt"
         filesave.Title = "Save messages to file"

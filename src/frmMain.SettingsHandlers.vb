@@ -259,7 +259,7 @@ Partial Public Class frmMain
 
     Private Sub ButtonTestPicture_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonTestPicture.Click
         Try
-            Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPic)
+            System.Diagnostics.Process.Start(config.WebCamPic)
         Catch ex As Exception
             MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Picture Test")
         End Try
@@ -267,7 +267,7 @@ Partial Public Class frmMain
 
     Private Sub ButtonTestCam_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonTestCam.Click
         Try
-            Dim p As Process = System.Diagnostics.Process.Start(config.WebCamPage)
+            System.Diagnostics.Process.Start(config.WebCamPage)
         Catch ex As Exception
             MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Cam Test")
         End Try
@@ -527,7 +527,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub TabControl_HelpEventHandler(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Handles TabControl.HelpRequested
+    Private Sub TabControl_HelpRequested(ByVal sender As Object, ByVal hlpevent As System.Windows.Forms.HelpEventArgs) Handles TabControl.HelpRequested
         Dim helptext As String
         ' The help keyword comes from the selected tab's text in lower case plus .html, so a tab
         ' named Server gives server.html.
@@ -655,7 +655,7 @@ Partial Public Class frmMain
 
     Private Sub ButtonProxyTest_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ButtonProxyTest.Click
         Try
-            Dim p1 As Process = System.Diagnostics.Process.Start(TextBoxProxyURL.Text)
+            System.Diagnostics.Process.Start(TextBoxProxyURL.Text)
         Catch ex As Exception
             MsgBox("Test failed" + vbCrLf + ex.Message, MsgBoxStyle.Exclamation, "Proxy Test")
         End Try

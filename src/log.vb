@@ -60,11 +60,11 @@ Public Class Log
                             MsgBox("Could not open file " & logFilePath & " " & ex.Message, MsgBoxStyle.Critical, "Write Failure")
                         End Try
                     End If
-                    Dim i As Integer = Environment.TickCount
+                    Dim tick As Integer = Environment.TickCount
                     ' lasttime moves only when a line is really written, so the 60 s window counts
                     ' from that line. Example: written at 0 s, repeats at 10 s and 50 s are counted,
                     ' and at 61 s a "repeated 2 times" line is written before the entry itself.
-                    If (ignorerepeated And i < lasttime + 60000) And entry = lastline Then
+                    If (ignorerepeated And tick < lasttime + 60000) And entry = lastline Then
                         repeated += 1
                         repeatedtime = TimeString()
                         Return
